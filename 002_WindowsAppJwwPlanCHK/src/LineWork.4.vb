@@ -1,0 +1,706 @@
+Option Strict Off
+Option Explicit On
+
+Imports ClassLibraryThings
+
+
+Partial Public Class LineWork
+    ''' <summary>
+    ''' Builds RptNum+1 parallel hatch lines from Hairetsu.BaseLine. Row shti is shifted by
+    ''' TrnsAnglGPtch*shti, along +Y when AnglFlg is 0 and along +X when it is 90. Each line's
+    ''' points from HtchSepMake go into the matching row of HtchLineSep1, and likewise for families
+    ''' 2 and 3 when HtchType asks for them.
+    ''' </summary>
+    Public Sub EachSepMake1(ByVal RptNum As Integer, ByVal TrnsAnglGPtch As Double, ByVal TrnsAnglLPtch As Double, ByVal AnglFlg As Integer)
+        Dim RtnLine(1) As Double
+        Dim SlctNum As Integer
+        Dim ZnONum As Integer
+        Dim WorkNum As Integer
+        Dim NiLng As Double
+        Dim NiAng As Double
+        Dim wki As Integer
+        Dim wkj As Integer
+        Dim i As Integer
+        Dim iZnOOld As Integer
+        Dim jRpt As Integer
+        Dim shti As Integer
+
+        'y~ǒu[NtCʒu
+        'RNGԍ
+        SlctNum = Hairetsu.stPolylineRng.GetLength(0) - 1
+        ' All three line families and all three point tables are reallocated on every call.
+        ' Earlier contents are therefore dropped even when HtchType leaves families 2 and 3
+        ' unused.
+        ReDim Hairetsu.HtchLine1(RptNum)        '񕪊J̉[NW
+        ReDim Hairetsu.HtchLine2(RptNum)        '񕪊J̉[NW
+        ReDim Hairetsu.HtchLine3(RptNum)        '񕪊J̉[NW
+        ' The point tables start SlctNum+1 columns wide, so HtchSepMake may return no more points
+        ' than stPolylineRng has rows.
+        ReDim Hairetsu.HtchLineSep1(RptNum, SlctNum) '
+        ReDim Hairetsu.HtchLineSep2(RptNum, SlctNum) '
+        ReDim Hairetsu.HtchLineSep3(RptNum, SlctNum) '
+        Dim ptMax1 As Integer
+        Dim ptSS1 As Double
+        Dim ptRaise1 As Double
+        Dim ptSE1 As Double
+        Dim ptEE1 As Double
+        Dim ptCP1 As Double
+        Dim ptSCt As Integer
+        Dim ptECt As Integer
+        Dim DblArr() As Hairetsu.POINT      'Ԃ|񂩂XeoCg1̔z
+        Dim ptMax As Integer
+        ' Row 0 also sets ptSCt, the widest point count seen so far; the other rows can only raise
+        ' it.
+        For shti = 0 To RptNum
+            If shti = 0 Then
+                'ʌŊJnʒuŃ{[Wh
+
+                'W̊čs
+                Hairetsu.HtchLine1(shti).StPoint.ptX = Hairetsu.BaseLine.StPoint.ptX
+                Hairetsu.HtchLine1(shti).StPoint.ptY = Hairetsu.BaseLine.StPoint.ptY
+                Hairetsu.HtchLine1(shti).EnPoint.ptX = Hairetsu.BaseLine.EnPoint.ptX
+                Hairetsu.HtchLine1(shti).EnPoint.ptY = Hairetsu.BaseLine.EnPoint.ptY
+                ptSS1 = Hairetsu.HtchLine1(0).StPoint.ptX
+                ptRaise1 = Hairetsu.HtchLine1(0).StPoint.ptY
+                ptSE1 = Hairetsu.HtchLine1(0).EnPoint.ptX
+                ptEE1 = Hairetsu.HtchLine1(0).EnPoint.ptY
+                'ԂƂoCg̍s
+                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+
+                '--------------------------------------------
+
+                'pE̊eoCgWi[
+                'pE̔z
+                ptSCt = 0
+                ' A point at exactly (0,0) counts as an empty slot, so a real point at the origin
+                ' is not counted. The trim after the loop keeps only the first ptSCt columns, so
+                ' it relies on the non-empty points coming first in each row.
+                For i = 0 To UBound(DblArr)
+                    'pE̊eoCgW
+                    Hairetsu.HtchLineSep1(0, i).ptX = DblArr(i).ptX
+                    Hairetsu.HtchLineSep1(0, i).ptY = DblArr(i).ptY
+                    'rddWƂȂĂȂꍇǂ݊Js^
+                    If Hairetsu.HtchLineSep1(0, i).ptX = 0 And Hairetsu.HtchLineSep1(0, i).ptY = 0 Then
+                    Else
+                        'rĂȂꍇǂ݊Js^
+                        ptSCt = ptSCt + 1 'sԍJE^g
+                    End If
+                Next i
+            Else
+                'hbgɂw`
+                If AnglFlg = 0 Then
+                    'W
+                    Hairetsu.HtchLine1(shti).StPoint.ptX = Hairetsu.BaseLine.StPoint.ptX
+                    ' For example, a base line at y=0 with TrnsAnglGPtch 100 puts row 3 at y=300.
+                    ' An AnglFlg other than 0 or 90 leaves the rows above 0 at their default zero
+                    ' coordinates.
+                    Hairetsu.HtchLine1(shti).StPoint.ptY = Hairetsu.BaseLine.StPoint.ptY + TrnsAnglGPtch * shti
+                    Hairetsu.HtchLine1(shti).EnPoint.ptX = Hairetsu.BaseLine.EnPoint.ptX
+                    Hairetsu.HtchLine1(shti).EnPoint.ptY = Hairetsu.BaseLine.EnPoint.ptY + TrnsAnglGPtch * shti
+                ElseIf AnglFlg = 90 Then
+                    Hairetsu.HtchLine1(shti).StPoint.ptX = Hairetsu.BaseLine.StPoint.ptX + TrnsAnglGPtch * shti
+                    Hairetsu.HtchLine1(shti).StPoint.ptY = Hairetsu.BaseLine.StPoint.ptY
+                    Hairetsu.HtchLine1(shti).EnPoint.ptX = Hairetsu.BaseLine.EnPoint.ptX + TrnsAnglGPtch * shti
+                    Hairetsu.HtchLine1(shti).EnPoint.ptY = Hairetsu.BaseLine.EnPoint.ptY
+                End If
+
+                'ԂƂoCg̍s
+                ptSS1 = Hairetsu.HtchLine1(shti).StPoint.ptX
+                ptRaise1 = Hairetsu.HtchLine1(shti).StPoint.ptY
+                ptSE1 = Hairetsu.HtchLine1(shti).EnPoint.ptX
+                ptEE1 = Hairetsu.HtchLine1(shti).EnPoint.ptY
+                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+
+                ptECt = 0
+                For i = 0 To UBound(DblArr)
+                    'pE̊eoCgW
+                    Hairetsu.HtchLineSep1(shti, i).ptX = DblArr(i).ptX
+                    Hairetsu.HtchLineSep1(shti, i).ptY = DblArr(i).ptY
+                    'rddWƂȂĂȂꍇǂ݊Js^
+                    If Hairetsu.HtchLineSep1(shti, i).ptX = 0 And Hairetsu.HtchLineSep1(shti, i).ptY = 0 Then
+                    Else
+                        'rĂȂꍇǂ݊Js^
+                        ptECt = ptECt + 1 'sԍJE^g
+                    End If
+                Next i
+                'ONpEɑΉoCgāAő傫ȒlɂĂ
+                If ptECt > ptSCt Then
+                    ptSCt = ptECt
+                End If
+            End If
+        Next
+
+        'pEɑΉoCg炾߂ĊmۂZbg
+        ReDim Preserve Hairetsu.HtchLineSep1(RptNum, ptSCt - 1)
+
+        '2A3iԁj̒
+        If HtchType = 2 Or HtchType = 3 Then
+            ' ptSCt is not reset here. HtchLineSep2, and later HtchLineSep3, is therefore trimmed
+            ' to the widest count over all families built so far and is never narrower than
+            ' HtchLineSep1.
+            For shti = 0 To RptNum
+                If AnglFlg = 0 Then
+                    'W
+                    Hairetsu.HtchLine2(shti).StPoint.ptX = Hairetsu.HtchLine1(shti).StPoint.ptX
+                    ' Each second line sits TrnsAnglLPtch beyond its first line in the same
+                    ' direction, and each third line sits TrnsAnglLPtch beyond the second. For
+                    ' example, row 2 with TrnsAnglGPtch 100 and TrnsAnglLPtch 10 gives lines at
+                    ' y=200, 210 and 220.
+                    Hairetsu.HtchLine2(shti).StPoint.ptY = Hairetsu.HtchLine1(shti).StPoint.ptY + TrnsAnglLPtch
+                    Hairetsu.HtchLine2(shti).EnPoint.ptX = Hairetsu.HtchLine1(shti).EnPoint.ptX
+                    Hairetsu.HtchLine2(shti).EnPoint.ptY = Hairetsu.HtchLine1(shti).EnPoint.ptY + TrnsAnglLPtch
+                ElseIf AnglFlg = 90 Then
+                    Hairetsu.HtchLine2(shti).StPoint.ptX = Hairetsu.HtchLine1(shti).StPoint.ptX + TrnsAnglLPtch
+                    Hairetsu.HtchLine2(shti).StPoint.ptY = Hairetsu.HtchLine1(shti).StPoint.ptY
+                    Hairetsu.HtchLine2(shti).EnPoint.ptX = Hairetsu.HtchLine1(shti).EnPoint.ptX + TrnsAnglLPtch
+                    Hairetsu.HtchLine2(shti).EnPoint.ptY = Hairetsu.HtchLine1(shti).EnPoint.ptY
+                End If
+
+                'ԂƂoCg̍s
+                ptSS1 = Hairetsu.HtchLine2(shti).StPoint.ptX
+                ptRaise1 = Hairetsu.HtchLine2(shti).StPoint.ptY
+                ptSE1 = Hairetsu.HtchLine2(shti).EnPoint.ptX
+                ptEE1 = Hairetsu.HtchLine2(shti).EnPoint.ptY
+                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+
+                ptECt = 0
+                For i = 0 To UBound(DblArr)
+                    'pE̊eoCgW
+                    Hairetsu.HtchLineSep2(shti, i).ptX = DblArr(i).ptX
+                    Hairetsu.HtchLineSep2(shti, i).ptY = DblArr(i).ptY
+                    'rddWƂȂĂȂꍇǂ݊Js^
+                    If Hairetsu.HtchLineSep2(shti, i).ptX = 0 And Hairetsu.HtchLineSep2(shti, i).ptY = 0 Then
+                    Else
+                        'rĂȂꍇǂ݊Js^
+                        ptECt = ptECt + 1 'sԍJE^g
+                    End If
+                Next i
+                'ONpEɑΉoCgāAő傫ȒlɂĂ
+                If ptECt > ptSCt Then
+                    ptSCt = ptECt
+                End If
+            Next
+
+            'pEɑΉoCg炾߂ĊmۂZbg
+            ReDim Preserve Hairetsu.HtchLineSep2(RptNum, ptSCt - 1)
+
+            '@3(ԂŉH´ꍇ̍ŌԂ)̒
+            If HtchType = 3 Then
+                For shti = 0 To RptNum
+                    If AnglFlg = 0 Then
+                        'W
+                        Hairetsu.HtchLine3(shti).StPoint.ptX = Hairetsu.HtchLine2(shti).StPoint.ptX
+                        Hairetsu.HtchLine3(shti).StPoint.ptY = Hairetsu.HtchLine2(shti).StPoint.ptY + TrnsAnglLPtch
+                        Hairetsu.HtchLine3(shti).EnPoint.ptX = Hairetsu.HtchLine2(shti).EnPoint.ptX
+                        Hairetsu.HtchLine3(shti).EnPoint.ptY = Hairetsu.HtchLine2(shti).EnPoint.ptY + TrnsAnglLPtch
+                    ElseIf AnglFlg = 90 Then
+                        Hairetsu.HtchLine3(shti).StPoint.ptX = Hairetsu.HtchLine2(shti).StPoint.ptX + TrnsAnglLPtch
+                        Hairetsu.HtchLine3(shti).StPoint.ptY = Hairetsu.HtchLine2(shti).StPoint.ptY
+                        Hairetsu.HtchLine3(shti).EnPoint.ptX = Hairetsu.HtchLine2(shti).EnPoint.ptX + TrnsAnglLPtch
+                        Hairetsu.HtchLine3(shti).EnPoint.ptY = Hairetsu.HtchLine2(shti).EnPoint.ptY
+                    End If
+
+                    'ԂƂoCg̍s
+                    ptSS1 = Hairetsu.HtchLine3(shti).StPoint.ptX
+                    ptRaise1 = Hairetsu.HtchLine3(shti).StPoint.ptY
+                    ptSE1 = Hairetsu.HtchLine3(shti).EnPoint.ptX
+                    ptEE1 = Hairetsu.HtchLine3(shti).EnPoint.ptY
+                    DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+
+                    ptECt = 0
+                    For i = 0 To UBound(DblArr)
+                        'pE̊eoCgW
+                        Hairetsu.HtchLineSep3(shti, i).ptX = DblArr(i).ptX
+                        Hairetsu.HtchLineSep3(shti, i).ptY = DblArr(i).ptY
+                        'rddWƂȂĂȂꍇǂ݊Js^
+                        If Hairetsu.HtchLineSep3(shti, i).ptX = 0 And Hairetsu.HtchLineSep3(shti, i).ptY = 0 Then
+                        Else
+                            'rĂȂꍇǂ݊Js^
+                            ptECt = ptECt + 1 'sԍJE^g
+                        End If
+                    Next i
+                    'ONpEɑΉoCgāAő傫ȒlɂĂ
+                    If ptECt > ptSCt Then
+                        ptSCt = ptECt
+                    End If
+                Next
+
+                'pEɑΉoCg炾߂ĊmۂZbg
+                ReDim Preserve Hairetsu.HtchLineSep3(RptNum, ptSCt - 1)
+            End If
+        End If
+    End Sub
+
+
+    ''' <summary>
+    ''' Works like EachSepMake1 but mirrored. Rows 0 to RptNum step in the positive direction, and
+    ''' rows RptNum+2 to RptNum*2+1 step the same distances in the negative direction.
+    ''' </summary>
+    Public Sub EachSepMake2(ByVal RptNum As Integer, ByVal TrnsAnglGPtch As Double, ByVal TrnsAnglLPtch As Double, ByVal AnglFlg As Integer)
+        Dim RtnLine(1) As Double
+        Dim SlctNum As Integer
+        Dim ZnONum As Integer
+        Dim WorkNum As Integer
+        Dim NiLng As Double
+        Dim NiAng As Double
+        Dim wki As Integer
+        Dim wkj As Integer
+        Dim i As Integer
+        Dim iZnOOld As Integer
+        Dim jRpt As Integer
+        Dim shti As Integer
+
+        'y~ǒu[NtCʒu
+        'RNGԍ
+        SlctNum = Hairetsu.stPolylineRng.GetLength(0) - 1
+        ' The tables hold RptNum*2+2 rows so that the mirrored rows fit; for example, RptNum 3
+        ' gives rows 0 to 7.
+        ReDim Hairetsu.HtchLine1(RptNum * 2 + 1)        '񕪊J̉[NW
+        ReDim Hairetsu.HtchLine2(RptNum * 2 + 1)        '񕪊J̉[NW
+        ReDim Hairetsu.HtchLine3(RptNum * 2 + 1)        '񕪊J̉[NW
+        ReDim Hairetsu.HtchLineSep1(RptNum * 2 + 1, SlctNum) '
+        ReDim Hairetsu.HtchLineSep2(RptNum * 2 + 1, SlctNum) '
+        ReDim Hairetsu.HtchLineSep3(RptNum * 2 + 1, SlctNum) '
+        Dim ptMax1 As Integer
+        Dim ptSS1 As Double
+        Dim ptRaise1 As Double
+        Dim ptSE1 As Double
+        Dim ptEE1 As Double
+        Dim ptCP1 As Double
+        Dim ptSCt As Integer
+        Dim ptECt As Integer
+        Dim DblArr() As Hairetsu.POINT      'Ԃ|񂩂XeoCg1̔z
+        Dim ptMax As Integer
+        For shti = 0 To RptNum
+            If shti = 0 Then
+                'ʌŊJnʒuŃ{[Wh
+
+                'W̊čs
+                Hairetsu.HtchLine1(shti).StPoint.ptX = Hairetsu.BaseLine.StPoint.ptX
+                Hairetsu.HtchLine1(shti).StPoint.ptY = Hairetsu.BaseLine.StPoint.ptY
+                Hairetsu.HtchLine1(shti).EnPoint.ptX = Hairetsu.BaseLine.EnPoint.ptX
+                Hairetsu.HtchLine1(shti).EnPoint.ptY = Hairetsu.BaseLine.EnPoint.ptY
+                ptSS1 = Hairetsu.HtchLine1(0).StPoint.ptX
+                ptRaise1 = Hairetsu.HtchLine1(0).StPoint.ptY
+                ptSE1 = Hairetsu.HtchLine1(0).EnPoint.ptX
+                ptEE1 = Hairetsu.HtchLine1(0).EnPoint.ptY
+                'ԂƂoCg̍s
+                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+
+                '--------------------------------------------
+
+                'pE̊eoCgWi[
+                'pE̔z
+                ptSCt = 0
+                For i = 0 To UBound(DblArr)
+                    'pE̊eoCgW
+                    Hairetsu.HtchLineSep1(0, i).ptX = DblArr(i).ptX
+                    Hairetsu.HtchLineSep1(0, i).ptY = DblArr(i).ptY
+                    'rddWƂȂĂȂꍇǂ݊Js^
+                    If Hairetsu.HtchLineSep1(0, i).ptX = 0 And Hairetsu.HtchLineSep1(0, i).ptY = 0 Then
+                    Else
+                        'rĂȂꍇǂ݊Js^
+                        ptSCt = ptSCt + 1 'sԍJE^g
+                    End If
+                Next i
+            Else
+                'hbgɂwI`
+                If AnglFlg = 0 Then
+                    'W
+                    Hairetsu.HtchLine1(shti).StPoint.ptX = Hairetsu.BaseLine.StPoint.ptX
+                    Hairetsu.HtchLine1(shti).StPoint.ptY = Hairetsu.BaseLine.StPoint.ptY + TrnsAnglGPtch * shti
+                    Hairetsu.HtchLine1(shti).EnPoint.ptX = Hairetsu.BaseLine.EnPoint.ptX
+                    Hairetsu.HtchLine1(shti).EnPoint.ptY = Hairetsu.BaseLine.EnPoint.ptY + TrnsAnglGPtch * shti
+                ElseIf AnglFlg = 90 Then
+                    Hairetsu.HtchLine1(shti).StPoint.ptX = Hairetsu.BaseLine.StPoint.ptX + TrnsAnglGPtch * shti
+                    Hairetsu.HtchLine1(shti).StPoint.ptY = Hairetsu.BaseLine.StPoint.ptY
+                    Hairetsu.HtchLine1(shti).EnPoint.ptX = Hairetsu.BaseLine.EnPoint.ptX + TrnsAnglGPtch * shti
+                    Hairetsu.HtchLine1(shti).EnPoint.ptY = Hairetsu.BaseLine.EnPoint.ptY
+                End If
+
+                'ԂƂoCg̍s
+                ptSS1 = Hairetsu.HtchLine1(shti).StPoint.ptX
+                ptRaise1 = Hairetsu.HtchLine1(shti).StPoint.ptY
+                ptSE1 = Hairetsu.HtchLine1(shti).EnPoint.ptX
+                ptEE1 = Hairetsu.HtchLine1(shti).EnPoint.ptY
+                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+
+                ptECt = 0
+                For i = 0 To UBound(DblArr)
+                    'pE̊eoCgW
+                    Hairetsu.HtchLineSep1(shti, i).ptX = DblArr(i).ptX
+                    Hairetsu.HtchLineSep1(shti, i).ptY = DblArr(i).ptY
+                    'rddWƂȂĂȂꍇǂ݊Js^
+                    If Hairetsu.HtchLineSep1(shti, i).ptX = 0 And Hairetsu.HtchLineSep1(shti, i).ptY = 0 Then
+                    Else
+                        'rĂȂꍇǂ݊Js^
+                        ptECt = ptECt + 1 'sԍJE^g
+                    End If
+                Next i
+                'ONpEɑΉoCgāAő傫ȒlɂĂ
+                If ptECt > ptSCt Then
+                    ptSCt = ptECt
+                End If
+            End If
+        Next
+
+
+        ' Row RptNum+1+shti holds offset -TrnsAnglGPtch*shti. For example, RptNum 2 fills rows 4
+        ' and 5 at -P and -2P, and neither loop assigns row 3.
+        For shti = 0 To RptNum
+            If shti <> 0 Then
+                'hbgɂwI`
+                If AnglFlg = 0 Then
+                    'W
+                    Hairetsu.HtchLine1(RptNum + 1 + shti).StPoint.ptX = Hairetsu.BaseLine.StPoint.ptX
+                    Hairetsu.HtchLine1(RptNum + 1 + shti).StPoint.ptY = Hairetsu.BaseLine.StPoint.ptY - TrnsAnglGPtch * shti
+                    Hairetsu.HtchLine1(RptNum + 1 + shti).EnPoint.ptX = Hairetsu.BaseLine.EnPoint.ptX
+                    Hairetsu.HtchLine1(RptNum + 1 + shti).EnPoint.ptY = Hairetsu.BaseLine.EnPoint.ptY - TrnsAnglGPtch * shti
+                ElseIf AnglFlg = 90 Then
+                    Hairetsu.HtchLine1(RptNum + 1 + shti).StPoint.ptX = Hairetsu.BaseLine.StPoint.ptX - TrnsAnglGPtch * shti
+                    Hairetsu.HtchLine1(RptNum + 1 + shti).StPoint.ptY = Hairetsu.BaseLine.StPoint.ptY
+                    Hairetsu.HtchLine1(RptNum + 1 + shti).EnPoint.ptX = Hairetsu.BaseLine.EnPoint.ptX - TrnsAnglGPtch * shti
+                    Hairetsu.HtchLine1(RptNum + 1 + shti).EnPoint.ptY = Hairetsu.BaseLine.EnPoint.ptY
+                End If
+
+                'ԂƂoCg̍s
+                ptSS1 = Hairetsu.HtchLine1(RptNum + 1 + shti).StPoint.ptX
+                ptRaise1 = Hairetsu.HtchLine1(RptNum + 1 + shti).StPoint.ptY
+                ptSE1 = Hairetsu.HtchLine1(RptNum + 1 + shti).EnPoint.ptX
+                ptEE1 = Hairetsu.HtchLine1(RptNum + 1 + shti).EnPoint.ptY
+                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+
+                ptECt = 0
+                For i = 0 To UBound(DblArr)
+                    'pE̊eoCgW
+                    Hairetsu.HtchLineSep1(RptNum + 1 + shti, i).ptX = DblArr(i).ptX
+                    Hairetsu.HtchLineSep1(RptNum + 1 + shti, i).ptY = DblArr(i).ptY
+                    'rddWƂȂĂȂꍇǂ݊Js^
+                    If Hairetsu.HtchLineSep1(RptNum + 1 + shti, i).ptX = 0 And Hairetsu.HtchLineSep1(RptNum + 1 + shti, i).ptY = 0 Then
+                    Else
+                        'rĂȂꍇǂ݊Js^
+                        ptECt = ptECt + 1 'sԍJE^g
+                    End If
+                Next i
+                'ONpEɑΉoCgāAő傫ȒlɂĂ
+                If ptECt > ptSCt Then
+                    ptSCt = ptECt
+                End If
+            End If
+        Next
+
+        'pEɑΉoCg炾߂ĊmۂZbg
+        ReDim Preserve Hairetsu.HtchLineSep1(RptNum * 2 + 1, ptSCt - 1)
+
+        '2A3iԁj̒
+        If HtchType = 2 Or HtchType = 3 Then
+            ' Second and third lines are offset in the positive direction for every row, including
+            ' the mirrored ones.
+            For shti = 0 To RptNum * 2 + 1
+                If AnglFlg = 0 Then
+                    'W
+                    Hairetsu.HtchLine2(shti).StPoint.ptX = Hairetsu.HtchLine1(shti).StPoint.ptX
+                    Hairetsu.HtchLine2(shti).StPoint.ptY = Hairetsu.HtchLine1(shti).StPoint.ptY + TrnsAnglLPtch
+                    Hairetsu.HtchLine2(shti).EnPoint.ptX = Hairetsu.HtchLine1(shti).EnPoint.ptX
+                    Hairetsu.HtchLine2(shti).EnPoint.ptY = Hairetsu.HtchLine1(shti).EnPoint.ptY + TrnsAnglLPtch
+                ElseIf AnglFlg = 90 Then
+                    Hairetsu.HtchLine2(shti).StPoint.ptX = Hairetsu.HtchLine1(shti).StPoint.ptX + TrnsAnglLPtch
+                    Hairetsu.HtchLine2(shti).StPoint.ptY = Hairetsu.HtchLine1(shti).StPoint.ptY
+                    Hairetsu.HtchLine2(shti).EnPoint.ptX = Hairetsu.HtchLine1(shti).EnPoint.ptX + TrnsAnglLPtch
+                    Hairetsu.HtchLine2(shti).EnPoint.ptY = Hairetsu.HtchLine1(shti).EnPoint.ptY
+                End If
+
+                'ԂƂoCg̍s
+                ptSS1 = Hairetsu.HtchLine2(shti).StPoint.ptX
+                ptRaise1 = Hairetsu.HtchLine2(shti).StPoint.ptY
+                ptSE1 = Hairetsu.HtchLine2(shti).EnPoint.ptX
+                ptEE1 = Hairetsu.HtchLine2(shti).EnPoint.ptY
+                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+
+                ptECt = 0
+                For i = 0 To UBound(DblArr)
+                    'pE̊eoCgW
+                    Hairetsu.HtchLineSep2(shti, i).ptX = DblArr(i).ptX
+                    Hairetsu.HtchLineSep2(shti, i).ptY = DblArr(i).ptY
+                    'rddWƂȂĂȂꍇǂ݊Js^
+                    If Hairetsu.HtchLineSep2(shti, i).ptX = 0 And Hairetsu.HtchLineSep2(shti, i).ptY = 0 Then
+                    Else
+                        'rĂȂꍇǂ݊Js^
+                        ptECt = ptECt + 1 'sԍJE^g
+                    End If
+                Next i
+                'ONpEɑΉoCgāAő傫ȒlɂĂ
+                If ptECt > ptSCt Then
+                    ptSCt = ptECt
+                End If
+            Next
+
+            'pEɑΉoCg炾߂ĊmۂZbg
+            ReDim Preserve Hairetsu.HtchLineSep2(RptNum * 2 + 1, ptSCt - 1)
+
+            '@3(ԂŉH´ꍇ̍ŌԂ)̒
+            If HtchType = 3 Then
+                For shti = 0 To RptNum * 2 + 1
+                    If AnglFlg = 0 Then
+                        'W
+                        Hairetsu.HtchLine3(shti).StPoint.ptX = Hairetsu.HtchLine2(shti).StPoint.ptX
+                        Hairetsu.HtchLine3(shti).StPoint.ptY = Hairetsu.HtchLine2(shti).StPoint.ptY + TrnsAnglLPtch
+                        Hairetsu.HtchLine3(shti).EnPoint.ptX = Hairetsu.HtchLine2(shti).EnPoint.ptX
+                        Hairetsu.HtchLine3(shti).EnPoint.ptY = Hairetsu.HtchLine2(shti).EnPoint.ptY + TrnsAnglLPtch
+                    ElseIf AnglFlg = 90 Then
+                        Hairetsu.HtchLine3(shti).StPoint.ptX = Hairetsu.HtchLine2(shti).StPoint.ptX + TrnsAnglLPtch
+                        Hairetsu.HtchLine3(shti).StPoint.ptY = Hairetsu.HtchLine2(shti).StPoint.ptY
+                        Hairetsu.HtchLine3(shti).EnPoint.ptX = Hairetsu.HtchLine2(shti).EnPoint.ptX + TrnsAnglLPtch
+                        Hairetsu.HtchLine3(shti).EnPoint.ptY = Hairetsu.HtchLine2(shti).EnPoint.ptY
+                    End If
+
+                    'ԂƂoCg̍s
+                    ptSS1 = Hairetsu.HtchLine3(shti).StPoint.ptX
+                    ptRaise1 = Hairetsu.HtchLine3(shti).StPoint.ptY
+                    ptSE1 = Hairetsu.HtchLine3(shti).EnPoint.ptX
+                    ptEE1 = Hairetsu.HtchLine3(shti).EnPoint.ptY
+                    DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+
+                    ptECt = 0
+                    For i = 0 To UBound(DblArr)
+                        'pE̊eoCgW
+                        Hairetsu.HtchLineSep3(shti, i).ptX = DblArr(i).ptX
+                        Hairetsu.HtchLineSep3(shti, i).ptY = DblArr(i).ptY
+                        'rddWƂȂĂȂꍇǂ݊Js^
+                        If Hairetsu.HtchLineSep3(shti, i).ptX = 0 And Hairetsu.HtchLineSep3(shti, i).ptY = 0 Then
+                        Else
+                            'rĂȂꍇǂ݊Js^
+                            ptECt = ptECt + 1 'sԍJE^g
+                        End If
+                    Next i
+                    'ONpEɑΉoCgāAő傫ȒlɂĂ
+                    If ptECt > ptSCt Then
+                        ptSCt = ptECt
+                    End If
+                Next
+
+                'pEɑΉoCg炾߂ĊmۂZbg
+                ReDim Preserve Hairetsu.HtchLineSep3(RptNum * 2 + 1, ptSCt - 1)
+            End If
+        End If
+    End Sub
+
+    'HƓ̌`̌`󂢂pꍇo[ܲn_̍쐬
+    Public Sub RoukaOfstMake(ByVal Num As Integer, ByVal Ts As Integer, ByVal RvrsFlg As Integer, ByVal StPoint As Hairetsu.POINT, ByVal RoomRoukaOfst(,) As Hairetsu.Line, ByVal RoukaKaidanPreLn(,) As Hairetsu.Line, ByVal RoukaKaidanLst(,) As Hairetsu.Line, ByVal KaidanNum As Integer, ByRef HokouRouka() As Hairetsu.Line, ByRef TtlLng As Double)
+        'pEExEp̃R[hF
+        'H̕ϐ̗Rʍ8ȏĂ
+
+
+        '------------------------------------------------ו
+        Dim MagneFlg As Integer
+        Dim loopFlg As Integer
+        Dim LastRouktrue As Integer
+        Dim JunbanOld As Integer
+        Dim i As Integer
+        Dim j As Integer
+        Dim k As Integer
+        Dim KaidanFlg As Integer
+        Dim stkr As Double
+        Dim stks As Double
+        Dim enkr As Double
+        Dim enks As Double
+        Dim sokst As Double
+        Dim eokst As Double
+        Dim prokst As Integer
+        Dim ReverseFlg As Integer
+        Dim FillFlg As Integer
+        Dim Differense As Double
+        'H }gݗLiอݑ}jo[NXg [ʒu[Êp[
+        'HȕψCZbg
+        If (Ts + 2) > -1 Then
+            ' Walks from StPoint along the offset lines of room Num until it reaches a stair line,
+            ' recording each walked segment in HokouRouka and the walked length in TtlLng. The
+            ' caller's HokouRouka is replaced, not extended: it gets Ts+3 slots and is cut down
+            ' only when a stair line is reached.
+            ReDim HokouRouka(Ts + 2)
+        Else
+            ReDim HokouRouka(0)
+        End If
+
+        'HnoC[NW Ɓ@@@ @iOsϐ̂Ɂj
+        '@StPoint@̒lŏ
+        Dim StartPointX As Double
+        Dim StartPointY As Double
+        StartPointX = StPoint.ptX
+        StartPointY = StPoint.ptY
+
+        '[NXgnn_
+        HokouRouka(0).StPoint.ptX = StartPointX
+        HokouRouka(0).StPoint.ptY = StartPointY
+        '[NXg̏\ @@@ @ iOsϐ̂Ɂj
+        'orEorɕK`ł邩
+        MagneFlg = 0
+        ' RvrsFlg sets the walking direction for the whole route. With 1 each line is followed
+        ' from start to end, with 2 from end to start, and any other value matches no line, so the
+        ' walk ends at once.
+        ReverseFlg = 0  '񂵊iߋɋt܂Ԃꍇ
+        KaidanFlg = 0   '񂵊iߋɊK̊NԂꍇ
+        LastRouktrue = 0
+        JunbanOld = -1   '񂵊iߋɊK̊N̒̂ randomize
+        'TtlLng
+        TtlLng = 0
+        '[NW
+        'Ė@iNgԂɍċAI@\
+        i = 0
+        ' FillFlg starts at zero and limits the walk to Ts*2 steps, so a closed chain of offset
+        ' lines cannot loop forever. When Ts is zero or less the loop never runs, nothing is
+        ' walked and TtlLng stays 0.
+        Do While MagneFlg = 0 And FillFlg < Ts * 2
+            '񂵊iߋ̊Nɏꍇނ
+            'H
+            If i > 0 Then
+                '񂵊iߋ̊Nɏꍇނn_Ƃ
+                HokouRouka(i).StPoint.ptX = stks
+                ' Every step after the first starts where the previous one ended, so the route is
+                ' one connected chain and StartPointX/Y always hold that shared point.
+                HokouRouka(i).StPoint.ptY = enks
+                'n_̍Őgn_Ɉڂ
+                'n_̍ow
+                StartPointX = stks
+                StartPointY = enks
+            ElseIf i = 0 Then
+                'ʌڂĂʕύXȂ
+                ReverseFlg = RvrsFlg
+            End If
+
+            'H񂹉\Ȑ̒u邩AēꏈĂ邩
+            prokst = 0
+            ' j runs from 0 to Ts*2 and reads row j while j<Ts, row Ts at j=Ts and row j-Ts after
+            ' that. So RoomRoukaOfst(Num, ...) needs at least Ts+1 columns, and rows 1 to Ts are
+            ' read twice. The first line whose matching end lies within 0.0001 of the current
+            ' point on each axis wins.
+            For j = 0 To Ts * 2
+                '񂷂 H݂
+                '񂷂ێ
+                If j < Ts Then
+                    'H\̈ʒuH̔ԍ ூ񂷉\Ȑ̎n_Ə I_X W
+                    sokst = RoomRoukaOfst(Num, j).StPoint.ptX
+                    stkr = RoomRoukaOfst(Num, j).StPoint.ptY
+                    eokst = RoomRoukaOfst(Num, j).EnPoint.ptX
+                    enkr = RoomRoukaOfst(Num, j).EnPoint.ptY
+                ElseIf j = Ts Then
+                    '񂷂Ȃ̂ŁA@2͏ɑ݂|񂷂ΔϏ\Ȑ܂@ȂςȒȉ\Ȑ ʂ𖳎
+                    'H\̈ʒuH̔ԍ ூ񂷉\Ȑ̎n_Ə I_X W
+                    sokst = RoomRoukaOfst(Num, Ts).StPoint.ptX
+                    stkr = RoomRoukaOfst(Num, Ts).StPoint.ptY
+                    eokst = RoomRoukaOfst(Num, Ts).EnPoint.ptX
+                    enkr = RoomRoukaOfst(Num, Ts).EnPoint.ptY
+                Else
+                    '񂷂ԂƂ
+                    'H\̈ʒuH̔ԍ ூ񂷉\Ȑ̎n_Ə I_X W
+                    sokst = RoomRoukaOfst(Num, j - Ts).StPoint.ptX
+                    stkr = RoomRoukaOfst(Num, j - Ts).StPoint.ptY
+                    eokst = RoomRoukaOfst(Num, j - Ts).EnPoint.ptX
+                    enkr = RoomRoukaOfst(Num, j - Ts).EnPoint.ptY
+                End If
+
+                '񂷂q񂻂肠̂LC
+                If (ReverseFlg = 1 And Math.Abs(StartPointX - sokst) < 0.0001) And Math.Abs(StartPointY - stkr) < 0.0001 Then
+                    '񂷕unItJn_vIK񂷌OoȂI ݂Ȃ
+                    'ݓ [ʒuo[ [ʒu[Êp[ Mɂ
+                    stks = eokst
+                    ' Each match fills HokouRouka(i) and advances i, so the route must end within
+                    ' Ts+2 links to stay inside the array.
+                    enks = enkr
+                    HokouRouka(i).EnPoint.ptX = eokst
+                    HokouRouka(i).EnPoint.ptY = enkr
+                    ReverseFlg = 1   '񂵊iߋɋt܂Ԃݏ
+                    i = i + 1
+                    prokst = 1
+                    Exit For '[vI
+                ElseIf (ReverseFlg = 2 And Math.Abs(StartPointX - eokst) < 0.0001) And Math.Abs(StartPointY - enkr) < 0.0001 Then
+                    '񂷕upItJn_vIK񂷌OoȂI ݂Ȃ
+                    'ݓ [ʒuo[ [ʒu[Êp[ Mɂ
+                    stks = sokst
+                    enks = stkr
+                    HokouRouka(i).EnPoint.ptX = sokst
+                    HokouRouka(i).EnPoint.ptY = stkr
+                    ReverseFlg = 2   '񂵊iߋɋt܂Ԃݏ
+                    i = i + 1
+                    prokst = 2
+                    Exit For '[vI
+                End If
+            Next
+
+            '񂷈ڑ񂷗]o[NXgCK v񂷌
+            '
+            'H߂Ă񂹂i蒷񂷌[ vڋ߂Ƀ[vĂ܂ꍇ̒pꍇp
+            TtlLng = TtlLng + Math.Sqrt((StartPointX - stks) ^ 2 + (StartPointY - enks) ^ 2) 'ힹ߂Ă񂹂i蒷
+            ' The line above adds the length of the segment just walked; for example, (0,0) to
+            ' (3000,4000) adds 5000. After the first step a failed search adds zero, because
+            ' StartPointX/Y already equal stks/enks. With no match MagneFlg becomes 3 and the
+            ' route ends without a stair line.
+            If prokst > 0 Then  '񂷂ꍇ
+
+                '񂷂߃[vI@ ni蒷񂷌j
+                For KaidanFlg = 0 To KaidanNum
+                    '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ YflȏIDs
+                    '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ Xflȏ[vI
+                    If Math.Abs(stks - RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptX) < 0.0001 And Math.Abs(enks - RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptY) < 0.0001 Then
+                        '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ YflȏIDs
+                        MagneFlg = 1
+                        ' Exit For leaves KaidanFlg on the matched stair. Without a match the loop
+                        ' leaves it at KaidanNum+1, so it is used as an index after the loop only
+                        ' when MagneFlg is 1 or 2. RoukaKaidanPreLn needs KaidanNum+1 columns for
+                        ' room Num.
+                        Exit For
+                    ElseIf Math.Abs(stks - RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptX) < 0.0001 And Math.Abs(enks - RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptY) < 0.0001 Then
+                        '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ Xflȏ[vI
+                        MagneFlg = 2
+                        Exit For
+                    End If
+                Next
+            Else
+                '[NCJn_Ĉʒuv[vI
+                MagneFlg = 3
+            End If
+
+            FillFlg = FillFlg + 1
+        Loop
+
+        '2j񂹂ԂƂ
+        'Ofilģ
+        If MagneFlg = 1 Then
+            '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ YflȏIDs
+            HokouRouka(i).StPoint.ptX = RoukaKaidanLst(Num, KaidanFlg).EnPoint.ptX
+            ' i already points one past the last walked segment, so the stair line fills the next
+            ' free slot. Reaching a PreLn start appends only the RoukaKaidanLst line, drawn from
+            ' its end to its start, and cuts the array to i+1 entries. The RoukaKaidanLst length
+            ' is never added to TtlLng.
+            HokouRouka(i).StPoint.ptY = RoukaKaidanLst(Num, KaidanFlg).EnPoint.ptY
+            HokouRouka(i).EnPoint.ptX = RoukaKaidanLst(Num, KaidanFlg).StPoint.ptX
+            HokouRouka(i).EnPoint.ptY = RoukaKaidanLst(Num, KaidanFlg).StPoint.ptY
+            '߂ۂ̃[NXg񂷕KLiꍇLiɁj
+            ReDim Preserve HokouRouka(i - 1 + 1)
+        ElseIf MagneFlg = 2 Then
+            '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ Xflȏ[vI
+            'ߎ񂵂Ƃi ... ...m̉񂵒ǉ܂iȊ̉񂵓ƂȂ犮NԂĂ܂
+            HokouRouka(i).StPoint.ptX = RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptX
+            ' Reaching a PreLn end appends that PreLn reversed, then the RoukaKaidanLst line
+            ' reversed, and only the PreLn length is added to TtlLng. When the walk stops with
+            ' MagneFlg 0 or 3, HokouRouka keeps all Ts+3 slots, and the unused ones stay at their
+            ' defaults.
+            HokouRouka(i).StPoint.ptY = RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptY
+            HokouRouka(i).EnPoint.ptX = RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptX
+            HokouRouka(i).EnPoint.ptY = RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptY
+            'Kɗs̕ǉ
+            HokouRouka(i + 1).StPoint.ptX = RoukaKaidanLst(Num, KaidanFlg).EnPoint.ptX
+            HokouRouka(i + 1).StPoint.ptY = RoukaKaidanLst(Num, KaidanFlg).EnPoint.ptY
+            HokouRouka(i + 1).EnPoint.ptX = RoukaKaidanLst(Num, KaidanFlg).StPoint.ptX
+            HokouRouka(i + 1).EnPoint.ptY = RoukaKaidanLst(Num, KaidanFlg).StPoint.ptY
+
+            '߂ۂ̃[NXg񂷕KLiꍇLiɁj
+            ReDim Preserve HokouRouka(i + 1)
+            '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ Xflȏ[vI
+            '߂ۂ̃[NXg񂷕KLiꍇLiɁj
+            'sԂɉ񂰂̒Ԃǉ
+            TtlLng = TtlLng + Math.Sqrt((RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptX - RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptX) ^ 2 + (RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptY - RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptY) ^ 2)
+        End If
+    End Sub
+
+End Class

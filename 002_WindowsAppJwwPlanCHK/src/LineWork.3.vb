@@ -1,8 +1,5 @@
 Partial Public Class LineWork
 
-    Public Property MaxClmnWdth As Single
-    Public Property MinWallWdth As Single
-
     ''' <summary>
     ''' POLYLINEを構成するLINEをまとめる処理
     ''' </summary>

@@ -1327,162 +1327,169 @@ FinA2:
                 IrkIdx = 0
                 Hairetsu.IrkFlg = False
 
-                For I = 0 To UBdRng
-                    ReDim IrkFl(UBdRng)
-                    UBd2 = -1
-                    For J = 0 To Hairetsu.stPolylineRngIrk.GetLength(1) - 1
-                        If Hairetsu.stPolylineRngIrk(I, J).ptX = 0 And Hairetsu.stPolylineRngIrk(I, J).ptY = 0 Then
-                            Exit For
-                        End If
-                        UBd2 += 1
-                    Next J
-
-                    If UBd2 > 1 Then
-                        ReDim LineCnct(UBd2)
-                        For J = 0 To UBd2
-                            If J = 0 Then
-                                dblX1 = Hairetsu.stPolylineRngIrk(I, J).ptX
-                                dblY1 = Hairetsu.stPolylineRngIrk(I, J).ptY
-                                LineCnct(0).StPoint.ptX = dblX1
-                                LineCnct(0).StPoint.ptY = dblY1
-                                LineCnct(UBd2).EnPoint.ptX = dblX1
-                                LineCnct(UBd2).EnPoint.ptY = dblY1
-                            Else
-                                dblX1 = Hairetsu.stPolylineRngIrk(I, J).ptX
-                                dblY1 = Hairetsu.stPolylineRngIrk(I, J).ptY
-                                LineCnct(J - 1).EnPoint.ptX = dblX1
-                                LineCnct(J - 1).EnPoint.ptY = dblY1
-                                LineCnct(J).StPoint.ptX = dblX1
-                                LineCnct(J).StPoint.ptY = dblY1
+                ' 各領域を囲む領域の数（入れ子の深さ）。1回目は深さを数えるだけで、2回目に深さが偶数の領域と
+                ' その一つ下の深さの領域（穴）だけを組にする。穴の中の島は穴の組にも外の領域の組にも入らない
+                Dim Fukasa(UBdRng) As Integer
+                For iKai As Integer = 0 To 1
+                    For I = 0 To UBdRng
+                        ReDim IrkFl(UBdRng)
+                        UBd2 = -1
+                        For J = 0 To Hairetsu.stPolylineRngIrk.GetLength(1) - 1
+                            If Hairetsu.stPolylineRngIrk(I, J).ptX = 0 And Hairetsu.stPolylineRngIrk(I, J).ptY = 0 Then
+                                Exit For
                             End If
-                        Next J
-                        Hairetsu.MyCal.LineBoundary(UBd2)
-                        For J = 0 To UBd2
-                            Hairetsu.MyCal.BoundX1(J) = LineCnct(J).StPoint.ptX
-                            Hairetsu.MyCal.BoundY1(J) = LineCnct(J).StPoint.ptY
-                            Hairetsu.MyCal.BoundX2(J) = LineCnct(J).EnPoint.ptX
-                            Hairetsu.MyCal.BoundY2(J) = LineCnct(J).EnPoint.ptY
+                            UBd2 += 1
                         Next J
 
-                        UBdIdx = 0
-                        For K = 0 To UBdRng
-                            If K <> I Then
-                                UBdIn = -1
-                                For J = 0 To Hairetsu.stPolylineRngIrk.GetLength(1) - 1
-                                    If Hairetsu.stPolylineRngIrk(K, J).ptX = 0 And Hairetsu.stPolylineRngIrk(K, J).ptY = 0 Then
-                                        Exit For
-                                    End If
-                                    UBdIn += 1
-                                Next J
-                                ' UBdIn > 0 means at least two points, so all-zero rows are
-                                ' skipped.
-                                If UBdIn > 0 Then
-                                    intOutFlg = 0
-                                    For J = 0 To UBdIn
-                                        dblX1 = Hairetsu.stPolylineRngIrk(K, J).ptX
-                                        dblY1 = Hairetsu.stPolylineRngIrk(K, J).ptY
-                                        If Hairetsu.MyCal.JdgPntInPoly3(dblX1, dblY1) = False Then
-                                            If Hairetsu.MyCal.JdgPntInPoly3(dblX1, dblY1) = False Then
-                                                intOutFlg = 1
-                                            End If
-                                        End If
-                                    Next J
-                                    If intOutFlg = 0 Then
-                                        ' Both outer and inner outlines are listed so that neither
-                                        ' is copied to stPolylineRngLft.
-                                        IrekoBuf.Add(I)
-                                        IrekoBuf.Add(K)
-                                        IrkFl(UBdIdx) = K
-                                        UBdIdx += 1
-                                    End If
-                                End If
-                            End If
-                        Next K
-
-                        ReDim Preserve IrkFl(UBdIdx - 1)
-                        If UBdIdx > 0 Then
-                            ' stPolylineOt gets the outer points, and stPolylineIn gets one row
-                            ' per inner outline in ascending K order, copied with its zero tail.
-                            ReDim Hairetsu.stPolylineOt(UBd2)
+                        If UBd2 > 1 Then
+                            ReDim LineCnct(UBd2)
                             For J = 0 To UBd2
-                                Hairetsu.stPolylineOt(J).ptX = Hairetsu.stPolylineRngIrk(I, J).ptX
-                                Hairetsu.stPolylineOt(J).ptY = Hairetsu.stPolylineRngIrk(I, J).ptY
+                                If J = 0 Then
+                                    dblX1 = Hairetsu.stPolylineRngIrk(I, J).ptX
+                                    dblY1 = Hairetsu.stPolylineRngIrk(I, J).ptY
+                                    LineCnct(0).StPoint.ptX = dblX1
+                                    LineCnct(0).StPoint.ptY = dblY1
+                                    LineCnct(UBd2).EnPoint.ptX = dblX1
+                                    LineCnct(UBd2).EnPoint.ptY = dblY1
+                                Else
+                                    dblX1 = Hairetsu.stPolylineRngIrk(I, J).ptX
+                                    dblY1 = Hairetsu.stPolylineRngIrk(I, J).ptY
+                                    LineCnct(J - 1).EnPoint.ptX = dblX1
+                                    LineCnct(J - 1).EnPoint.ptY = dblY1
+                                    LineCnct(J).StPoint.ptX = dblX1
+                                    LineCnct(J).StPoint.ptY = dblY1
+                                End If
+                            Next J
+                            Hairetsu.MyCal.LineBoundary(UBd2)
+                            For J = 0 To UBd2
+                                Hairetsu.MyCal.BoundX1(J) = LineCnct(J).StPoint.ptX
+                                Hairetsu.MyCal.BoundY1(J) = LineCnct(J).StPoint.ptY
+                                Hairetsu.MyCal.BoundX2(J) = LineCnct(J).EnPoint.ptX
+                                Hairetsu.MyCal.BoundY2(J) = LineCnct(J).EnPoint.ptY
                             Next J
 
-                            ReDim Hairetsu.stPolylineIn(UBdIdx - 1, Hairetsu.stPolylineRngIrk.GetLength(1) - 1)
-                            UBdIdx2 = 0
+                            UBdIdx = 0
                             For K = 0 To UBdRng
-                                For L = 0 To UBdIdx - 1
-                                    If IrkFl(L) = K Then
-                                        For J = 0 To Hairetsu.stPolylineRngIrk.GetLength(1) - 1
-                                            Hairetsu.stPolylineIn(UBdIdx2, J).ptX = Hairetsu.stPolylineRngIrk(K, J).ptX
-                                            Hairetsu.stPolylineIn(UBdIdx2, J).ptY = Hairetsu.stPolylineRngIrk(K, J).ptY
+                                If K <> I Then
+                                    UBdIn = -1
+                                    For J = 0 To Hairetsu.stPolylineRngIrk.GetLength(1) - 1
+                                        If Hairetsu.stPolylineRngIrk(K, J).ptX = 0 And Hairetsu.stPolylineRngIrk(K, J).ptY = 0 Then
+                                            Exit For
+                                        End If
+                                        UBdIn += 1
+                                    Next J
+                                    ' UBdIn > 0 means at least two points, so all-zero rows are
+                                    ' skipped.
+                                    If UBdIn > 0 Then
+                                        intOutFlg = 0
+                                        For J = 0 To UBdIn
+                                            dblX1 = Hairetsu.stPolylineRngIrk(K, J).ptX
+                                            dblY1 = Hairetsu.stPolylineRngIrk(K, J).ptY
+                                            If Hairetsu.MyCal.JdgPntInPoly3(dblX1, dblY1) = False Then
+                                                If Hairetsu.MyCal.JdgPntInPoly3(dblX1, dblY1) = False Then
+                                                    intOutFlg = 1
+                                                End If
+                                            End If
                                         Next J
-                                        UBdIdx2 += 1
+                                        If intOutFlg = 0 And iKai = 0 Then
+                                            Fukasa(K) += 1
+                                        ElseIf intOutFlg = 0 And Fukasa(I) Mod 2 = 0 And Fukasa(K) = Fukasa(I) + 1 Then
+                                            ' Both outer and inner outlines are listed so that neither
+                                            ' is copied to stPolylineRngLft.
+                                            IrekoBuf.Add(I)
+                                            IrekoBuf.Add(K)
+                                            IrkFl(UBdIdx) = K
+                                            UBdIdx += 1
+                                        End If
                                     End If
-
-                                Next L
+                                End If
                             Next K
 
-                            ' Up to 20 SolidMake attempts, the first with mode 0 and the rest with
-                            ' mode 1. The loop ends once an attempt reports bIrkOk and
-                            ' intSansyaRet is 1.
-                            intRoopCnt = 0
-                            ' bIrkOk is cleared so that at least one attempt runs, even when
-                            ' intSansyaRet is still 1 from the previous outer outline.
-                            bIrkOk = False
-                            Do Until bIrkOk = True And intSansyaRet = 1 Or intRoopCnt > 19
-                                If intRoopCnt = 0 Then
-                                    intSolidMode = 0
-                                Else
-                                    intSolidMode = 1
-                                End If
-                                bIrkOk = False
-                                ModelWork.SolidMake(bIrkOk, intSolidMode, intRoopCnt, IrkIdx)
-                                intRoopCnt += 1
-                                If bIrkOk = True And Hairetsu.stIrekoRange(IrkIdx).stRange2 IsNot Nothing Then
-                                    ReDim pt(UBound(Hairetsu.stIrekoRange(IrkIdx).stRange2))
-                                    UBdIdx = 0
-                                    ' Copy the result ring, dropping points within 0.01 of the one
-                                    ' before and dropping the first point when it equals the last.
-                                    ' Example: A, B, B, C, A becomes B, C, A.
-                                    For J = 0 To UBound(Hairetsu.stIrekoRange(IrkIdx).stRange2)
-                                        If J = 0 Then
-                                            If System.Math.Abs(Hairetsu.stIrekoRange(IrkIdx).stRange2(0).ptX - Hairetsu.stIrekoRange(IrkIdx).stRange2(UBound(Hairetsu.stIrekoRange(IrkIdx).stRange2)).ptX) < 0.01 And System.Math.Abs(Hairetsu.stIrekoRange(IrkIdx).stRange2(0).ptY - Hairetsu.stIrekoRange(IrkIdx).stRange2(UBound(Hairetsu.stIrekoRange(IrkIdx).stRange2)).ptY) < 0.01 Then
-                                            Else
-                                                pt(UBdIdx).ptX = Hairetsu.stIrekoRange(IrkIdx).stRange2(0).ptX
-                                                pt(UBdIdx).ptY = Hairetsu.stIrekoRange(IrkIdx).stRange2(0).ptY
-                                                UBdIdx += 1
-                                            End If
-                                        Else
-                                            If System.Math.Abs(Hairetsu.stIrekoRange(IrkIdx).stRange2(J).ptX - Hairetsu.stIrekoRange(IrkIdx).stRange2(J - 1).ptX) < 0.01 And System.Math.Abs(Hairetsu.stIrekoRange(IrkIdx).stRange2(J).ptY - Hairetsu.stIrekoRange(IrkIdx).stRange2(J - 1).ptY) < 0.01 Then
+                            ReDim Preserve IrkFl(UBdIdx - 1)
+                            If UBdIdx > 0 Then
+                                ' stPolylineOt gets the outer points, and stPolylineIn gets one row
+                                ' per inner outline in ascending K order, copied with its zero tail.
+                                ReDim Hairetsu.stPolylineOt(UBd2)
+                                For J = 0 To UBd2
+                                    Hairetsu.stPolylineOt(J).ptX = Hairetsu.stPolylineRngIrk(I, J).ptX
+                                    Hairetsu.stPolylineOt(J).ptY = Hairetsu.stPolylineRngIrk(I, J).ptY
+                                Next J
 
-                                            Else
-                                                pt(UBdIdx).ptX = Hairetsu.stIrekoRange(IrkIdx).stRange2(J).ptX
-                                                pt(UBdIdx).ptY = Hairetsu.stIrekoRange(IrkIdx).stRange2(J).ptY
-                                                UBdIdx += 1
-                                            End If
+                                ReDim Hairetsu.stPolylineIn(UBdIdx - 1, Hairetsu.stPolylineRngIrk.GetLength(1) - 1)
+                                UBdIdx2 = 0
+                                For K = 0 To UBdRng
+                                    For L = 0 To UBdIdx - 1
+                                        If IrkFl(L) = K Then
+                                            For J = 0 To Hairetsu.stPolylineRngIrk.GetLength(1) - 1
+                                                Hairetsu.stPolylineIn(UBdIdx2, J).ptX = Hairetsu.stPolylineRngIrk(K, J).ptX
+                                                Hairetsu.stPolylineIn(UBdIdx2, J).ptY = Hairetsu.stPolylineRngIrk(K, J).ptY
+                                            Next J
+                                            UBdIdx2 += 1
                                         End If
-                                    Next J
-                                    ReDim Preserve pt(UBdIdx - 1)
 
-                                    ' Cleared before SansyaMain; the loop test reads it
-                                    ' afterwards.
-                                    intSansyaRet = 0
-                                    ModelWork.SansyaMain(pt, intSansyaRet)
-                                    ' IrkFlg records that at least one nested result was produced.
-                                    Hairetsu.IrkFlg = True
+                                    Next L
+                                Next K
+
+                                ' Up to 20 SolidMake attempts, the first with mode 0 and the rest with
+                                ' mode 1. The loop ends once an attempt reports bIrkOk and
+                                ' intSansyaRet is 1.
+                                intRoopCnt = 0
+                                ' bIrkOk is cleared so that at least one attempt runs, even when
+                                ' intSansyaRet is still 1 from the previous outer outline.
+                                bIrkOk = False
+                                Do Until bIrkOk = True And intSansyaRet = 1 Or intRoopCnt > 19
+                                    If intRoopCnt = 0 Then
+                                        intSolidMode = 0
+                                    Else
+                                        intSolidMode = 1
+                                    End If
+                                    bIrkOk = False
+                                    ModelWork.SolidMake(bIrkOk, intSolidMode, intRoopCnt, IrkIdx)
+                                    intRoopCnt += 1
+                                    If bIrkOk = True And Hairetsu.stIrekoRange(IrkIdx).stRange2 IsNot Nothing Then
+                                        ReDim pt(UBound(Hairetsu.stIrekoRange(IrkIdx).stRange2))
+                                        UBdIdx = 0
+                                        ' Copy the result ring, dropping points within 0.01 of the one
+                                        ' before and dropping the first point when it equals the last.
+                                        ' Example: A, B, B, C, A becomes B, C, A.
+                                        For J = 0 To UBound(Hairetsu.stIrekoRange(IrkIdx).stRange2)
+                                            If J = 0 Then
+                                                If System.Math.Abs(Hairetsu.stIrekoRange(IrkIdx).stRange2(0).ptX - Hairetsu.stIrekoRange(IrkIdx).stRange2(UBound(Hairetsu.stIrekoRange(IrkIdx).stRange2)).ptX) < 0.01 And System.Math.Abs(Hairetsu.stIrekoRange(IrkIdx).stRange2(0).ptY - Hairetsu.stIrekoRange(IrkIdx).stRange2(UBound(Hairetsu.stIrekoRange(IrkIdx).stRange2)).ptY) < 0.01 Then
+                                                Else
+                                                    pt(UBdIdx).ptX = Hairetsu.stIrekoRange(IrkIdx).stRange2(0).ptX
+                                                    pt(UBdIdx).ptY = Hairetsu.stIrekoRange(IrkIdx).stRange2(0).ptY
+                                                    UBdIdx += 1
+                                                End If
+                                            Else
+                                                If System.Math.Abs(Hairetsu.stIrekoRange(IrkIdx).stRange2(J).ptX - Hairetsu.stIrekoRange(IrkIdx).stRange2(J - 1).ptX) < 0.01 And System.Math.Abs(Hairetsu.stIrekoRange(IrkIdx).stRange2(J).ptY - Hairetsu.stIrekoRange(IrkIdx).stRange2(J - 1).ptY) < 0.01 Then
+
+                                                Else
+                                                    pt(UBdIdx).ptX = Hairetsu.stIrekoRange(IrkIdx).stRange2(J).ptX
+                                                    pt(UBdIdx).ptY = Hairetsu.stIrekoRange(IrkIdx).stRange2(J).ptY
+                                                    UBdIdx += 1
+                                                End If
+                                            End If
+                                        Next J
+                                        ReDim Preserve pt(UBdIdx - 1)
+
+                                        ' Cleared before SansyaMain; the loop test reads it
+                                        ' afterwards.
+                                        intSansyaRet = 0
+                                        ModelWork.SansyaMain(pt, intSansyaRet)
+                                        ' IrkFlg records that at least one nested result was produced.
+                                        Hairetsu.IrkFlg = True
+                                    End If
+                                Loop
+                                ' All twenty attempts (intRoopCnt 0 to 19) were used.
+                                If intRoopCnt = 20 Then
+                                    MessageBox.Show("内側の領域算出に失敗しました。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Stop)
                                 End If
-                            Loop
-                            ' All twenty attempts (intRoopCnt 0 to 19) were used.
-                            If intRoopCnt = 20 Then
-                                MessageBox.Show("内側の領域算出に失敗しました。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Stop)
+                                ' Each outer outline with inner ones gets its own stIrekoRange slot.
+                                IrkIdx += 1
                             End If
-                            ' Each outer outline with inner ones gets its own stIrekoRange slot.
-                            IrkIdx += 1
                         End If
-                    End If
-                Next I
+                    Next I
+                Next iKai
 
                 UBdRng = Hairetsu.stPolylineRngIrk.GetLength(0) - 1
                 ' Outlines that are neither outer nor inner in any nesting go to stPolylineRngLft

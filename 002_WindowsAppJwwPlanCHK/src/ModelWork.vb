@@ -777,21 +777,23 @@ Module ModelWork
                                     If Math.Abs(stCutMenseki - (stTestMenseki - stTriMenseki)) < 0.1 Then
                                         ' Each other vertex must be separated from the triangle's
                                         ' centroid by one of the triangle's edges. A vertex for
-                                        ' which none of the three JdgLineIntSec calls returns True
-                                        ' lies inside the triangle, and the cut is rejected.
+                                        ' which none of the three JdgLineIntSec2 calls returns True
+                                        ' lies inside the triangle, and the cut is rejected. The
+                                        ' touching-inclusive test keeps a good corner when the
+                                        ' segment to a vertex passes exactly through a corner.
                                         For i = 0 To k
                                             ' The triangle's own three corners are exempt.
                                             If i <> 0 And i <> k And i <> 1 Then
                                                 PosCndiX = stStrtPoly(i).ptX
                                                 PosCndiY = stStrtPoly(i).ptY
                                                 JNum = 0
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
                                                     JNum = 1
                                                 End If
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
                                                     JNum = 1
                                                 End If
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
                                                     JNum = 1
                                                 End If
                                                 If JNum = 0 Then
@@ -830,13 +832,13 @@ Module ModelWork
                                                 PosCndiX = stStrtPoly(i).ptX
                                                 PosCndiY = stStrtPoly(i).ptY
                                                 JNum = 0
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
                                                     JNum = 1
                                                 End If
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
                                                     JNum = 1
                                                 End If
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
                                                     JNum = 1
                                                 End If
                                                 If JNum = 0 Then
@@ -874,13 +876,13 @@ Module ModelWork
                                                 PosCndiX = stStrtPoly(i).ptX
                                                 PosCndiY = stStrtPoly(i).ptY
                                                 JNum = 0
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
                                                     JNum = 1
                                                 End If
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
                                                     JNum = 1
                                                 End If
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
                                                     JNum = 1
                                                 End If
                                                 If JNum = 0 Then
@@ -950,13 +952,13 @@ Module ModelWork
                                                 PosCndiX = stStrtPoly(i).ptX
                                                 PosCndiY = stStrtPoly(i).ptY
                                                 JNum = 0
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
                                                     JNum = 1
                                                 End If
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
                                                     JNum = 1
                                                 End If
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
                                                     JNum = 1
                                                 End If
                                                 If JNum = 0 Then
@@ -994,13 +996,13 @@ Module ModelWork
                                                 PosCndiX = stStrtPoly(i).ptX
                                                 PosCndiY = stStrtPoly(i).ptY
                                                 JNum = 0
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
                                                     JNum = 1
                                                 End If
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
                                                     JNum = 1
                                                 End If
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
                                                     JNum = 1
                                                 End If
                                                 If JNum = 0 Then
@@ -1038,13 +1040,13 @@ Module ModelWork
                                                 PosCndiX = stStrtPoly(i).ptX
                                                 PosCndiY = stStrtPoly(i).ptY
                                                 JNum = 0
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
                                                     JNum = 1
                                                 End If
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
                                                     JNum = 1
                                                 End If
-                                                If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
+                                                If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
                                                     JNum = 1
                                                 End If
                                                 If JNum = 0 Then
@@ -1183,13 +1185,13 @@ Module ModelWork
                                                     PosCndiX = stTestAry(i).ptX
                                                     PosCndiY = stTestAry(i).ptY
                                                     JNum = 0
-                                                    If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
+                                                    If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
                                                         JNum = 1
                                                     End If
-                                                    If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
+                                                    If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
                                                         JNum = 1
                                                     End If
-                                                    If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
+                                                    If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
                                                         JNum = 1
                                                     End If
                                                     If JNum = 0 Then
@@ -1228,13 +1230,13 @@ Module ModelWork
                                                     PosCndiX = stTestAry(i).ptX
                                                     PosCndiY = stTestAry(i).ptY
                                                     JNum = 0
-                                                    If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
+                                                    If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
                                                         JNum = 1
                                                     End If
-                                                    If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
+                                                    If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
                                                         JNum = 1
                                                     End If
-                                                    If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
+                                                    If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
                                                         JNum = 1
                                                     End If
                                                     If JNum = 0 Then
@@ -1272,13 +1274,13 @@ Module ModelWork
                                                     PosCndiX = stTestAry(i).ptX
                                                     PosCndiY = stTestAry(i).ptY
                                                     JNum = 0
-                                                    If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
+                                                    If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi1X, Cndi1Y, Cndi2X, Cndi2Y) = True Then
                                                         JNum = 1
                                                     End If
-                                                    If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
+                                                    If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y) = True Then
                                                         JNum = 1
                                                     End If
-                                                    If Hairetsu.MyCal.JdgLineIntSec(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
+                                                    If Hairetsu.MyCal.JdgLineIntSec2(CntrX, CntrY, PosCndiX, PosCndiY, Cndi3X, Cndi3Y, Cndi1X, Cndi1Y) = True Then
                                                         JNum = 1
                                                     End If
                                                     If JNum = 0 Then

@@ -31,13 +31,13 @@ Public Module Kyoutsuu
     End Function
 
     ''' <summary>
-    ''' 図面（examplesのファイル名か、図面の行そのもの）をjwc_temp.txtに置いて読み込み、
+    ''' 図面（examples/、data/のファイルか、図面の行そのもの）をjwc_temp.txtに置いて読み込み、
     ''' ダイアログのOKで決まる値（300/3000/50、線色指定する、描画グループ1、レイヤ2、線色番号）を入れる
     ''' </summary>
     Public Sub Zumen(sZumen As String)
         WorkDir()
         If sZumen.EndsWith(".txt") Then
-            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "examples", sZumen), Hairetsu.sFilePathJ)
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, sZumen), Hairetsu.sFilePathJ)
         Else
             File.WriteAllText(Hairetsu.sFilePathJ, "hq" & vbLf & "lt1" & vbLf & sZumen)
         End If

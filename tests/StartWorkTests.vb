@@ -7,7 +7,7 @@ Public Class StartWorkTests
 
     <Fact>
     Public Sub KabeFillsTheWallArea()
-        Zumen("kabe.txt")
+        Zumen("examples/kabe.txt")
         Dim stSl = Sagyou("KABE")
         ' 外形5000x4000、壁厚150
         Assert.Equal(5000.0 * 4000 - 4700.0 * 3700, Menseki(stSl), 1)
@@ -17,7 +17,7 @@ Public Class StartWorkTests
 
     <Fact>
     Public Sub YukaFillsTheOutlinesLessTheirHoles()
-        Zumen("yuka.txt")
+        Zumen("examples/yuka.txt")
         ' 色を取得で選んだRGBの時はlc10で、各行の後にRGB値
         Hairetsu.LineClrFlg = False
         Hairetsu.ClrStr = "255"
@@ -29,7 +29,7 @@ Public Class StartWorkTests
 
     <Fact>
     Public Sub JwcReadTakesTheCurrentSettingsScalesAndTexts()
-        Zumen("hokou.txt")
+        Zumen("examples/hokou.txt")
         Assert.Equal("0", Hairetsu.sLayerG)
         Assert.Equal("0", Hairetsu.sLayerY)
         Assert.Equal(2, Hairetsu.iLnClr)

@@ -515,9 +515,10 @@ Partial Public Class LineWork
         If (Ts + 2) > -1 Then
             ' Walks from StPoint along the offset lines of room Num until it reaches a stair line,
             ' recording each walked segment in HokouRouka and the walked length in TtlLng. The
-            ' caller's HokouRouka is replaced, not extended: it gets Ts+3 slots and is cut down
+            ' caller's HokouRouka is replaced, not extended: it gets Ts*2+2 slots, one for each of
+            ' the at most Ts*2 steps of the walk and two for the stair lines, and is cut down
             ' only when a stair line is reached.
-            ReDim HokouRouka(Ts + 2)
+            ReDim HokouRouka(Ts * 2 + 1)
         Else
             ReDim HokouRouka(0)
         End If
@@ -604,8 +605,7 @@ Partial Public Class LineWork
                     '񂷕unItJn_vIK񂷌OoȂI ݂Ȃ
                     'ݓ [ʒuo[ [ʒu[Êp[ Mɂ
                     stks = eokst
-                    ' Each match fills HokouRouka(i) and advances i, so the route must end within
-                    ' Ts+2 links to stay inside the array.
+                    ' Each match fills HokouRouka(i) and advances i.
                     enks = enkr
                     HokouRouka(i).EnPoint.ptX = eokst
                     HokouRouka(i).EnPoint.ptY = enkr
@@ -683,7 +683,7 @@ Partial Public Class LineWork
             HokouRouka(i).StPoint.ptX = RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptX
             ' Reaching a PreLn end appends that PreLn reversed, then the RoukaKaidanLst line
             ' reversed, and only the PreLn length is added to TtlLng. When the walk stops with
-            ' MagneFlg 0 or 3, HokouRouka keeps all Ts+3 slots, and the unused ones stay at their
+            ' MagneFlg 0 or 3, HokouRouka keeps all Ts*2+2 slots, and the unused ones stay at their
             ' defaults.
             HokouRouka(i).StPoint.ptY = RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptY
             HokouRouka(i).EnPoint.ptX = RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptX

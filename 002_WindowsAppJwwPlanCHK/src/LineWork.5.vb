@@ -1024,6 +1024,7 @@ NextScan1:
                                         Hairetsu.stKaikoKaidan(Kaikan, j).EnPoint.ptY = Hairetsu.stRoomKaiko2(i, j).EnPoint.ptY
                                     Next j
                                 Else
+                                    Kaikan = Kaikan - 1 '登録しなかった階段は数えない
                                     MessageBox.Show("階段は３カ所まで登録できます。", "注意")
                                 End If
                             ElseIf Hairetsu.ChoiceRoom <> "" AndAlso System.Text.RegularExpressions.Regex.IsMatch(EchMoji, Hairetsu.ChoiceRoom) = True Then
@@ -1112,7 +1113,7 @@ NextScan1:
                         gx = Hairetsu.MyCal.NormalPntToSegLineC(mpX, mpY, dx1, dy1, dx2, dy2).ptX
                         gy = Hairetsu.MyCal.NormalPntToSegLineC(mpX, mpY, dx1, dy1, dx2, dy2).ptY
                         d3 = Math.Sqrt((gx - mpX) ^ 2 + (gy - mpY) ^ 2) '距離
-                        If Hairetsu.MyCal.JdgParallelL(ax1, ay1, ax2, ay2, dx1, dy1, dx2, dy2) = True AndAlso d3 < MaxWallWdth + 1 AndAlso Math.Abs(d1 - d2) < 200 Then
+                        If Hairetsu.MyCal.JdgParallelL(ax1, ay1, ax2, ay2, dx1, dy1, dx2, dy2) = True AndAlso d3 < MaxWallWdth + 1 AndAlso Math.Abs(d1 - d2) < 200 AndAlso Hairetsu.MyCal.JdgLineSegPointL(gx, gy, dx1, dy1, dx2, dy2) = True Then '正射影が向かいの開口の上にあること
                             flg = 1
                             flg2 = 1
                             Exit For
@@ -1133,7 +1134,7 @@ NextScan1:
                             gx = Hairetsu.MyCal.NormalPntToSegLineC(mpX, mpY, dx1, dy1, dx2, dy2).ptX
                             gy = Hairetsu.MyCal.NormalPntToSegLineC(mpX, mpY, dx1, dy1, dx2, dy2).ptY
                             d3 = Math.Sqrt((gx - mpX) ^ 2 + (gy - mpY) ^ 2) '距離
-                            If Hairetsu.MyCal.JdgParallelL(ax1, ay1, ax2, ay2, dx1, dy1, dx2, dy2) = True AndAlso d3 < MaxWallWdth + 1 AndAlso Math.Abs(d1 - d2) < 200 Then
+                            If Hairetsu.MyCal.JdgParallelL(ax1, ay1, ax2, ay2, dx1, dy1, dx2, dy2) = True AndAlso d3 < MaxWallWdth + 1 AndAlso Math.Abs(d1 - d2) < 200 AndAlso Hairetsu.MyCal.JdgLineSegPointL(gx, gy, dx1, dy1, dx2, dy2) = True Then '正射影が向かいの開口の上にあること
                                 flg = 1
                                 flg2 = 1
                                 Exit For
@@ -1155,6 +1156,13 @@ NextScan1:
                     End If
                 Next j
                 If flg2 <> 0 Then
+                    '後の開口で上書きされた座標と中点を、登録した階段の出入口に戻す
+                    ax1 = Hairetsu.stKaikoENTKaidan(i, 0).StPoint.ptX
+                    ay1 = Hairetsu.stKaikoENTKaidan(i, 0).StPoint.ptY
+                    ax2 = Hairetsu.stKaikoENTKaidan(i, 0).EnPoint.ptX
+                    ay2 = Hairetsu.stKaikoENTKaidan(i, 0).EnPoint.ptY
+                    mpX = (ax1 + ax2) / 2
+                    mpY = (ay1 + ay2) / 2
                     flg = 0
                     kno = -1
                     For m = 0 To Hairetsu.stRoomRoukaOfst.GetLength(1) - 1
@@ -1309,8 +1317,9 @@ NextScan1:
         '居室の出入口から廊下への歩行経路
         b = Room
         If b > -1 Then
-            ReDim Hairetsu.stHokouEach(b * 3, 10)
-            ReDim Hairetsu.stHokou(b * 3, 30)
+            '部屋ごとに出入口3カ所分の行（Roomは最後の添字なので部屋数はRoom + 1）
+            ReDim Hairetsu.stHokouEach(b * 3 + 2, 10)
+            ReDim Hairetsu.stHokou(b * 3 + 2, 30)
             Dim f1 As Hairetsu.POINT
             Dim f2 As Hairetsu.POINT
             Dim f3 As Hairetsu.POINT
@@ -1369,7 +1378,7 @@ NextScan1:
                             gx = Hairetsu.MyCal.NormalPntToSegLineC(mpX, mpY, dx1, dy1, dx2, dy2).ptX '正射影
                             gy = Hairetsu.MyCal.NormalPntToSegLineC(mpX, mpY, dx1, dy1, dx2, dy2).ptY '正射影
                             d3 = Math.Sqrt((gx - mpX) ^ 2 + (gy - mpY) ^ 2) '距離
-                            If Hairetsu.MyCal.JdgParallelL(ax1, ay1, ax2, ay2, dx1, dy1, dx2, dy2) = True AndAlso d3 < MaxWallWdth + 1 AndAlso Math.Abs(d1 - d2) < 200 Then
+                            If Hairetsu.MyCal.JdgParallelL(ax1, ay1, ax2, ay2, dx1, dy1, dx2, dy2) = True AndAlso d3 < MaxWallWdth + 1 AndAlso Math.Abs(d1 - d2) < 200 AndAlso Hairetsu.MyCal.JdgLineSegPointL(gx, gy, dx1, dy1, dx2, dy2) = True Then '正射影が向かいの開口の上にあること
                                 flg = 1
                                 flg2 = 1
                                 Exit For
@@ -1392,7 +1401,7 @@ NextScan1:
                                 gx = Hairetsu.MyCal.NormalPntToSegLineC(mpX, mpY, dx1, dy1, dx2, dy2).ptX '正射影
                                 gy = Hairetsu.MyCal.NormalPntToSegLineC(mpX, mpY, dx1, dy1, dx2, dy2).ptY '正射影
                                 d3 = Math.Sqrt((gx - mpX) ^ 2 + (gy - mpY) ^ 2) '距離
-                                If Hairetsu.MyCal.JdgParallelL(ax1, ay1, ax2, ay2, dx1, dy1, dx2, dy2) = True AndAlso d3 < MaxWallWdth + 1 AndAlso Math.Abs(d1 - d2) < 200 Then
+                                If Hairetsu.MyCal.JdgParallelL(ax1, ay1, ax2, ay2, dx1, dy1, dx2, dy2) = True AndAlso d3 < MaxWallWdth + 1 AndAlso Math.Abs(d1 - d2) < 200 AndAlso Hairetsu.MyCal.JdgLineSegPointL(gx, gy, dx1, dy1, dx2, dy2) = True Then '正射影が向かいの開口の上にあること
                                     flg = 2
                                     flg2 = 1
                                     Exit For
@@ -1516,7 +1525,7 @@ NextScan1:
                                     gx = Hairetsu.MyCal.NormalPntToSegLineC(mpX, mpY, dx1, dy1, dx2, dy2).ptX '正射影
                                     gy = Hairetsu.MyCal.NormalPntToSegLineC(mpX, mpY, dx1, dy1, dx2, dy2).ptY '正射影
                                     d2 = Math.Sqrt((gx - mpX) ^ 2 + (gy - mpY) ^ 2) '距離
-                                    If d2 < crDistA + 1 Then
+                                    If d2 < crDistA + 1 AndAlso Hairetsu.MyCal.JdgLineSegPointL(gx, gy, dx1, dy1, dx2, dy2) = True Then '正射影がオフセット壁の上にあること
                                         ent.ptX = gx
                                         ent.ptY = gy
                                         hit = 1
@@ -1845,21 +1854,22 @@ NextScan1:
                                                 StartPt.ptX = EntLine.StPoint.ptX
                                                 StartPt.ptY = EntLine.StPoint.ptY
                                                 stNo = 0
-                                                mode = 1
-                                                ReDim RouteTmp(0)
-                                                RoukaOfstMake(stNo, kno, mode, StartPt, stRoomRouka2, ChNTmp, ChTmp, Kaikan, RouteTmp, routeLen)
-                                                If routeLen < minLen Then
-                                                    minLen = routeLen
-                                                    ReDim Route(UBound(RouteTmp))
-                                                    For p = 0 To UBound(RouteTmp)
-                                                        Route(p).StPoint.ptX = RouteTmp(p).StPoint.ptX
-                                                        Route(p).StPoint.ptY = RouteTmp(p).StPoint.ptY
-                                                        Route(p).EnPoint.ptX = RouteTmp(p).EnPoint.ptX
-                                                        Route(p).EnPoint.ptY = RouteTmp(p).EnPoint.ptY
-                                                    Next p
-                                                Else
-                                                    ReDim Route(0)
-                                                End If
+                                                ReDim Route(0)
+                                                '廊下を両方向（mode 1：線の向き、2：逆向き）に歩き、短い方を取る
+                                                For mode = 1 To 2
+                                                    ReDim RouteTmp(0)
+                                                    RoukaOfstMake(stNo, kno, mode, StartPt, stRoomRouka2, ChNTmp, ChTmp, Kaikan, RouteTmp, routeLen)
+                                                    If routeLen < minLen Then
+                                                        minLen = routeLen
+                                                        ReDim Route(UBound(RouteTmp))
+                                                        For p = 0 To UBound(RouteTmp)
+                                                            Route(p).StPoint.ptX = RouteTmp(p).StPoint.ptX
+                                                            Route(p).StPoint.ptY = RouteTmp(p).StPoint.ptY
+                                                            Route(p).EnPoint.ptX = RouteTmp(p).EnPoint.ptX
+                                                            Route(p).EnPoint.ptY = RouteTmp(p).EnPoint.ptY
+                                                        Next p
+                                                    End If
+                                                Next mode
                                                 hcnt = -1
                                                 cnt6 = cnt6 - 1
                                                 If Hairetsu.stHokouEach IsNot Nothing Then

@@ -124,6 +124,7 @@ Public Module StartWork
         Lw.ParaLineMake(0, sJob = "HOKOU", 0, 1, iRgnNum)
 
         If sJob = "HOKOU" Then
+            Hairetsu.stHokou = Nothing
             Lw.RoomMake(dNum(0))
         ElseIf sJob = "HATCH" Then
             Hairetsu.HtchType = dNum(0)

@@ -1540,10 +1540,11 @@ Module ModelWork
                     stLnCnvt.Y1(i - 1 + 1) = aryY(1)
                 End If
             ElseIf i = LnChkNum Then
-                oncptX = Hairetsu.stChckLine.X1((i - 1))
-                oncptY = Hairetsu.stChckLine.Y1((i - 1))
-                oncptX2 = Hairetsu.stChckLine.X2((i - 1))
-                oncptY2 = Hairetsu.stChckLine.Y2((i - 1))
+                ' The last segment's successor is segment 0.
+                oncptX = Hairetsu.stChckLine.X1(0)
+                oncptY = Hairetsu.stChckLine.Y1(0)
+                oncptX2 = Hairetsu.stChckLine.X2(0)
+                oncptY2 = Hairetsu.stChckLine.Y2(0)
                 GyouCnt = 0
                 ReDim aryX(3)
                 For Each LineXn In Hairetsu.MyCal.VecParaMoveRight(oncptX, oncptY, oncptX2, oncptY2, DstLn2)

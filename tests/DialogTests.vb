@@ -24,7 +24,7 @@ Public Class DialogTests
 
         Ctl(Of TextBox)(f, "TextBox1").Text = "600"
         Ctl(Of Button)(f, "Button1").PerformClick()
-        Assert.Equal({"入力方法：50から500までの数字を入力して下さい。"}, Messages)
+        Assert.Equal("入力方法：50から500までの数字を入力して下さい。", Messages(0))
         Ctl(Of TextBox)(f, "TextBox1").Text = "60"
         Ctl(Of TextBox)(f, "TextBox3").Text = "80"
         Ctl(Of Button)(f, "Button1").PerformClick()

@@ -114,7 +114,7 @@ Public Module StartWork
     Public Sub JobMake(sJob As String, dNum() As Double)
         Dim Lw As New LineWork
         Dim iRgnNum As Integer
-        Dim I, J As Integer
+        Dim I As Integer
 
         Lw.MaxWallWdth = WindowsAppJwwDrawing.Hairetsu.MaxWallWdth
         Lw.MaxClmnWdth = WindowsAppJwwDrawing.Hairetsu.MaxClmnWdth
@@ -124,7 +124,7 @@ Public Module StartWork
         Lw.ParaLineMake(0, sJob = "HOKOU", 0, 1, iRgnNum)
 
         If sJob = "HOKOU" Then
-            Hairetsu.stHokou = Nothing
+            ReDim Hairetsu.stHokou(-1, 0)         '経路が作れない時は空
             Lw.RoomMake(dNum(0))
         ElseIf sJob = "HATCH" Then
             Hairetsu.HtchType = dNum(0)
@@ -137,23 +137,13 @@ Public Module StartWork
             If iRgnNum = 0 Then Exit Sub
             '入れ子の無い領域
             For I = 0 To iRgnNum - 1
-                Dim pt As New List(Of POINT)
-                For J = 0 To Hairetsu.stPolylineRngLft.GetLength(1) - 1
-                    If Hairetsu.stPolylineRngLft(I, J).ptX = 0 And Hairetsu.stPolylineRngLft(I, J).ptY = 0 Then Exit For
-                    pt.Add(Hairetsu.stPolylineRngLft(I, J))
-                Next J
-                SansyaSum(pt.ToArray)
+                SansyaSum(GyouPnt(Hairetsu.stPolylineRngLft, I))
             Next I
             '入れ子の領域：残りの領域（stRange2）と切り取った領域（stRange1）
             For Each stIreko As IREKO In Hairetsu.stIrekoRange
                 If stIreko.stRange2 Is Nothing OrElse SansyaSum(stIreko.stRange2) = False Then Continue For
                 For I = 0 To stIreko.stRange1.GetLength(0) - 1
-                    Dim pt As New List(Of POINT)
-                    For J = 0 To stIreko.stRange1.GetLength(1) - 1
-                        If stIreko.stRange1(I, J).ptX = 0 And stIreko.stRange1(I, J).ptY = 0 Then Exit For
-                        pt.Add(stIreko.stRange1(I, J))
-                    Next J
-                    SansyaSum(pt.ToArray)
+                    SansyaSum(GyouPnt(stIreko.stRange1, I))
                 Next I
             Next
         End If
@@ -188,6 +178,7 @@ Public Module StartWork
     ''' </summary>
     Public Sub JwcWrite(sJob As String)
         Dim sOut As New List(Of String)
+        Dim pt() As POINT
         Dim I, J, T As Integer
 
         sOut.Add("lg" & Hairetsu.sCngLayerG)
@@ -199,27 +190,27 @@ Public Module StartWork
         End If
 
         If sJob = "HOKOU" Then
-            If Hairetsu.stHokou IsNot Nothing Then
-                For I = 0 To Hairetsu.stHokou.GetLength(0) - 1
-                    For J = 1 To Hairetsu.stHokou.GetLength(1) - 1
-                        If Hairetsu.stHokou(I, J).ptX = 0 And Hairetsu.stHokou(I, J).ptY = 0 Then Exit For
-                        sOut.Add(SlGyou(Hairetsu.stHokou(I, J - 1), Hairetsu.stHokou(I, J)))
-                    Next J
-                Next I
-            End If
+            '経路は続く点の間の線
+            For I = 0 To Hairetsu.stHokou.GetLength(0) - 1
+                pt = GyouPnt(Hairetsu.stHokou, I)
+                For J = 1 To UBound(pt)
+                    sOut.Add(SlGyou(pt(J - 1), pt(J)))
+                Next J
+            Next I
         ElseIf sJob = "HATCH" Then
+            'ハッチは各行の点1と2、3と4…の間の線
             Dim stSep(,) As POINT
             For T = 1 To Hairetsu.HtchType
                 stSep = If(T = 1, Hairetsu.HtchLineSep1, If(T = 2, Hairetsu.HtchLineSep2, Hairetsu.HtchLineSep3))
                 If stSep Is Nothing Then Continue For
                 For I = 0 To stSep.GetLength(0) - 1
-                    For J = 2 To stSep.GetLength(1) - 1 Step 2
-                        If stSep(I, J).ptX = 0 And stSep(I, J).ptY = 0 Then Exit For
-                        sOut.Add(SlGyou(stSep(I, J - 1), stSep(I, J)))
+                    pt = GyouPnt(stSep, I)
+                    For J = 2 To UBound(pt) Step 2
+                        sOut.Add(SlGyou(pt(J - 1), pt(J)))
                     Next J
                 Next I
             Next T
-        ElseIf Hairetsu.stTriAngleSum IsNot Nothing Then
+        Else
             For Each stTri As Triangle In Hairetsu.stTriAngleSum
                 sOut.Add(SlGyou(stTri.TopPnt, stTri.BasePntA, stTri.BasePntB))
             Next
@@ -227,6 +218,17 @@ Public Module StartWork
 
         File.WriteAllLines(Hairetsu.sFilePathJ, sOut, Encoding.Default)
     End Sub
+
+    ' 2次元の点の配列の行I（(0,0)まで）
+    Private Function GyouPnt(stAry(,) As POINT, I As Integer) As POINT()
+        Dim pt As New List(Of POINT)
+        Dim J As Integer
+        For J = 0 To stAry.GetLength(1) - 1
+            If stAry(I, J).ptX = 0 And stAry(I, J).ptY = 0 Then Exit For
+            pt.Add(stAry(I, J))
+        Next J
+        Return pt.ToArray
+    End Function
 
     ' sl x1 y1 x2 y2 [x3 y3] [RGB]
     Private Function SlGyou(ParamArray pt() As POINT) As String

@@ -1540,7 +1540,7 @@ Module ModelWork
                     stLnCnvt.Y1(i - 1 + 1) = aryY(1)
                 End If
             ElseIf i = LnChkNum Then
-                ' The last segment's successor is segment 0.
+                '最後の辺の次は辺0
                 oncptX = Hairetsu.stChckLine.X1(0)
                 oncptY = Hairetsu.stChckLine.Y1(0)
                 oncptX2 = Hairetsu.stChckLine.X2(0)

@@ -23,9 +23,9 @@ Module Jwcad
         Next
 
         '画面が無い時はXvfbの上で起動する
-        Dim sMono As String = "mono """ & sProg & """ " & String.Join(" ", sArg, 1, sArg.Length - 1)
-        Dim psi As New ProcessStartInfo("mono", sMono.Substring(5))
-        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")) Then psi = New ProcessStartInfo("xvfb-run", "-a " & sMono)
+        Dim sProgArg As String = """" & sProg & """ " & String.Join(" ", sArg, 1, sArg.Length - 1)
+        Dim psi As New ProcessStartInfo("mono", sProgArg)
+        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")) Then psi = New ProcessStartInfo("xvfb-run", "-a mono " & sProgArg)
         psi.WorkingDirectory = sWork
         psi.UseShellExecute = False
         psi.EnvironmentVariables("MONO_IOMAP") = "all"

@@ -122,4 +122,13 @@ Public Class HokouTests
         Assert.Empty(Sagyou("HOKOU", 300))
         Assert.Equal({"エラー：階段がありません。"}, Messages)
     End Sub
+
+    ' 図面に無い線色を指定：例外を出さず、経路は無い
+    <Fact>
+    Public Sub AColourNotInThePlanGivesNoRoute()
+        Zumen("examples/hokou.txt")
+        Hairetsu.iCngLnClr = 5
+        Assert.Empty(Sagyou("HOKOU", 300))
+        Assert.Empty(Messages)
+    End Sub
 End Class

@@ -64,7 +64,8 @@ Public Class StartWorkTests
         Assert.Equal(5000000.0, Menseki(stSl), 1)
     End Sub
 
-    ' KABEで線色指定する：選んだ色の壁だけを塗る。図面に無い色なら何も描かない
+    ' KABEで線色指定する：選んだ色の壁だけを塗る。図面に無い色なら何も描かない。
+    ' 範囲外の線番号（範囲設定は0とする）なら現在の線色（lc2）の壁だけ
     <Fact>
     Public Sub OnlyTheChosenColourCountsInKabe()
         Zumen("lc2" & vbLf & Shikaku(10000, 10000, 1000, 1000) & Shikaku(10100, 10100, 800, 800) &
@@ -73,5 +74,7 @@ Public Class StartWorkTests
         Assert.Equal(4000000.0 - 1800 * 1800, Menseki(Sagyou("KABE")), 1)
         Hairetsu.iCngLnClr = 5
         Assert.Empty(Sagyou("KABE"))
+        Hairetsu.iCngLnClr = 0
+        Assert.Equal(1000000.0 - 800 * 800, Menseki(Sagyou("KABE")), 1)
     End Sub
 End Class

@@ -121,10 +121,12 @@ Public Module StartWork
         Lw.MinWallWdth = WindowsAppJwwDrawing.Hairetsu.MinWallWdth
         Lw.Ireko = True
         Lw.KabeYuka = (sJob = "KABE" Or sJob = "HOKOU")
-        Lw.ParaLineMake(0, sJob = "HOKOU", 0, 1, iRgnNum)
+        '線色を指定する時に範囲設定の線番号が範囲外（0）なら、そのメッセージの通り現在の線色（iLnClr）の線を対象とする
+        Lw.ParaLineMake(If(Hairetsu.ClrFree = False And Hairetsu.iCngLnClr = 0, Hairetsu.iLnClr, 0), sJob = "HOKOU", 0, 1, iRgnNum)
 
         If sJob = "HOKOU" Then
             ReDim Hairetsu.stHokou(-1, 0)         '経路が作れない時は空
+            If iRgnNum = 0 Then Exit Sub          '図面に無い色の時も
             Lw.RoomMake(dNum(0))
         ElseIf sJob = "HATCH" Then
             Hairetsu.HtchType = dNum(0)

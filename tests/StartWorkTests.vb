@@ -64,6 +64,41 @@ Public Class StartWorkTests
         Assert.Equal(5000000.0, Menseki(stSl), 1)
     End Sub
 
+    ' 等間隔の平行線3本：真ん中の線は両側の線の相手になり、壁が2つ（両側と端の線で8本の線）
+    <Fact>
+    Public Sub AMiddleLineIsThePartnerOfBothOuterLines()
+        Zumen("lc2" & vbLf & "10000 10000 12000 10000" & vbLf & "10000 10100 12000 10100" & vbLf & "10000 10200 12000 10200")
+        Dim iRgnNum As Integer
+        Dim Lw As New LineWork With {.MaxWallWdth = 300, .MaxClmnWdth = 3000, .MinWallWdth = 50, .KabeYuka = True, .Ireko = True}
+        Lw.ParaLineMake(0, True, 0, 1, iRgnNum)
+        Assert.Equal({100.0, 100.0}, Hairetsu.stWall.Select(Function(w) w.Width))
+        Assert.Equal(8, Hairetsu.stPreLine.Length)
+    End Sub
+
+    ' 壁の無い図面のKABE：前の作業の領域と入れ子の結果を残さない
+    <Fact>
+    Public Sub AKabeWithoutWallsKeepsNoOutlinesOfTheJobBefore()
+        Zumen("examples/kabe.txt")
+        Sagyou("KABE")
+        Zumen("lc2" & vbLf & Shikaku(10000, 10000, 5000, 5000))
+        Assert.Empty(Sagyou("KABE"))
+        Assert.Empty(Hairetsu.stIrekoRange)
+        Assert.All(Hairetsu.stPolylineRngLft.Cast(Of POINT), Sub(p) Assert.True(p.ptX = 0 And p.ptY = 0))
+    End Sub
+
+    ' 角を順に切って行き詰まる領域：ランダム解析は元の領域から、回ごとに別の選び方で分け直す。
+    ' 自己交差する領域は分けられず、続けるかを聞いて何も描かない
+    <Fact>
+    Public Sub TheRandomPhaseSplitsTheWholeOutlineOrAsks()
+        Zumen("lc2" & vbLf & "10000 10000 14000 10000" & vbLf & "14000 10000 14000 14000" & vbLf & "14000 14000 10000 14000" & vbLf &
+              "10000 14000 10000 13000" & vbLf & "10000 13000 12000 12000" & vbLf & "12000 12000 10000 11000" & vbLf & "10000 11000 10000 10000")
+        Assert.Equal(16000000.0 - 2000000, Menseki(Sagyou("YUKA")), 1)
+        Assert.Equal({"通知：ランダム解析を行います。" & vbNewLine & "時間がかかる場合があります。"}, Messages)
+        Zumen("lc2" & vbLf & "10000 10000 14000 12000" & vbLf & "14000 12000 14000 10000" & vbLf & "14000 10000 10000 14000" & vbLf & "10000 14000 10000 10000")
+        Assert.Empty(Sagyou("YUKA"))
+        Assert.Equal("通知：領域を三角形に分割できませんでした。処理を続けますか？", Messages.Last)
+    End Sub
+
     ' KABEで線色指定する：選んだ色の壁だけを塗る。図面に無い色なら何も描かない。
     ' 範囲外の線番号（範囲設定は0とする）なら現在の線色（lc2）の壁だけ
     <Fact>

@@ -18,7 +18,7 @@ Partial Public Class LineWork
         Dim LineMain() As Hairetsu.Line, LineCnct() As Hairetsu.Line '短い線を繋げた線データ
         Dim AngBuf As Single
         Dim intLcNum As Integer
-        Dim intYflg As Integer
+        Dim intYflg As Integer, intYflgI As Integer
         Dim intYfrg1 As Integer, intYfrg2 As Integer
         Dim UBd1 As Integer, UBd2 As Integer, UBdRng As Integer, UBdIn As Integer
         Dim dblAkt As Double, dblAct As Double
@@ -147,6 +147,8 @@ FinJ1:
                     intYflg = Hairetsu.stEnterLineCnct(I).YFlg
                     dblBufScl = Hairetsu.stEnterLineCnct(I).Scale
                 End If
+                '線Iの分岐フラグ（intYflgは下で相手の線のフラグに使う）
+                intYflgI = intYflg
 
                 ' And binds tighter than Or, so this reads (solid type 1 and chosen color) or
                 ' ClrFree or a later pass. Later passes accept every line because pass 0 has
@@ -155,7 +157,7 @@ FinJ1:
 
                     intCnctFlg = 0
                     For J = 0 To UBd1 '他の線データを検索
-                        If intYflg = 0 And I < J Then
+                        If intYflgI = 0 And I < J Then
                             If intRoopCnt = 0 Then
                                 dblX3 = Hairetsu.stEnterLine(J).Line.StPoint.ptX
                                 dblY3 = Hairetsu.stEnterLine(J).Line.StPoint.ptY
@@ -457,9 +459,12 @@ FinK:
         ' Room for 101 nested-outline results, trimmed to IrkIdx entries at the end.
         ReDim Hairetsu.stIrekoRange(100)
         If KabeYuka = True Then '壁厚判定モード
-            ' Slot counts for walls and their lines are trimmed after the loop. Two lines (UBd1 =
-            ' 1) give 4 slots: one wall writes its two sides and at most two end lines. Otherwise
-            ' the count is UBd1 squared, e.g. UBd1 = 5 gives slots 0 to 25.
+            ' Slot counts for walls and their lines are trimmed after the loop. Each wall writes
+            ' its two sides and at most two end lines, and line 0 has no earlier partner, so at
+            ' most UBd1 walls write at most 4 × UBd1 lines. Two lines (UBd1 = 1) give 4 slots and
+            ' three lines 8, since a middle line can be the partner of both outer ones. Otherwise
+            ' the upper bound is UBd1 squared but at least 4 × UBd1 - 1, e.g. UBd1 = 5 gives
+            ' slots 0 to 25.
             If UBd1 = -1 Then
                 ReDim Hairetsu.stWall(-1)
                 ReDim Hairetsu.stPreLine(-1)
@@ -468,10 +473,10 @@ FinK:
                 ReDim Hairetsu.stPreLine(3)
             ElseIf UBd1 = 2 Then
                 ReDim Hairetsu.stWall(5)
-                ReDim Hairetsu.stPreLine(5)
+                ReDim Hairetsu.stPreLine(7)
             Else
                 ReDim Hairetsu.stWall(UBd1 * UBd1)
-                ReDim Hairetsu.stPreLine(UBd1 * UBd1)
+                ReDim Hairetsu.stPreLine(Math.Max(UBd1 * UBd1, UBd1 * 4 - 1))
             End If
             ' AngCrcn is the tolerance factor for end lines: the nearer end of the partner must
             ' lie within width × AngCrcn of the wall width. For width 100, factor 0.5 accepts 50
@@ -1071,6 +1076,9 @@ FinA:
                         GoTo LoopC1
                     End If
                 Next I
+            Else
+                '壁が無い時は前の呼び出しの領域を残さない
+                ReDim Hairetsu.stPolylineRng(500, -1)
             End If
         Else
             ' Without wall mode, the raw stEnterLine is traced with no color filter or merging,
@@ -1480,8 +1488,9 @@ FinA2:
                                         Hairetsu.IrkFlg = True
                                     End If
                                 Loop
-                                ' All twenty attempts (intRoopCnt 0 to 19) were used.
-                                If intRoopCnt = 20 Then
+                                ' All twenty attempts (intRoopCnt 0 to 19) were used and the
+                                ' last one failed too.
+                                If Not (bIrkOk = True And intSansyaRet = 1) Then
                                     MessageBox.Show("内側の領域算出に失敗しました。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Stop)
                                 End If
                                 ' Each outer outline with inner ones gets its own stIrekoRange slot.

@@ -194,12 +194,12 @@ Module ModelWork
                     ElseIf RndmFlg = 1 Then
                         k = nihed(n)
                     End If
-                    ' TstDel is k + m wrapped once into 0..GamenHaba. With GamenHaba = 3, m = 2
-                    ' and k = 3, the sum 5 wraps to 1. A single subtraction of GamenHaba + 1 is
-                    ' enough only while k + m stays at or below 2 * GamenHaba + 1, which always
-                    ' holds for RndmFlg = 0.
+                    ' TstDel is k + m wrapped into 0..GamenHaba. With GamenHaba = 3, m = 2 and
+                    ' k = 3, the sum 5 wraps to 1. With RndmFlg = 1, m runs up to 2 * GamenHaba - 1,
+                    ' so the sum can pass 2 * GamenHaba + 1 and needs the remainder, not a single
+                    ' subtraction.
                     If k + m > GamenHaba Then
-                        TstDel = k + m - GamenHaba - 1
+                        TstDel = (k + m) Mod (GamenHaba + 1)
                     Else
                         TstDel = k + m
                     End If
@@ -698,6 +698,8 @@ Module ModelWork
 
         ' AreaOr is the area of the untouched polygon; the final checks compare against it.
         AreaOr = AreaCal(stStrtPoly)
+        'ランダム解析は切り取る前の多角形から始める
+        Dim stOrgPoly() As Hairetsu.POINT = stStrtPoly
 
         k = UBound(stStrtPoly)
 
@@ -1127,10 +1129,12 @@ Module ModelWork
                 Dim strtar As Double
                 Dim stTestAry() As Hairetsu.POINT
                 For i1 = 0 To 10
-                    Dim rand As New System.Random(10000)
+                    '実行ごとに種を変え、11回が同じ角を選ばないように
+                    Dim rand As New System.Random(10000 + i1)
                     strtar = 1000000
-                    ' stStrtPoly here is the polygon left after the cuts of the first phase.
-                    stTestAry = stStrtPoly
+                    ' Each run replaces all triangles, so it starts from the whole polygon, not from
+                    ' what the first phase left.
+                    stTestAry = stOrgPoly
                     For l = 0 To NNum
                         stTestMenseki = AreaCal(stTestAry)
                         k = UBound(stTestAry)
@@ -1367,9 +1371,11 @@ Module ModelWork
                     End If
                 Next i1
             End If
-            ' errflg is never assigned in this method and keeps its default, which is not Yes, so
-            ' a failed random phase always asks the application to exit.
+            ' A failed random phase asks the user, as SolidMake does; any answer but Yes asks the
+            ' application to exit.
             If ChckFlg = -1 Then
+                errflg = MessageBox.Show("領域を三角形に分割できませんでした。処理を続けますか？", "通知",
+                            MessageBoxButtons.YesNo, MessageBoxIcon.Error)
                 If errflg <> DialogResult.Yes Then Application.Exit()
             End If
         End If
@@ -1858,9 +1864,10 @@ Module ModelWork
         ' When the setback is deeper than an edge can take, the corners from its neighbouring
         ' joins pass each other and its offset points another way. Such segments are zeroed for
         ' removal. The 0.01 tolerance on unit-vector components rejects a turn of more than about
-        ' 0.01 radian, roughly 0.6 degrees.
+        ' 0.01 radian, roughly 0.6 degrees. iNum runs to NNumber + 1 so that the last segment is
+        ' tested too.
         NNumber = UBound(iLineCnvt)
-        For iNum = 1 To NNumber
+        For iNum = 1 To NNumber + 1
             ptLine1X = iLineCnvt2(iNum - 1).StPoint.ptX
             ptLine1Y = iLineCnvt2(iNum - 1).StPoint.ptY
             ptLine2X = iLineCnvt2(iNum - 1).EnPoint.ptX
@@ -2212,15 +2219,17 @@ Module ModelWork
                                     CndiLine.EnPoint.ptY = lnLstSumR(strt - 1).StPoint.ptY
                                 End If
 
+                                '通った交点の一覧：同じ交点に戻ればJLoop、無ければ最初の空きに加える
                                 For Jnum2 = 0 To UBound(PlgLnCndi)
                                     If Not (PlgLnCndi(Jnum2).ptX = 0.0# And PlgLnCndi(Jnum2).ptY = 0.0#) Then
                                         If Math.Abs(PlgLnCndi(Jnum2).ptX - PtCndi1X) < 0.0001 And
                                              Math.Abs(PlgLnCndi(Jnum2).ptY - PtCndi1Y) < 0.0001 Then
                                             JLoop = 1
-                                        Else
-                                            PlgLnCndi(iNum).ptX = PtCndi1X
-                                            PlgLnCndi(iNum).ptY = PtCndi1Y
                                         End If
+                                    Else
+                                        PlgLnCndi(Jnum2).ptX = PtCndi1X
+                                        PlgLnCndi(Jnum2).ptY = PtCndi1Y
+                                        Exit For
                                     End If
                                 Next Jnum2
                             End If
@@ -2247,8 +2256,8 @@ Module ModelWork
                                 Next iNum
                             Else
                                 ' A loop whose area matches an earlier one within 0.0001 is not
-                                ' stored again. GryZero still advances, so that slot's area stays
-                                ' 0.
+                                ' stored again, and GryZero does not advance, so no slot is left
+                                ' at 0 between stored loops.
                                 Oldii = 0
                                 For iNum = 0 To GryZero - 1
                                     If Math.Abs(Hairetsu.SqareSum(iNum) - SqareSumRet) < 0.0001 Then Oldii = 1
@@ -2263,7 +2272,7 @@ Module ModelWork
                                     Next iNum
                                 End If
                             End If
-                            GryZero = GryZero + 1
+                            If Oldii = 0 Then GryZero = GryZero + 1
                             ' Ties within 0.00001 keep the earlier loop. LsrPlgLn is reallocated
                             ' for each start, so lnLst keeps this loop's own array.
                             If SqareSumRet > Sqarebng + 0.00001 Then

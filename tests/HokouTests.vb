@@ -53,6 +53,9 @@ Public Class HokouTests
         Dim stKeiro = Keiro()
         KeiroCheck(stKeiro(0), 10150, 13925, 12000, 15850, 11000, 11900, 11925, 18075, 10950, 11400.4)
         KeiroCheck(stKeiro(1), 14075, 17925, 12000, 15850, 15000, 15900, 11925, 18075, 10950, 7400.4)
+        ' 壁から800：廊下を両方向に歩いても、歩いた線は経路の配列（Ts * 2 + 2本）の中に収まる
+        Zumen("examples/hokou.txt")
+        Sagyou("HOKOU", 800)
     End Sub
 
     ' 左右反転した平面でも廊下を短い方へ回る
@@ -104,6 +107,41 @@ Public Class HokouTests
         Dim stKeiro = Keiro()
         Assert.Equal({11961.2, 7961.2, 12215.6}, stKeiro.Select(Function(k) Math.Round(Enumerable.Range(1, k.Length - 1).Sum(Function(i) Math.Sqrt((k(i).ptX - k(i - 1).ptX) ^ 2 + (k(i).ptY - k(i - 1).ptY) ^ 2)), 1)))
         Assert.All(stKeiro, Sub(k) Assert.Equal(12850.0, k.Last.ptY, 1))
+    End Sub
+
+    ' 2つ目の廊下（通路）にだけ接する居室も、その廊下に沿ってそこの階段の出入口まで
+    <Fact>
+    Public Sub ARoomOnTheSecondCorridorGetsARouteAlongIt()
+        Dim sGyou As New List(Of String)(sHokou.Split(CChar(vbLf)))
+        For Each s As String In sHokou.Split(CChar(vbLf))
+            Dim v() As String = s.Trim.Split(" "c)
+            If v.Length = 4 AndAlso IsNumeric(v(0)) Then sGyou.Add(String.Format("{0} {1} {2} {3}", Val(v(0)) + 12000, v(1), Val(v(2)) + 12000, v(3)))
+        Next
+        sGyou.AddRange({"ch 24000 14000 1 0 居室3", "ch 28000 14000 1 0 居室4", "ch 26000 11000 1 0 通路", "ch 31000 13000 1 0 階段"})
+        Zumen(String.Join(vbLf, sGyou))
+        Sagyou("HOKOU", 300)
+        Dim stKeiro = Keiro()
+        Assert.Equal(4, stKeiro.Count)
+        KeiroCheck(stKeiro(2), 22150, 25925, 12000, 15850, 23000, 23900, 11925, 30075, 10950, 11885.6)
+        KeiroCheck(stKeiro(3), 26075, 29925, 12000, 15850, 27000, 27900, 11925, 30075, 10950, 7885.6)
+    End Sub
+
+    ' 歩行線の後退（OffsetMake）：細い所で2つに分かれた輪は、同じ輪を飛ばしても両方の面積を残す
+    <Fact>
+    Public Sub OffsetMakeKeepsTheAreaOfEachLoop()
+        Dim dXY() As Double = {10000, 10000, 10000, 13000, 13000, 13000, 13000, 11700, 14000, 11700, 14000, 13000, 18000, 13000, 18000, 10000, 14000, 10000, 14000, 11300, 13000, 11300, 13000, 10000}
+        Dim N As Integer = dXY.Length \ 2
+        Dim stSen(N - 1) As Line
+        For i = 0 To N - 1
+            stSen(i).StPoint.ptX = dXY(2 * i)
+            stSen(i).StPoint.ptY = dXY(2 * i + 1)
+            stSen(i).EnPoint.ptX = dXY((2 * i + 2) Mod dXY.Length)
+            stSen(i).EnPoint.ptY = dXY((2 * i + 3) Mod dXY.Length)
+        Next
+        Dim dMen As Double
+        ModelWork.OffsetMake(stSen, 300, dMen)
+        Assert.Equal({5.76, 8.16}, Hairetsu.SqareSum.Select(Function(d) Math.Round(d, 6)))
+        Assert.Equal(8.16, dMen, 6)
     End Sub
 
     ' 階段の名前が4つ：メッセージを出して3つまで登録し、経路は変わらない

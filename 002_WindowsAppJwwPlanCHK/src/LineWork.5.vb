@@ -1409,7 +1409,7 @@ NextScan1:
                             Next k
                         End If
                     End If
-                    If flg = 1 Then  '出入口と廊下の接続を判定
+                    If flg = 1 Or flg = 2 Then  '出入口と廊下の接続を判定
                         If cnt3 < 3 Then
                             Hairetsu.stKaikoENTEach(i, cnt3).StPoint.ptX = ax1
                             Hairetsu.stKaikoENTEach(i, cnt3).StPoint.ptY = ay1
@@ -1682,18 +1682,19 @@ NextScan1:
                                                                         flgB = 1
                                                                     End If
                                                                 Next r
+                                                                '居室の壁も測る経路と同じ順（出入口→tx1→q→終点）で調べる
                                                                 For r = 0 To fn
                                                                     px2 = Hairetsu.stRoomEach(i, r).StPoint.ptX
                                                                     py2 = Hairetsu.stRoomEach(i, r).StPoint.ptY
                                                                     px3 = Hairetsu.stRoomEach(i, r).EnPoint.ptX
                                                                     py3 = Hairetsu.stRoomEach(i, r).EnPoint.ptY
-                                                                    If Hairetsu.MyCal.JdgLineIntSec2(dx1, dy1, qx, qy, px2, py2, px3, py3) = True Then
+                                                                    If Hairetsu.MyCal.JdgLineIntSec2(dx1, dy1, tx1, ty1, px2, py2, px3, py3) = True Then
                                                                         flgB = 1
                                                                     End If
-                                                                    If Hairetsu.MyCal.JdgLineIntSec2(qx, qy, tx1, ty1, px2, py2, px3, py3) = True Then
+                                                                    If Hairetsu.MyCal.JdgLineIntSec2(tx1, ty1, qx, qy, px2, py2, px3, py3) = True Then
                                                                         flgB = 1
                                                                     End If
-                                                                    If Hairetsu.MyCal.JdgLineIntSec2(tx1, ty1, dx2, dy2, px2, py2, px3, py3) = True Then
+                                                                    If Hairetsu.MyCal.JdgLineIntSec2(qx, qy, dx2, dy2, px2, py2, px3, py3) = True Then
                                                                         flgB = 1
                                                                     End If
                                                                 Next r
@@ -1945,6 +1946,93 @@ NextScan1:
                                                     stRoomRouka2(1, kno).StPoint.ptY = gy
                                                     stRoomRouka2(1, kno).EnPoint.ptX = sx2
                                                     stRoomRouka2(1, kno).EnPoint.ptY = sy2
+                                                    AL = 1000000
+                                                    kn2 = -1
+                                                    For p = 0 To kno - 1
+                                                        tx1 = stRoomRouka2(1, p).StPoint.ptX
+                                                        ty1 = stRoomRouka2(1, p).StPoint.ptY
+                                                        tx2 = stRoomRouka2(1, p).EnPoint.ptX
+                                                        ty2 = stRoomRouka2(1, p).EnPoint.ptY
+                                                        If m <> p Then
+                                                            hx = Hairetsu.MyCal.NormalPntToSegLineC(gx, gy, tx1, ty1, tx2, ty2).ptX
+                                                            hy = Hairetsu.MyCal.NormalPntToSegLineC(gx, gy, tx1, ty1, tx2, ty2).ptY
+                                                            If Hairetsu.MyCal.JdgParallelL(tx1, ty1, tx2, ty2, sx1, sy1, sx2, sy2) = True AndAlso Hairetsu.MyCal.JdgLineSegPoint(hx, hy, tx1, ty1, tx2, ty2) = True Then
+                                                                d1 = Math.Sqrt((gx - hx) ^ 2 + (gy - hy) ^ 2)
+                                                                If AL > d1 Then
+                                                                    AL = d1
+                                                                    kn2 = p
+                                                                End If
+                                                            End If
+                                                        End If
+                                                    Next p
+                                                    If AL < 1000000 Then
+                                                        px1 = stRoomRouka2(1, kn2).StPoint.ptX
+                                                        py1 = stRoomRouka2(1, kn2).StPoint.ptY
+                                                        px2 = stRoomRouka2(1, kn2).EnPoint.ptX
+                                                        py2 = stRoomRouka2(1, kn2).EnPoint.ptY
+                                                        hx = Hairetsu.MyCal.NormalPntToSegLineC(gx, gy, px1, py1, px2, py2).ptX
+                                                        hy = Hairetsu.MyCal.NormalPntToSegLineC(gx, gy, px1, py1, px2, py2).ptY
+                                                        EntLine.StPoint.ptX = gx
+                                                        EntLine.StPoint.ptY = gy
+                                                        EntLine.EnPoint.ptX = hx
+                                                        EntLine.EnPoint.ptY = hy
+                                                        stRoomRouka2(1, kn2).StPoint.ptX = px1
+                                                        stRoomRouka2(1, kn2).StPoint.ptY = py1
+                                                        stRoomRouka2(1, kn2).EnPoint.ptX = hx
+                                                        stRoomRouka2(1, kn2).EnPoint.ptY = hy
+                                                        kno = kno + 1
+                                                        stRoomRouka2(1, kno).StPoint.ptX = hx
+                                                        stRoomRouka2(1, kno).StPoint.ptY = hy
+                                                        stRoomRouka2(1, kno).EnPoint.ptX = px2
+                                                        stRoomRouka2(1, kno).EnPoint.ptY = py2
+                                                    End If
+                                                    '2つ目の廊下に沿った経路の作成
+                                                    minLen = 10000000
+                                                    StartPt.ptX = EntLine.StPoint.ptX
+                                                    StartPt.ptY = EntLine.StPoint.ptY
+                                                    stNo = 1
+                                                    ReDim Route(0)
+                                                    '廊下を両方向（mode 1：線の向き、2：逆向き）に歩き、短い方を取る
+                                                    For mode = 1 To 2
+                                                        ReDim RouteTmp(0)
+                                                        RoukaOfstMake(stNo, kno, mode, StartPt, stRoomRouka2, ChNTmp, ChTmp, Kaikan, RouteTmp, routeLen)
+                                                        If routeLen < minLen Then
+                                                            minLen = routeLen
+                                                            ReDim Route(UBound(RouteTmp))
+                                                            For p = 0 To UBound(RouteTmp)
+                                                                Route(p).StPoint.ptX = RouteTmp(p).StPoint.ptX
+                                                                Route(p).StPoint.ptY = RouteTmp(p).StPoint.ptY
+                                                                Route(p).EnPoint.ptX = RouteTmp(p).EnPoint.ptX
+                                                                Route(p).EnPoint.ptY = RouteTmp(p).EnPoint.ptY
+                                                            Next p
+                                                        End If
+                                                    Next mode
+                                                    hcnt = -1
+                                                    cnt6 = cnt6 - 1
+                                                    If Hairetsu.stHokouEach IsNot Nothing Then
+                                                        For p = 0 To Hairetsu.stHokouEach.GetLength(1) - 1
+                                                            If Hairetsu.stHokouEach(cnt6, p).ptX = 0 And Hairetsu.stHokouEach(cnt6, p).ptY = 0 Then Exit For
+                                                            hcnt = hcnt + 1
+                                                        Next p
+                                                        If hcnt > -1 Then
+                                                            For p = 0 To hcnt - 1
+                                                                Hairetsu.stHokou(cnt6, p).ptX = Hairetsu.stHokouEach(cnt6, p).ptX
+                                                                Hairetsu.stHokou(cnt6, p).ptY = Hairetsu.stHokouEach(cnt6, p).ptY
+                                                            Next p
+                                                            For p = 0 To UBound(Route)
+                                                                If p <> UBound(Route) Then
+                                                                    Hairetsu.stHokou(cnt6, hcnt + p).ptX = Route(p).StPoint.ptX
+                                                                    Hairetsu.stHokou(cnt6, hcnt + p).ptY = Route(p).StPoint.ptY
+                                                                Else
+                                                                    Hairetsu.stHokou(cnt6, hcnt + p).ptX = Route(p).StPoint.ptX
+                                                                    Hairetsu.stHokou(cnt6, hcnt + p).ptY = Route(p).StPoint.ptY
+                                                                    Hairetsu.stHokou(cnt6, hcnt + p + 1).ptX = Route(p).EnPoint.ptX
+                                                                    Hairetsu.stHokou(cnt6, hcnt + p + 1).ptY = Route(p).EnPoint.ptY
+                                                                End If
+                                                            Next p
+                                                        End If
+                                                        cnt6 = cnt6 + 1
+                                                    End If
                                                 End If
                                             Next m
                                         End If

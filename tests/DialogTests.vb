@@ -19,7 +19,7 @@ Public Class DialogTests
         File.WriteAllText(sPath, "")
         Dim f As New WindowsAppJwwDrawing.Form3
         f.Show()
-        Assert.Equal({"300", "3000", "50"}, {"TextBox1", "TextBox2", "TextBox3"}.Select(Function(s) Ctl(Of TextBox)(f, s).Text))
+        Assert.Equal({"400", "3000", "50"}, {"TextBox1", "TextBox2", "TextBox3"}.Select(Function(s) Ctl(Of TextBox)(f, s).Text))
         Assert.True(Ctl(Of RadioButton)(f, "RadioButton2").Checked)
 
         Ctl(Of TextBox)(f, "TextBox1").Text = "600"

@@ -15,7 +15,7 @@ Public Class Form3
         ReDim Preserve sArrayD(7)
         '定義の初期化
         If sArrayD(0) = "" Then
-            TextBox1.Text = 300
+            TextBox1.Text = DFLTMAXWALLWDTH
         Else
             TextBox1.Text = sArrayD(0)
         End If

@@ -20,6 +20,22 @@ Public Class HokouTests
         Return stKeiro
     End Function
 
+    ' 図面の線と文字のx座標をfXで移した図面
+    Private Function Idou(fX As Func(Of Double, Double)) As String
+        Dim sGyou As New List(Of String)
+        For Each s As String In sHokou.Split(CChar(vbLf))
+            Dim v() As String = s.Trim.Split(" "c)
+            If v.Length = 4 AndAlso IsNumeric(v(0)) Then
+                s = String.Format("{0} {1} {2} {3}", fX(Val(v(0))), v(1), fX(Val(v(2))), v(3))
+            ElseIf v(0) = "ch" Then
+                v(1) = fX(Val(v(1)))
+                s = String.Join(" ", v)
+            End If
+            sGyou.Add(s)
+        Next
+        Return String.Join(vbLf, sGyou)
+    End Function
+
     ''' <summary>
     ''' 経路が室内（x：X1～X2、y：Y1～Y2）から始まり、出入口（x：DX1～DX2、y：DY）を横切り、階段の出入口（EX、EY）で終わり、長さがLngか
     ''' </summary>
@@ -61,18 +77,7 @@ Public Class HokouTests
     ' 左右反転した平面でも廊下を短い方へ回る
     <Fact>
     Public Sub TheCorridorIsWalkedTheShorterWay()
-        Dim sGyou As New List(Of String)
-        For Each s As String In sHokou.Split(CChar(vbLf))
-            Dim v() As String = s.Trim.Split(" "c)
-            If v.Length = 4 AndAlso IsNumeric(v(0)) Then
-                s = String.Format("{0} {1} {2} {3}", 30000 - Val(v(0)), v(1), 30000 - Val(v(2)), v(3))
-            ElseIf v(0) = "ch" Then
-                v(1) = 30000 - Val(v(1))
-                s = String.Join(" ", v)
-            End If
-            sGyou.Add(s)
-        Next
-        Zumen(String.Join(vbLf, sGyou))
+        Zumen(Idou(Function(x) 30000 - x))
         Sagyou("HOKOU", 300)
         Dim stKeiro = Keiro()
         KeiroCheck(stKeiro(0), 16075, 19850, 12000, 15850, 18100, 19000, 11925, 11925, 10950, 11885.6)
@@ -112,13 +117,7 @@ Public Class HokouTests
     ' 2つ目の廊下（通路）にだけ接する居室も、その廊下に沿ってそこの階段の出入口まで
     <Fact>
     Public Sub ARoomOnTheSecondCorridorGetsARouteAlongIt()
-        Dim sGyou As New List(Of String)(sHokou.Split(CChar(vbLf)))
-        For Each s As String In sHokou.Split(CChar(vbLf))
-            Dim v() As String = s.Trim.Split(" "c)
-            If v.Length = 4 AndAlso IsNumeric(v(0)) Then sGyou.Add(String.Format("{0} {1} {2} {3}", Val(v(0)) + 12000, v(1), Val(v(2)) + 12000, v(3)))
-        Next
-        sGyou.AddRange({"ch 24000 14000 1 0 居室3", "ch 28000 14000 1 0 居室4", "ch 26000 11000 1 0 通路", "ch 31000 13000 1 0 階段"})
-        Zumen(String.Join(vbLf, sGyou))
+        Zumen(sHokou & vbLf & Idou(Function(x) x + 12000).Replace("廊下", "通路"))
         Sagyou("HOKOU", 300)
         Dim stKeiro = Keiro()
         Assert.Equal(4, stKeiro.Count)

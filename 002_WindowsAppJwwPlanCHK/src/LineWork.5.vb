@@ -1409,7 +1409,7 @@ NextScan1:
                             Next k
                         End If
                     End If
-                    If flg = 1 Or flg = 2 Then  '出入口と廊下の接続を判定
+                    If flg = 1 Or flg = 2 Then  '出入口と廊下（flg 2は2つ目の廊下）の接続を判定
                         If cnt3 < 3 Then
                             Hairetsu.stKaikoENTEach(i, cnt3).StPoint.ptX = ax1
                             Hairetsu.stKaikoENTEach(i, cnt3).StPoint.ptY = ay1

@@ -14,7 +14,7 @@ Public Class Form3
         End Set
     End Property
 
-    Private Sub Form2_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub Form3_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         Hairetsu.sArrayD2 = File.ReadAllLines(Hairetsu.sFilePathD2, Encoding.Default)
         Hairetsu.sArrayD3 = File.ReadAllLines(Hairetsu.sFilePathD3, Encoding.Default)
@@ -44,8 +44,6 @@ Public Class Form3
         Else
             win32Color = CInt(Hairetsu.sArrayD2(2))
         End If
-
-        Dim i As Integer
 
         If Hairetsu.sArrayD3(0) = "" Then
             If Hairetsu.ClrStr = "" Then
@@ -81,16 +79,13 @@ Public Class Form3
         Hairetsu.NumR = PictureBox1.BackColor.R
         Hairetsu.NumG = PictureBox1.BackColor.G
         Hairetsu.NumB = PictureBox1.BackColor.B
-        Dim r = Hairetsu.NumR
-        Dim g = Hairetsu.NumG
-        Dim b = Hairetsu.NumB
         ' Example: R=0, G=128, B=255 gives 0 + 128*256 + 255*65536 = 16744192.
-        Hairetsu.ClrStr = (r + g * 256 + b * 256 * 256).ToString()
+        Hairetsu.ClrStr = (Hairetsu.NumR + Hairetsu.NumG * 256 + Hairetsu.NumB * 256 * 256).ToString()
 
 
-        ' i is still 0 here, so only entry 3 decides. When it is filled, CInt is applied to
-        ' entries 4–18 as well and throws on an empty one.
-        If Hairetsu.sArrayD2(3 + i) = "" Then
+        ' Only entry 3 decides. When it is filled, CInt is applied to entries 4–18 as well and
+        ' throws on an empty one.
+        If Hairetsu.sArrayD2(3) = "" Then
             Dim v(15) As Integer
             v(0) = 16711422
             v(1) = 16755370
@@ -149,10 +144,7 @@ Public Class Form3
             Hairetsu.NumR = ColorDialog1.Color.R
             Hairetsu.NumG = ColorDialog1.Color.G
             Hairetsu.NumB = ColorDialog1.Color.B
-            Dim r = Hairetsu.NumR
-            Dim g = Hairetsu.NumG
-            Dim b = Hairetsu.NumB
-            Hairetsu.ClrStr = (r + g * 256 + b * 256 * 256).ToString()
+            Hairetsu.ClrStr = (Hairetsu.NumR + Hairetsu.NumG * 256 + Hairetsu.NumB * 256 * 256).ToString()
 
             Label1.Text = ""
             ' Picking an RGB colour leaves line-colour-number mode.

@@ -12,17 +12,8 @@ Partial Public Class LineWork
     ''' 2 and 3 when HtchType asks for them.
     ''' </summary>
     Public Sub EachSepMake1(ByVal RptNum As Integer, ByVal TrnsAnglGPtch As Double, ByVal TrnsAnglLPtch As Double, ByVal AnglFlg As Integer)
-        Dim RtnLine(1) As Double
         Dim SlctNum As Integer
-        Dim ZnONum As Integer
-        Dim WorkNum As Integer
-        Dim NiLng As Double
-        Dim NiAng As Double
-        Dim wki As Integer
-        Dim wkj As Integer
         Dim i As Integer
-        Dim iZnOOld As Integer
-        Dim jRpt As Integer
         Dim shti As Integer
 
         'y~ǒu[NtCʒu
@@ -39,16 +30,13 @@ Partial Public Class LineWork
         ReDim Hairetsu.HtchLineSep1(RptNum, SlctNum) '
         ReDim Hairetsu.HtchLineSep2(RptNum, SlctNum) '
         ReDim Hairetsu.HtchLineSep3(RptNum, SlctNum) '
-        Dim ptMax1 As Integer
         Dim ptSS1 As Double
         Dim ptRaise1 As Double
         Dim ptSE1 As Double
         Dim ptEE1 As Double
-        Dim ptCP1 As Double
         Dim ptSCt As Integer
         Dim ptECt As Integer
         Dim DblArr() As Hairetsu.POINT      'Ԃ|񂩂XeoCg1̔z
-        Dim ptMax As Integer
         ' Row 0 also sets ptSCt, the widest point count seen so far; the other rows can only raise
         ' it.
         For shti = 0 To RptNum
@@ -237,17 +225,8 @@ Partial Public Class LineWork
     ''' rows RptNum+2 to RptNum*2+1 step the same distances in the negative direction.
     ''' </summary>
     Public Sub EachSepMake2(ByVal RptNum As Integer, ByVal TrnsAnglGPtch As Double, ByVal TrnsAnglLPtch As Double, ByVal AnglFlg As Integer)
-        Dim RtnLine(1) As Double
         Dim SlctNum As Integer
-        Dim ZnONum As Integer
-        Dim WorkNum As Integer
-        Dim NiLng As Double
-        Dim NiAng As Double
-        Dim wki As Integer
-        Dim wkj As Integer
         Dim i As Integer
-        Dim iZnOOld As Integer
-        Dim jRpt As Integer
         Dim shti As Integer
 
         'y~ǒu[NtCʒu
@@ -261,16 +240,13 @@ Partial Public Class LineWork
         ReDim Hairetsu.HtchLineSep1(RptNum * 2 + 1, SlctNum) '
         ReDim Hairetsu.HtchLineSep2(RptNum * 2 + 1, SlctNum) '
         ReDim Hairetsu.HtchLineSep3(RptNum * 2 + 1, SlctNum) '
-        Dim ptMax1 As Integer
         Dim ptSS1 As Double
         Dim ptRaise1 As Double
         Dim ptSE1 As Double
         Dim ptEE1 As Double
-        Dim ptCP1 As Double
         Dim ptSCt As Integer
         Dim ptECt As Integer
         Dim DblArr() As Hairetsu.POINT      'Ԃ|񂩂XeoCg1̔z
-        Dim ptMax As Integer
         For shti = 0 To RptNum
             If shti = 0 Then
                 'ʌŊJnʒuŃ{[Wh
@@ -493,12 +469,9 @@ Partial Public Class LineWork
 
         '------------------------------------------------ו
         Dim MagneFlg As Integer
-        Dim loopFlg As Integer
-        Dim LastRouktrue As Integer
         Dim JunbanOld As Integer
         Dim i As Integer
         Dim j As Integer
-        Dim k As Integer
         Dim KaidanFlg As Integer
         Dim stkr As Double
         Dim stks As Double
@@ -509,7 +482,6 @@ Partial Public Class LineWork
         Dim prokst As Integer
         Dim ReverseFlg As Integer
         Dim FillFlg As Integer
-        Dim Differense As Double
         'H }gݗLiอݑ}jo[NXg [ʒu[Êp[
         'HȕψCZbg
         If (Ts + 2) > -1 Then
@@ -541,7 +513,6 @@ Partial Public Class LineWork
         ' walk ends at once.
         ReverseFlg = 0  '񂵊iߋɋt܂Ԃꍇ
         KaidanFlg = 0   '񂵊iߋɊK̊NԂꍇ
-        LastRouktrue = 0
         JunbanOld = -1   '񂵊iߋɊK̊N̒̂ randomize
         'TtlLng
         TtlLng = 0

@@ -468,20 +468,20 @@ Partial Public Class LineWork
 
 
         '------------------------------------------------ו
-        Dim MagneFlg As Integer
+        Dim EndFlg As Integer
         Dim JunbanOld As Integer
         Dim i As Integer
         Dim j As Integer
-        Dim KaidanFlg As Integer
-        Dim stkr As Double
-        Dim stks As Double
-        Dim enkr As Double
-        Dim enks As Double
-        Dim sokst As Double
-        Dim eokst As Double
-        Dim prokst As Integer
+        Dim KaidanIdx As Integer
+        Dim LnStY As Double
+        Dim EndPointX As Double
+        Dim LnEnY As Double
+        Dim EndPointY As Double
+        Dim LnStX As Double
+        Dim LnEnX As Double
+        Dim MatchFlg As Integer
         Dim ReverseFlg As Integer
-        Dim FillFlg As Integer
+        Dim StepCnt As Integer
         'H }gݗLiอݑ}jo[NXg [ʒu[Êp[
         'HȕψCZbg
         If (Ts + 2) > -1 Then
@@ -507,41 +507,41 @@ Partial Public Class LineWork
         HokouRouka(0).StPoint.ptY = StartPointY
         '[NXg̏\ @@@ @ iOsϐ̂Ɂj
         'orEorɕK`ł邩
-        MagneFlg = 0
+        EndFlg = 0
         ' RvrsFlg sets the walking direction for the whole route. With 1 each line is followed
         ' from start to end, with 2 from end to start, and any other value matches no line, so the
         ' walk ends at once.
         ReverseFlg = 0  '񂵊iߋɋt܂Ԃꍇ
-        KaidanFlg = 0   '񂵊iߋɊK̊NԂꍇ
+        KaidanIdx = 0   '񂵊iߋɊK̊NԂꍇ
         JunbanOld = -1   '񂵊iߋɊK̊N̒̂ randomize
         'TtlLng
         TtlLng = 0
         '[NW
         'Ė@iNgԂɍċAI@\
         i = 0
-        ' FillFlg starts at zero and limits the walk to Ts*2 steps, so a closed chain of offset
+        ' StepCnt starts at zero and limits the walk to Ts*2 steps, so a closed chain of offset
         ' lines cannot loop forever. When Ts is zero or less the loop never runs, nothing is
         ' walked and TtlLng stays 0.
-        Do While MagneFlg = 0 And FillFlg < Ts * 2
+        Do While EndFlg = 0 And StepCnt < Ts * 2
             '񂵊iߋ̊Nɏꍇނ
             'H
             If i > 0 Then
                 '񂵊iߋ̊Nɏꍇނn_Ƃ
-                HokouRouka(i).StPoint.ptX = stks
+                HokouRouka(i).StPoint.ptX = EndPointX
                 ' Every step after the first starts where the previous one ended, so the route is
                 ' one connected chain and StartPointX/Y always hold that shared point.
-                HokouRouka(i).StPoint.ptY = enks
+                HokouRouka(i).StPoint.ptY = EndPointY
                 'n_̍Őgn_Ɉڂ
                 'n_̍ow
-                StartPointX = stks
-                StartPointY = enks
+                StartPointX = EndPointX
+                StartPointY = EndPointY
             ElseIf i = 0 Then
                 'ʌڂĂʕύXȂ
                 ReverseFlg = RvrsFlg
             End If
 
             'H񂹉\Ȑ̒u邩AēꏈĂ邩
-            prokst = 0
+            MatchFlg = 0
             ' j runs from 0 to Ts*2 and reads row j while j<Ts, row Ts at j=Ts and row j-Ts after
             ' that. So RoomRoukaOfst(Num, ...) needs at least Ts+1 columns, and rows 1 to Ts are
             ' read twice. The first line whose matching end lies within 0.0001 of the current
@@ -551,49 +551,49 @@ Partial Public Class LineWork
                 '񂷂ێ
                 If j < Ts Then
                     'H\̈ʒuH̔ԍ ூ񂷉\Ȑ̎n_Ə I_X W
-                    sokst = RoomRoukaOfst(Num, j).StPoint.ptX
-                    stkr = RoomRoukaOfst(Num, j).StPoint.ptY
-                    eokst = RoomRoukaOfst(Num, j).EnPoint.ptX
-                    enkr = RoomRoukaOfst(Num, j).EnPoint.ptY
+                    LnStX = RoomRoukaOfst(Num, j).StPoint.ptX
+                    LnStY = RoomRoukaOfst(Num, j).StPoint.ptY
+                    LnEnX = RoomRoukaOfst(Num, j).EnPoint.ptX
+                    LnEnY = RoomRoukaOfst(Num, j).EnPoint.ptY
                 ElseIf j = Ts Then
                     '񂷂Ȃ̂ŁA@2͏ɑ݂|񂷂ΔϏ\Ȑ܂@ȂςȒȉ\Ȑ ʂ𖳎
                     'H\̈ʒuH̔ԍ ூ񂷉\Ȑ̎n_Ə I_X W
-                    sokst = RoomRoukaOfst(Num, Ts).StPoint.ptX
-                    stkr = RoomRoukaOfst(Num, Ts).StPoint.ptY
-                    eokst = RoomRoukaOfst(Num, Ts).EnPoint.ptX
-                    enkr = RoomRoukaOfst(Num, Ts).EnPoint.ptY
+                    LnStX = RoomRoukaOfst(Num, Ts).StPoint.ptX
+                    LnStY = RoomRoukaOfst(Num, Ts).StPoint.ptY
+                    LnEnX = RoomRoukaOfst(Num, Ts).EnPoint.ptX
+                    LnEnY = RoomRoukaOfst(Num, Ts).EnPoint.ptY
                 Else
                     '񂷂ԂƂ
                     'H\̈ʒuH̔ԍ ூ񂷉\Ȑ̎n_Ə I_X W
-                    sokst = RoomRoukaOfst(Num, j - Ts).StPoint.ptX
-                    stkr = RoomRoukaOfst(Num, j - Ts).StPoint.ptY
-                    eokst = RoomRoukaOfst(Num, j - Ts).EnPoint.ptX
-                    enkr = RoomRoukaOfst(Num, j - Ts).EnPoint.ptY
+                    LnStX = RoomRoukaOfst(Num, j - Ts).StPoint.ptX
+                    LnStY = RoomRoukaOfst(Num, j - Ts).StPoint.ptY
+                    LnEnX = RoomRoukaOfst(Num, j - Ts).EnPoint.ptX
+                    LnEnY = RoomRoukaOfst(Num, j - Ts).EnPoint.ptY
                 End If
 
                 '񂷂q񂻂肠̂LC
-                If (ReverseFlg = 1 And Math.Abs(StartPointX - sokst) < 0.0001) And Math.Abs(StartPointY - stkr) < 0.0001 Then
+                If (ReverseFlg = 1 And Math.Abs(StartPointX - LnStX) < 0.0001) And Math.Abs(StartPointY - LnStY) < 0.0001 Then
                     '񂷕unItJn_vIK񂷌OoȂI ݂Ȃ
                     'ݓ [ʒuo[ [ʒu[Êp[ Mɂ
-                    stks = eokst
+                    EndPointX = LnEnX
                     ' Each match fills HokouRouka(i) and advances i.
-                    enks = enkr
-                    HokouRouka(i).EnPoint.ptX = eokst
-                    HokouRouka(i).EnPoint.ptY = enkr
+                    EndPointY = LnEnY
+                    HokouRouka(i).EnPoint.ptX = LnEnX
+                    HokouRouka(i).EnPoint.ptY = LnEnY
                     ReverseFlg = 1   '񂵊iߋɋt܂Ԃݏ
                     i = i + 1
-                    prokst = 1
+                    MatchFlg = 1
                     Exit For '[vI
-                ElseIf (ReverseFlg = 2 And Math.Abs(StartPointX - eokst) < 0.0001) And Math.Abs(StartPointY - enkr) < 0.0001 Then
+                ElseIf (ReverseFlg = 2 And Math.Abs(StartPointX - LnEnX) < 0.0001) And Math.Abs(StartPointY - LnEnY) < 0.0001 Then
                     '񂷕upItJn_vIK񂷌OoȂI ݂Ȃ
                     'ݓ [ʒuo[ [ʒu[Êp[ Mɂ
-                    stks = sokst
-                    enks = stkr
-                    HokouRouka(i).EnPoint.ptX = sokst
-                    HokouRouka(i).EnPoint.ptY = stkr
+                    EndPointX = LnStX
+                    EndPointY = LnStY
+                    HokouRouka(i).EnPoint.ptX = LnStX
+                    HokouRouka(i).EnPoint.ptY = LnStY
                     ReverseFlg = 2   '񂵊iߋɋt܂Ԃݏ
                     i = i + 1
-                    prokst = 2
+                    MatchFlg = 2
                     Exit For '[vI
                 End If
             Next
@@ -601,76 +601,76 @@ Partial Public Class LineWork
             '񂷈ڑ񂷗]o[NXgCK v񂷌
             '
             'H߂Ă񂹂i蒷񂷌[ vڋ߂Ƀ[vĂ܂ꍇ̒pꍇp
-            TtlLng = TtlLng + Math.Sqrt((StartPointX - stks) ^ 2 + (StartPointY - enks) ^ 2) 'ힹ߂Ă񂹂i蒷
+            TtlLng = TtlLng + Math.Sqrt((StartPointX - EndPointX) ^ 2 + (StartPointY - EndPointY) ^ 2) 'ힹ߂Ă񂹂i蒷
             ' The line above adds the length of the segment just walked; for example, (0,0) to
             ' (3000,4000) adds 5000. After the first step a failed search adds zero, because
-            ' StartPointX/Y already equal stks/enks. With no match MagneFlg becomes 3 and the
+            ' StartPointX/Y already equal EndPointX/EndPointY. With no match EndFlg becomes 3 and the
             ' route ends without a stair line.
-            If prokst > 0 Then  '񂷂ꍇ
+            If MatchFlg > 0 Then  '񂷂ꍇ
 
                 '񂷂߃[vI@ ni蒷񂷌j
-                For KaidanFlg = 0 To KaidanNum
+                For KaidanIdx = 0 To KaidanNum
                     '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ YflȏIDs
                     '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ Xflȏ[vI
-                    If Math.Abs(stks - RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptX) < 0.0001 And Math.Abs(enks - RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptY) < 0.0001 Then
+                    If Math.Abs(EndPointX - RoukaKaidanPreLn(Num, KaidanIdx).StPoint.ptX) < 0.0001 And Math.Abs(EndPointY - RoukaKaidanPreLn(Num, KaidanIdx).StPoint.ptY) < 0.0001 Then
                         '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ YflȏIDs
-                        MagneFlg = 1
-                        ' Exit For leaves KaidanFlg on the matched stair. Without a match the loop
+                        EndFlg = 1
+                        ' Exit For leaves KaidanIdx on the matched stair. Without a match the loop
                         ' leaves it at KaidanNum+1, so it is used as an index after the loop only
-                        ' when MagneFlg is 1 or 2. RoukaKaidanPreLn needs KaidanNum+1 columns for
+                        ' when EndFlg is 1 or 2. RoukaKaidanPreLn needs KaidanNum+1 columns for
                         ' room Num.
                         Exit For
-                    ElseIf Math.Abs(stks - RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptX) < 0.0001 And Math.Abs(enks - RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptY) < 0.0001 Then
+                    ElseIf Math.Abs(EndPointX - RoukaKaidanPreLn(Num, KaidanIdx).EnPoint.ptX) < 0.0001 And Math.Abs(EndPointY - RoukaKaidanPreLn(Num, KaidanIdx).EnPoint.ptY) < 0.0001 Then
                         '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ Xflȏ[vI
-                        MagneFlg = 2
+                        EndFlg = 2
                         Exit For
                     End If
                 Next
             Else
                 '[NCJn_Ĉʒuv[vI
-                MagneFlg = 3
+                EndFlg = 3
             End If
 
-            FillFlg = FillFlg + 1
+            StepCnt = StepCnt + 1
         Loop
 
         '2j񂹂ԂƂ
         'Ofilģ
-        If MagneFlg = 1 Then
+        If EndFlg = 1 Then
             '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ YflȏIDs
-            HokouRouka(i).StPoint.ptX = RoukaKaidanLst(Num, KaidanFlg).EnPoint.ptX
+            HokouRouka(i).StPoint.ptX = RoukaKaidanLst(Num, KaidanIdx).EnPoint.ptX
             ' i already points one past the last walked segment, so the stair line fills the next
             ' free slot. Reaching a PreLn start appends only the RoukaKaidanLst line, drawn from
             ' its end to its start, and cuts the array to i+1 entries. The RoukaKaidanLst length
             ' is never added to TtlLng.
-            HokouRouka(i).StPoint.ptY = RoukaKaidanLst(Num, KaidanFlg).EnPoint.ptY
-            HokouRouka(i).EnPoint.ptX = RoukaKaidanLst(Num, KaidanFlg).StPoint.ptX
-            HokouRouka(i).EnPoint.ptY = RoukaKaidanLst(Num, KaidanFlg).StPoint.ptY
+            HokouRouka(i).StPoint.ptY = RoukaKaidanLst(Num, KaidanIdx).EnPoint.ptY
+            HokouRouka(i).EnPoint.ptX = RoukaKaidanLst(Num, KaidanIdx).StPoint.ptX
+            HokouRouka(i).EnPoint.ptY = RoukaKaidanLst(Num, KaidanIdx).StPoint.ptY
             '߂ۂ̃[NXg񂷕KLiꍇLiɁj
-            ReDim Preserve HokouRouka(i - 1 + 1)
-        ElseIf MagneFlg = 2 Then
+            ReDim Preserve HokouRouka(i)
+        ElseIf EndFlg = 2 Then
             '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ Xflȏ[vI
             'ߎ񂵂Ƃi ... ...m̉񂵒ǉ܂iȊ̉񂵓ƂȂ犮NԂĂ܂
-            HokouRouka(i).StPoint.ptX = RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptX
+            HokouRouka(i).StPoint.ptX = RoukaKaidanPreLn(Num, KaidanIdx).EnPoint.ptX
             ' Reaching a PreLn end appends that PreLn reversed, then the RoukaKaidanLst line
             ' reversed, and only the PreLn length is added to TtlLng. When the walk stops with
-            ' MagneFlg 0 or 3, HokouRouka keeps all Ts*2+2 slots, and the unused ones stay at their
+            ' EndFlg 0 or 3, HokouRouka keeps all Ts*2+2 slots, and the unused ones stay at their
             ' defaults.
-            HokouRouka(i).StPoint.ptY = RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptY
-            HokouRouka(i).EnPoint.ptX = RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptX
-            HokouRouka(i).EnPoint.ptY = RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptY
+            HokouRouka(i).StPoint.ptY = RoukaKaidanPreLn(Num, KaidanIdx).EnPoint.ptY
+            HokouRouka(i).EnPoint.ptX = RoukaKaidanPreLn(Num, KaidanIdx).StPoint.ptX
+            HokouRouka(i).EnPoint.ptY = RoukaKaidanPreLn(Num, KaidanIdx).StPoint.ptY
             'Kɗs̕ǉ
-            HokouRouka(i + 1).StPoint.ptX = RoukaKaidanLst(Num, KaidanFlg).EnPoint.ptX
-            HokouRouka(i + 1).StPoint.ptY = RoukaKaidanLst(Num, KaidanFlg).EnPoint.ptY
-            HokouRouka(i + 1).EnPoint.ptX = RoukaKaidanLst(Num, KaidanFlg).StPoint.ptX
-            HokouRouka(i + 1).EnPoint.ptY = RoukaKaidanLst(Num, KaidanFlg).StPoint.ptY
+            HokouRouka(i + 1).StPoint.ptX = RoukaKaidanLst(Num, KaidanIdx).EnPoint.ptX
+            HokouRouka(i + 1).StPoint.ptY = RoukaKaidanLst(Num, KaidanIdx).EnPoint.ptY
+            HokouRouka(i + 1).EnPoint.ptX = RoukaKaidanLst(Num, KaidanIdx).StPoint.ptX
+            HokouRouka(i + 1).EnPoint.ptY = RoukaKaidanLst(Num, KaidanIdx).StPoint.ptY
 
             '߂ۂ̃[NXg񂷕KLiꍇLiɁj
             ReDim Preserve HokouRouka(i + 1)
             '߂Ă񂹂Ȃ牺K̉񂷂Kׂ̈ Xflȏ[vI
             '߂ۂ̃[NXg񂷕KLiꍇLiɁj
             'sԂɉ񂰂̒Ԃǉ
-            TtlLng = TtlLng + Math.Sqrt((RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptX - RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptX) ^ 2 + (RoukaKaidanPreLn(Num, KaidanFlg).EnPoint.ptY - RoukaKaidanPreLn(Num, KaidanFlg).StPoint.ptY) ^ 2)
+            TtlLng = TtlLng + Math.Sqrt((RoukaKaidanPreLn(Num, KaidanIdx).EnPoint.ptX - RoukaKaidanPreLn(Num, KaidanIdx).StPoint.ptX) ^ 2 + (RoukaKaidanPreLn(Num, KaidanIdx).EnPoint.ptY - RoukaKaidanPreLn(Num, KaidanIdx).StPoint.ptY) ^ 2)
         End If
     End Sub
 

@@ -30,14 +30,10 @@ Partial Public Class LineWork
         ReDim Hairetsu.HtchLineSep1(RptNum, SlctNum) '
         ReDim Hairetsu.HtchLineSep2(RptNum, SlctNum) '
         ReDim Hairetsu.HtchLineSep3(RptNum, SlctNum) '
-        Dim ptSS1 As Double
-        Dim ptRaise1 As Double
-        Dim ptSE1 As Double
-        Dim ptEE1 As Double
-        Dim ptSCt As Integer
-        Dim ptECt As Integer
+        Dim ptMax As Integer
+        Dim ptCnt As Integer
         Dim DblArr() As Hairetsu.POINT      'Ԃ|񂩂XeoCg1̔z
-        ' Row 0 also sets ptSCt, the widest point count seen so far; the other rows can only raise
+        ' Row 0 also sets ptMax, the widest point count seen so far; the other rows can only raise
         ' it.
         For shti = 0 To RptNum
             If shti = 0 Then
@@ -48,20 +44,16 @@ Partial Public Class LineWork
                 Hairetsu.HtchLine1(shti).StPoint.ptY = Hairetsu.BaseLine.StPoint.ptY
                 Hairetsu.HtchLine1(shti).EnPoint.ptX = Hairetsu.BaseLine.EnPoint.ptX
                 Hairetsu.HtchLine1(shti).EnPoint.ptY = Hairetsu.BaseLine.EnPoint.ptY
-                ptSS1 = Hairetsu.HtchLine1(0).StPoint.ptX
-                ptRaise1 = Hairetsu.HtchLine1(0).StPoint.ptY
-                ptSE1 = Hairetsu.HtchLine1(0).EnPoint.ptX
-                ptEE1 = Hairetsu.HtchLine1(0).EnPoint.ptY
                 'ԂƂoCg̍s
-                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+                DblArr = HtchSepMake(Hairetsu.HtchLine1(0).StPoint.ptX, Hairetsu.HtchLine1(0).StPoint.ptY, Hairetsu.HtchLine1(0).EnPoint.ptX, Hairetsu.HtchLine1(0).EnPoint.ptY)
 
                 '--------------------------------------------
 
                 'pE̊eoCgWi[
                 'pE̔z
-                ptSCt = 0
+                ptMax = 0
                 ' A point at exactly (0,0) counts as an empty slot, so a real point at the origin
-                ' is not counted. The trim after the loop keeps only the first ptSCt columns, so
+                ' is not counted. The trim after the loop keeps only the first ptMax columns, so
                 ' it relies on the non-empty points coming first in each row.
                 For i = 0 To UBound(DblArr)
                     'pE̊eoCgW
@@ -71,7 +63,7 @@ Partial Public Class LineWork
                     If Hairetsu.HtchLineSep1(0, i).ptX = 0 And Hairetsu.HtchLineSep1(0, i).ptY = 0 Then
                     Else
                         'rĂȂꍇǂ݊Js^
-                        ptSCt = ptSCt + 1 'sԍJE^g
+                        ptMax = ptMax + 1 'sԍJE^g
                     End If
                 Next i
             Else
@@ -93,13 +85,9 @@ Partial Public Class LineWork
                 End If
 
                 'ԂƂoCg̍s
-                ptSS1 = Hairetsu.HtchLine1(shti).StPoint.ptX
-                ptRaise1 = Hairetsu.HtchLine1(shti).StPoint.ptY
-                ptSE1 = Hairetsu.HtchLine1(shti).EnPoint.ptX
-                ptEE1 = Hairetsu.HtchLine1(shti).EnPoint.ptY
-                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+                DblArr = HtchSepMake(Hairetsu.HtchLine1(shti).StPoint.ptX, Hairetsu.HtchLine1(shti).StPoint.ptY, Hairetsu.HtchLine1(shti).EnPoint.ptX, Hairetsu.HtchLine1(shti).EnPoint.ptY)
 
-                ptECt = 0
+                ptCnt = 0
                 For i = 0 To UBound(DblArr)
                     'pE̊eoCgW
                     Hairetsu.HtchLineSep1(shti, i).ptX = DblArr(i).ptX
@@ -108,22 +96,22 @@ Partial Public Class LineWork
                     If Hairetsu.HtchLineSep1(shti, i).ptX = 0 And Hairetsu.HtchLineSep1(shti, i).ptY = 0 Then
                     Else
                         'rĂȂꍇǂ݊Js^
-                        ptECt = ptECt + 1 'sԍJE^g
+                        ptCnt = ptCnt + 1 'sԍJE^g
                     End If
                 Next i
                 'ONpEɑΉoCgāAő傫ȒlɂĂ
-                If ptECt > ptSCt Then
-                    ptSCt = ptECt
+                If ptCnt > ptMax Then
+                    ptMax = ptCnt
                 End If
             End If
         Next
 
         'pEɑΉoCg炾߂ĊmۂZbg
-        ReDim Preserve Hairetsu.HtchLineSep1(RptNum, ptSCt - 1)
+        ReDim Preserve Hairetsu.HtchLineSep1(RptNum, ptMax - 1)
 
         '2A3iԁj̒
         If HtchType = 2 Or HtchType = 3 Then
-            ' ptSCt is not reset here. HtchLineSep2, and later HtchLineSep3, is therefore trimmed
+            ' ptMax is not reset here. HtchLineSep2, and later HtchLineSep3, is therefore trimmed
             ' to the widest count over all families built so far and is never narrower than
             ' HtchLineSep1.
             For shti = 0 To RptNum
@@ -145,13 +133,9 @@ Partial Public Class LineWork
                 End If
 
                 'ԂƂoCg̍s
-                ptSS1 = Hairetsu.HtchLine2(shti).StPoint.ptX
-                ptRaise1 = Hairetsu.HtchLine2(shti).StPoint.ptY
-                ptSE1 = Hairetsu.HtchLine2(shti).EnPoint.ptX
-                ptEE1 = Hairetsu.HtchLine2(shti).EnPoint.ptY
-                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+                DblArr = HtchSepMake(Hairetsu.HtchLine2(shti).StPoint.ptX, Hairetsu.HtchLine2(shti).StPoint.ptY, Hairetsu.HtchLine2(shti).EnPoint.ptX, Hairetsu.HtchLine2(shti).EnPoint.ptY)
 
-                ptECt = 0
+                ptCnt = 0
                 For i = 0 To UBound(DblArr)
                     'pE̊eoCgW
                     Hairetsu.HtchLineSep2(shti, i).ptX = DblArr(i).ptX
@@ -160,17 +144,17 @@ Partial Public Class LineWork
                     If Hairetsu.HtchLineSep2(shti, i).ptX = 0 And Hairetsu.HtchLineSep2(shti, i).ptY = 0 Then
                     Else
                         'rĂȂꍇǂ݊Js^
-                        ptECt = ptECt + 1 'sԍJE^g
+                        ptCnt = ptCnt + 1 'sԍJE^g
                     End If
                 Next i
                 'ONpEɑΉoCgāAő傫ȒlɂĂ
-                If ptECt > ptSCt Then
-                    ptSCt = ptECt
+                If ptCnt > ptMax Then
+                    ptMax = ptCnt
                 End If
             Next
 
             'pEɑΉoCg炾߂ĊmۂZbg
-            ReDim Preserve Hairetsu.HtchLineSep2(RptNum, ptSCt - 1)
+            ReDim Preserve Hairetsu.HtchLineSep2(RptNum, ptMax - 1)
 
             '@3(ԂŉH´ꍇ̍ŌԂ)̒
             If HtchType = 3 Then
@@ -189,13 +173,9 @@ Partial Public Class LineWork
                     End If
 
                     'ԂƂoCg̍s
-                    ptSS1 = Hairetsu.HtchLine3(shti).StPoint.ptX
-                    ptRaise1 = Hairetsu.HtchLine3(shti).StPoint.ptY
-                    ptSE1 = Hairetsu.HtchLine3(shti).EnPoint.ptX
-                    ptEE1 = Hairetsu.HtchLine3(shti).EnPoint.ptY
-                    DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+                    DblArr = HtchSepMake(Hairetsu.HtchLine3(shti).StPoint.ptX, Hairetsu.HtchLine3(shti).StPoint.ptY, Hairetsu.HtchLine3(shti).EnPoint.ptX, Hairetsu.HtchLine3(shti).EnPoint.ptY)
 
-                    ptECt = 0
+                    ptCnt = 0
                     For i = 0 To UBound(DblArr)
                         'pE̊eoCgW
                         Hairetsu.HtchLineSep3(shti, i).ptX = DblArr(i).ptX
@@ -204,17 +184,17 @@ Partial Public Class LineWork
                         If Hairetsu.HtchLineSep3(shti, i).ptX = 0 And Hairetsu.HtchLineSep3(shti, i).ptY = 0 Then
                         Else
                             'rĂȂꍇǂ݊Js^
-                            ptECt = ptECt + 1 'sԍJE^g
+                            ptCnt = ptCnt + 1 'sԍJE^g
                         End If
                     Next i
                     'ONpEɑΉoCgāAő傫ȒlɂĂ
-                    If ptECt > ptSCt Then
-                        ptSCt = ptECt
+                    If ptCnt > ptMax Then
+                        ptMax = ptCnt
                     End If
                 Next
 
                 'pEɑΉoCg炾߂ĊmۂZbg
-                ReDim Preserve Hairetsu.HtchLineSep3(RptNum, ptSCt - 1)
+                ReDim Preserve Hairetsu.HtchLineSep3(RptNum, ptMax - 1)
             End If
         End If
     End Sub
@@ -240,12 +220,8 @@ Partial Public Class LineWork
         ReDim Hairetsu.HtchLineSep1(RptNum * 2 + 1, SlctNum) '
         ReDim Hairetsu.HtchLineSep2(RptNum * 2 + 1, SlctNum) '
         ReDim Hairetsu.HtchLineSep3(RptNum * 2 + 1, SlctNum) '
-        Dim ptSS1 As Double
-        Dim ptRaise1 As Double
-        Dim ptSE1 As Double
-        Dim ptEE1 As Double
-        Dim ptSCt As Integer
-        Dim ptECt As Integer
+        Dim ptMax As Integer
+        Dim ptCnt As Integer
         Dim DblArr() As Hairetsu.POINT      'Ԃ|񂩂XeoCg1̔z
         For shti = 0 To RptNum
             If shti = 0 Then
@@ -256,18 +232,14 @@ Partial Public Class LineWork
                 Hairetsu.HtchLine1(shti).StPoint.ptY = Hairetsu.BaseLine.StPoint.ptY
                 Hairetsu.HtchLine1(shti).EnPoint.ptX = Hairetsu.BaseLine.EnPoint.ptX
                 Hairetsu.HtchLine1(shti).EnPoint.ptY = Hairetsu.BaseLine.EnPoint.ptY
-                ptSS1 = Hairetsu.HtchLine1(0).StPoint.ptX
-                ptRaise1 = Hairetsu.HtchLine1(0).StPoint.ptY
-                ptSE1 = Hairetsu.HtchLine1(0).EnPoint.ptX
-                ptEE1 = Hairetsu.HtchLine1(0).EnPoint.ptY
                 'ԂƂoCg̍s
-                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+                DblArr = HtchSepMake(Hairetsu.HtchLine1(0).StPoint.ptX, Hairetsu.HtchLine1(0).StPoint.ptY, Hairetsu.HtchLine1(0).EnPoint.ptX, Hairetsu.HtchLine1(0).EnPoint.ptY)
 
                 '--------------------------------------------
 
                 'pE̊eoCgWi[
                 'pE̔z
-                ptSCt = 0
+                ptMax = 0
                 For i = 0 To UBound(DblArr)
                     'pE̊eoCgW
                     Hairetsu.HtchLineSep1(0, i).ptX = DblArr(i).ptX
@@ -276,7 +248,7 @@ Partial Public Class LineWork
                     If Hairetsu.HtchLineSep1(0, i).ptX = 0 And Hairetsu.HtchLineSep1(0, i).ptY = 0 Then
                     Else
                         'rĂȂꍇǂ݊Js^
-                        ptSCt = ptSCt + 1 'sԍJE^g
+                        ptMax = ptMax + 1 'sԍJE^g
                     End If
                 Next i
             Else
@@ -295,13 +267,9 @@ Partial Public Class LineWork
                 End If
 
                 'ԂƂoCg̍s
-                ptSS1 = Hairetsu.HtchLine1(shti).StPoint.ptX
-                ptRaise1 = Hairetsu.HtchLine1(shti).StPoint.ptY
-                ptSE1 = Hairetsu.HtchLine1(shti).EnPoint.ptX
-                ptEE1 = Hairetsu.HtchLine1(shti).EnPoint.ptY
-                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+                DblArr = HtchSepMake(Hairetsu.HtchLine1(shti).StPoint.ptX, Hairetsu.HtchLine1(shti).StPoint.ptY, Hairetsu.HtchLine1(shti).EnPoint.ptX, Hairetsu.HtchLine1(shti).EnPoint.ptY)
 
-                ptECt = 0
+                ptCnt = 0
                 For i = 0 To UBound(DblArr)
                     'pE̊eoCgW
                     Hairetsu.HtchLineSep1(shti, i).ptX = DblArr(i).ptX
@@ -310,12 +278,12 @@ Partial Public Class LineWork
                     If Hairetsu.HtchLineSep1(shti, i).ptX = 0 And Hairetsu.HtchLineSep1(shti, i).ptY = 0 Then
                     Else
                         'rĂȂꍇǂ݊Js^
-                        ptECt = ptECt + 1 'sԍJE^g
+                        ptCnt = ptCnt + 1 'sԍJE^g
                     End If
                 Next i
                 'ONpEɑΉoCgāAő傫ȒlɂĂ
-                If ptECt > ptSCt Then
-                    ptSCt = ptECt
+                If ptCnt > ptMax Then
+                    ptMax = ptCnt
                 End If
             End If
         Next
@@ -340,13 +308,9 @@ Partial Public Class LineWork
                 End If
 
                 'ԂƂoCg̍s
-                ptSS1 = Hairetsu.HtchLine1(RptNum + 1 + shti).StPoint.ptX
-                ptRaise1 = Hairetsu.HtchLine1(RptNum + 1 + shti).StPoint.ptY
-                ptSE1 = Hairetsu.HtchLine1(RptNum + 1 + shti).EnPoint.ptX
-                ptEE1 = Hairetsu.HtchLine1(RptNum + 1 + shti).EnPoint.ptY
-                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+                DblArr = HtchSepMake(Hairetsu.HtchLine1(RptNum + 1 + shti).StPoint.ptX, Hairetsu.HtchLine1(RptNum + 1 + shti).StPoint.ptY, Hairetsu.HtchLine1(RptNum + 1 + shti).EnPoint.ptX, Hairetsu.HtchLine1(RptNum + 1 + shti).EnPoint.ptY)
 
-                ptECt = 0
+                ptCnt = 0
                 For i = 0 To UBound(DblArr)
                     'pE̊eoCgW
                     Hairetsu.HtchLineSep1(RptNum + 1 + shti, i).ptX = DblArr(i).ptX
@@ -355,18 +319,18 @@ Partial Public Class LineWork
                     If Hairetsu.HtchLineSep1(RptNum + 1 + shti, i).ptX = 0 And Hairetsu.HtchLineSep1(RptNum + 1 + shti, i).ptY = 0 Then
                     Else
                         'rĂȂꍇǂ݊Js^
-                        ptECt = ptECt + 1 'sԍJE^g
+                        ptCnt = ptCnt + 1 'sԍJE^g
                     End If
                 Next i
                 'ONpEɑΉoCgāAő傫ȒlɂĂ
-                If ptECt > ptSCt Then
-                    ptSCt = ptECt
+                If ptCnt > ptMax Then
+                    ptMax = ptCnt
                 End If
             End If
         Next
 
         'pEɑΉoCg炾߂ĊmۂZbg
-        ReDim Preserve Hairetsu.HtchLineSep1(RptNum * 2 + 1, ptSCt - 1)
+        ReDim Preserve Hairetsu.HtchLineSep1(RptNum * 2 + 1, ptMax - 1)
 
         '2A3iԁj̒
         If HtchType = 2 Or HtchType = 3 Then
@@ -387,13 +351,9 @@ Partial Public Class LineWork
                 End If
 
                 'ԂƂoCg̍s
-                ptSS1 = Hairetsu.HtchLine2(shti).StPoint.ptX
-                ptRaise1 = Hairetsu.HtchLine2(shti).StPoint.ptY
-                ptSE1 = Hairetsu.HtchLine2(shti).EnPoint.ptX
-                ptEE1 = Hairetsu.HtchLine2(shti).EnPoint.ptY
-                DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+                DblArr = HtchSepMake(Hairetsu.HtchLine2(shti).StPoint.ptX, Hairetsu.HtchLine2(shti).StPoint.ptY, Hairetsu.HtchLine2(shti).EnPoint.ptX, Hairetsu.HtchLine2(shti).EnPoint.ptY)
 
-                ptECt = 0
+                ptCnt = 0
                 For i = 0 To UBound(DblArr)
                     'pE̊eoCgW
                     Hairetsu.HtchLineSep2(shti, i).ptX = DblArr(i).ptX
@@ -402,17 +362,17 @@ Partial Public Class LineWork
                     If Hairetsu.HtchLineSep2(shti, i).ptX = 0 And Hairetsu.HtchLineSep2(shti, i).ptY = 0 Then
                     Else
                         'rĂȂꍇǂ݊Js^
-                        ptECt = ptECt + 1 'sԍJE^g
+                        ptCnt = ptCnt + 1 'sԍJE^g
                     End If
                 Next i
                 'ONpEɑΉoCgāAő傫ȒlɂĂ
-                If ptECt > ptSCt Then
-                    ptSCt = ptECt
+                If ptCnt > ptMax Then
+                    ptMax = ptCnt
                 End If
             Next
 
             'pEɑΉoCg炾߂ĊmۂZbg
-            ReDim Preserve Hairetsu.HtchLineSep2(RptNum * 2 + 1, ptSCt - 1)
+            ReDim Preserve Hairetsu.HtchLineSep2(RptNum * 2 + 1, ptMax - 1)
 
             '@3(ԂŉH´ꍇ̍ŌԂ)̒
             If HtchType = 3 Then
@@ -431,13 +391,9 @@ Partial Public Class LineWork
                     End If
 
                     'ԂƂoCg̍s
-                    ptSS1 = Hairetsu.HtchLine3(shti).StPoint.ptX
-                    ptRaise1 = Hairetsu.HtchLine3(shti).StPoint.ptY
-                    ptSE1 = Hairetsu.HtchLine3(shti).EnPoint.ptX
-                    ptEE1 = Hairetsu.HtchLine3(shti).EnPoint.ptY
-                    DblArr = HtchSepMake(ptSS1, ptRaise1, ptSE1, ptEE1)
+                    DblArr = HtchSepMake(Hairetsu.HtchLine3(shti).StPoint.ptX, Hairetsu.HtchLine3(shti).StPoint.ptY, Hairetsu.HtchLine3(shti).EnPoint.ptX, Hairetsu.HtchLine3(shti).EnPoint.ptY)
 
-                    ptECt = 0
+                    ptCnt = 0
                     For i = 0 To UBound(DblArr)
                         'pE̊eoCgW
                         Hairetsu.HtchLineSep3(shti, i).ptX = DblArr(i).ptX
@@ -446,17 +402,17 @@ Partial Public Class LineWork
                         If Hairetsu.HtchLineSep3(shti, i).ptX = 0 And Hairetsu.HtchLineSep3(shti, i).ptY = 0 Then
                         Else
                             'rĂȂꍇǂ݊Js^
-                            ptECt = ptECt + 1 'sԍJE^g
+                            ptCnt = ptCnt + 1 'sԍJE^g
                         End If
                     Next i
                     'ONpEɑΉoCgāAő傫ȒlɂĂ
-                    If ptECt > ptSCt Then
-                        ptSCt = ptECt
+                    If ptCnt > ptMax Then
+                        ptMax = ptCnt
                     End If
                 Next
 
                 'pEɑΉoCg炾߂ĊmۂZbg
-                ReDim Preserve Hairetsu.HtchLineSep3(RptNum * 2 + 1, ptSCt - 1)
+                ReDim Preserve Hairetsu.HtchLineSep3(RptNum * 2 + 1, ptMax - 1)
             End If
         End If
     End Sub

@@ -8,7 +8,6 @@ Module ModelWork
     ''' the first step reads index 1.
     ''' </summary>
     Public Function AreaCal(PolyLine() As Hairetsu.POINT) As Double
-        Dim DblArea As Double
         Dim Sm As Double
         Dim N As Integer
         Dim x1 As Double, y0 As Double, y2 As Double
@@ -31,15 +30,13 @@ Module ModelWork
             Sm = Sm + (x1 * (y2 - y0))
         Next i
         ' The absolute value makes the result the same whichever way the points run.
-        DblArea = Math.Abs(Sm / 2)
-        Return DblArea
+        Return Math.Abs(Sm / 2)
     End Function
     ''' <summary>
     ''' Same sum as AreaCal, taken over the start points of a line list. Each line's start has to be
     ''' a vertex of the outline; end points are not read.
     ''' </summary>
     Public Function AreaCal2(stLine() As Hairetsu.Line) As Double
-        Dim DblArea As Double
         Dim Sm As Double
         Dim N As Integer
         Dim x1 As Double, y0 As Double, y2 As Double
@@ -65,8 +62,7 @@ Module ModelWork
         Next i
         ' Left signed. Counter-clockwise travel in a y-up frame gives a positive value, and
         ' callers apply Abs themselves where they need it.
-        DblArea = Sm / 2
-        Return DblArea
+        Return Sm / 2
     End Function
     ''' <summary>
     ''' Returns num + 1 entries holding 0..num in random order (Fisher–Yates). A negative num gives
@@ -112,7 +108,7 @@ Module ModelWork
         Dim RngJ As Integer, RngI As Integer, RngIr As Integer, JNum1r As Integer, INum2r As Integer, JNum2r As Integer
         Dim stPltLnOt() As Hairetsu.POINT
         Dim TstDel As Integer, TstDel2 As Integer
-        Dim LineCalFlg As Integer
+        Dim PntCnt As Integer
         Dim JNum As Integer = 0, LineCheck As Integer, LineCheck2 As Integer
         Dim MinR1 As Integer = 0
         Dim InRangePA As Integer, InRange1 As Integer
@@ -121,55 +117,55 @@ Module ModelWork
         Dim chkLine2L As New List(Of Integer)
         Dim iDel2 As New List(Of Integer)
         Dim LsrPlgLnLst As New List(Of Integer)
-        Dim GamenHaba As Integer
-        Dim GamenTakasa As Integer
-        Dim nihed() As Integer
+        Dim InRngUB As Integer
+        Dim InPntUB As Integer
+        Dim RndmJun() As Integer
         Dim RndmBng As Integer, RndmEnd As Integer
         Dim TstPN As Integer
         Dim AdRange2 As Integer
-        Dim Array1 As Integer
+        Dim RvsIdx As Integer
         Dim RowEnd As Integer
         Dim EndRangeFlg As Integer
         Dim RndmObj As New System.Random()
         Dim errflg As DialogResult
 
-        ' These are upper bounds, not counts: three inner outlines give GamenHaba = 2.
-        GamenHaba = UBound(Hairetsu.stPolylineIn, 1)
-        GamenTakasa = UBound(Hairetsu.stPolylineIn, 2)
+        ' These are upper bounds, not counts: three inner outlines give InRngUB = 2.
+        InRngUB = UBound(Hairetsu.stPolylineIn, 1)
+        InPntUB = UBound(Hairetsu.stPolylineIn, 2)
         NN = UBound(Hairetsu.stPolylineOt, 1)
 
-        ' Row JNum of stRange1 receives the JNum-th carved piece, and the column bound GamenTakasa
+        ' Row JNum of stRange1 receives the JNum-th carved piece, and the column bound InPntUB
         ' * NN + 1000 has to hold every point of one piece.
-        ReDim Hairetsu.stIrekoRange(Num).stRange1(GamenHaba, GamenTakasa * NN + 1000)
+        ReDim Hairetsu.stIrekoRange(Num).stRange1(InRngUB, InPntUB * NN + 1000)
 
-        ' RndmBng..RndmEnd always spans GamenHaba + 1 values of m. Random.Next(GamenHaba) returns
-        ' 0..GamenHaba - 1, and 0 when GamenHaba is 0. Any other RndmFlg leaves both bounds at 0,
+        ' RndmBng..RndmEnd always spans InRngUB + 1 values of m. Random.Next(InRngUB) returns
+        ' 0..InRngUB - 1, and 0 when InRngUB is 0. Any other RndmFlg leaves both bounds at 0,
         ' so only one pass runs.
         If RndmFlg = 0 Then
             RndmBng = 0
-            RndmEnd = GamenHaba
+            RndmEnd = InRngUB
         ElseIf RndmFlg = 1 Then
-            RndmBng = RndmObj.Next(GamenHaba)
-            RndmEnd = RndmBng + GamenHaba
+            RndmBng = RndmObj.Next(InRngUB)
+            RndmEnd = RndmBng + InRngUB
         End If
 
         LsrPlgLnLst.Clear()
         JNum = 0
         EndRangeFlg = 0
         For m = RndmBng To RndmEnd
-            If GamenHaba > -1 Then
-                ' With RndmFlg = 1, nihed is a fresh shuffle of 0..GamenHaba on every m. With
+            If InRngUB > -1 Then
+                ' With RndmFlg = 1, RndmJun is a fresh shuffle of 0..InRngUB on every m. With
                 ' RndmFlg = 0 it stays all zeros and is not read.
-                ReDim nihed(GamenHaba)
+                ReDim RndmJun(InRngUB)
                 If RndmFlg = 1 Then
                     k = 0
-                    For Each Rno In RndmAry(GamenHaba)
-                        nihed(k) = Rno
+                    For Each Rno In RndmAry(InRngUB)
+                        RndmJun(k) = Rno
                         k += 1
                     Next
                 End If
             Else
-                ReDim nihed(0)
+                ReDim RndmJun(0)
             End If
 
             ' Only the first pass, and passes that follow a failed one, do any work. A pass that
@@ -180,26 +176,26 @@ Module ModelWork
                 ' so this fires only on a retry. Both exits leave EndRangeFlg at 1. Once all but
                 ' at most one inner outline has been carved, a further failure therefore ends the
                 ' run as failed.
-                If GamenHaba <> 0 And (LsrPlgLnLst.Count >= GamenHaba Or JNum > GamenHaba) Then
-                    If UBound(Hairetsu.stIrekoRange(Num).stRange2, 1) = GamenHaba Then
+                If InRngUB <> 0 And (LsrPlgLnLst.Count >= InRngUB Or JNum > InRngUB) Then
+                    If UBound(Hairetsu.stIrekoRange(Num).stRange2, 1) = InRngUB Then
                         Exit For
                     End If
                     EndRangeFlg = 1
                     Exit For
                 End If
                 EndRangeFlg = 0
-                For n = 0 To GamenHaba
+                For n = 0 To InRngUB
                     If RndmFlg = 0 Then
                         k = n
                     ElseIf RndmFlg = 1 Then
-                        k = nihed(n)
+                        k = RndmJun(n)
                     End If
-                    ' TstDel is k + m wrapped into 0..GamenHaba. With GamenHaba = 3, m = 2 and
-                    ' k = 3, the sum 5 wraps to 1. With RndmFlg = 1, m runs up to 2 * GamenHaba - 1,
-                    ' so the sum can pass 2 * GamenHaba + 1 and needs the remainder, not a single
+                    ' TstDel is k + m wrapped into 0..InRngUB. With InRngUB = 3, m = 2 and
+                    ' k = 3, the sum 5 wraps to 1. With RndmFlg = 1, m runs up to 2 * InRngUB - 1,
+                    ' so the sum can pass 2 * InRngUB + 1 and needs the remainder, not a single
                     ' subtraction.
-                    If k + m > GamenHaba Then
-                        TstDel = (k + m) Mod (GamenHaba + 1)
+                    If k + m > InRngUB Then
+                        TstDel = (k + m) Mod (InRngUB + 1)
                     Else
                         TstDel = k + m
                     End If
@@ -237,18 +233,18 @@ Module ModelWork
                             End If
                         End If
 
-                        ' From here on GamenTakasa is reused as the last vertex index of inner
+                        ' From here on InPntUB is reused as the last vertex index of inner
                         ' outline TstDel. A row ends at its first (0, 0) point, so a real vertex
                         ' exactly at the origin cuts the outline short, and a row that starts with
                         ' (0, 0) gives -1.
-                        GamenTakasa = -1
+                        InPntUB = -1
                         For j = 0 To UBound(Hairetsu.stPolylineIn, 2)
                             ptCndiX1 = Hairetsu.stPolylineIn(TstDel, j).ptX
                             ptCndiY1 = Hairetsu.stPolylineIn(TstDel, j).ptY
                             If ptCndiX1 = 0# And ptCndiY1 = 0# Then
                                 Exit For
                             End If
-                            GamenTakasa = GamenTakasa + 1
+                            InPntUB = InPntUB + 1
                         Next j
 
                         ' Each completed bridge pair goes into stCandiLine(MinR1). RngJ counts the
@@ -262,7 +258,7 @@ Module ModelWork
                         ' A first bridge still pending at the end of one pass is completed from
                         ' the start of the next pass, so Inum2 can be smaller than Inum1.
                         For RngI = 0 To NN
-                            For j = 0 To GamenTakasa
+                            For j = 0 To InPntUB
                                 ' chkLine2 gets 0 once a first bridge has been taken from the last
                                 ' inner vertex. From then on no further bridge is searched for in
                                 ' this attempt, and the half-filled entry at MinR1 is dropped by
@@ -289,11 +285,11 @@ Module ModelWork
                                                 ' from any of the three tests rejects it; the value
                                                 ' left in LineCheck only records which test was last
                                                 ' to hit.
-                                                For Test2 = 0 To GamenHaba
+                                                For ChkIdx = 0 To InRngUB
                                                     RowEnd = -1
                                                     For i = 0 To UBound(Hairetsu.stPolylineIn, 2)
-                                                        ptLine3X = Hairetsu.stPolylineIn(Test2, i).ptX
-                                                        ptLine3Y = Hairetsu.stPolylineIn(Test2, i).ptY
+                                                        ptLine3X = Hairetsu.stPolylineIn(ChkIdx, i).ptX
+                                                        ptLine3Y = Hairetsu.stPolylineIn(ChkIdx, i).ptY
                                                         If ptLine3X = 0# And ptLine3Y = 0# Then
                                                             Exit For
                                                         End If
@@ -301,15 +297,15 @@ Module ModelWork
                                                     Next i
                                                     For i = 0 To RowEnd
                                                         If i <> RowEnd Then
-                                                            ptLine1X = Hairetsu.stPolylineIn(Test2, i).ptX
-                                                            ptLine1Y = Hairetsu.stPolylineIn(Test2, i).ptY
-                                                            ptLine2X = Hairetsu.stPolylineIn(Test2, i + 1).ptX
-                                                            ptLine2Y = Hairetsu.stPolylineIn(Test2, i + 1).ptY
+                                                            ptLine1X = Hairetsu.stPolylineIn(ChkIdx, i).ptX
+                                                            ptLine1Y = Hairetsu.stPolylineIn(ChkIdx, i).ptY
+                                                            ptLine2X = Hairetsu.stPolylineIn(ChkIdx, i + 1).ptX
+                                                            ptLine2Y = Hairetsu.stPolylineIn(ChkIdx, i + 1).ptY
                                                         Else
-                                                            ptLine1X = Hairetsu.stPolylineIn(Test2, 0).ptX
-                                                            ptLine1Y = Hairetsu.stPolylineIn(Test2, 0).ptY
-                                                            ptLine2X = Hairetsu.stPolylineIn(Test2, RowEnd).ptX
-                                                            ptLine2Y = Hairetsu.stPolylineIn(Test2, RowEnd).ptY
+                                                            ptLine1X = Hairetsu.stPolylineIn(ChkIdx, 0).ptX
+                                                            ptLine1Y = Hairetsu.stPolylineIn(ChkIdx, 0).ptY
+                                                            ptLine2X = Hairetsu.stPolylineIn(ChkIdx, RowEnd).ptX
+                                                            ptLine2Y = Hairetsu.stPolylineIn(ChkIdx, RowEnd).ptY
                                                         End If
 
                                                         If Hairetsu.MyCal.JdgLineIntSec(ptCndiX1, ptCndiY1, ptCndiX2, ptCndiY2, ptLine1X, ptLine1Y, ptLine2X, ptLine2Y) = True Then
@@ -328,17 +324,17 @@ Module ModelWork
                                                             End If
                                                         End If
                                                     Next i
-                                                Next Test2
+                                                Next ChkIdx
 
                                                 ' The bridge must also not cross any edge of the
                                                 ' outline being carved, wrap-around edge included.
                                                 LineCheck2 = 0
-                                                For Test2 = 0 To NN
-                                                    If Test2 <> NN Then
-                                                        ptLine1X = stPltLnOt(Test2).ptX
-                                                        ptLine1Y = stPltLnOt(Test2).ptY
-                                                        ptLine2X = stPltLnOt(Test2 + 1).ptX
-                                                        ptLine2Y = stPltLnOt(Test2 + 1).ptY
+                                                For ChkIdx = 0 To NN
+                                                    If ChkIdx <> NN Then
+                                                        ptLine1X = stPltLnOt(ChkIdx).ptX
+                                                        ptLine1Y = stPltLnOt(ChkIdx).ptY
+                                                        ptLine2X = stPltLnOt(ChkIdx + 1).ptX
+                                                        ptLine2Y = stPltLnOt(ChkIdx + 1).ptY
                                                     Else
                                                         ptLine1X = stPltLnOt(NN).ptX
                                                         ptLine1Y = stPltLnOt(NN).ptY
@@ -396,7 +392,7 @@ Module ModelWork
                                                         ' After a first bridge, the search moves on to the
                                                         ' next inner vertex, so within one pass the second
                                                         ' bridge starts at a later vertex than the first.
-                                                        If j <> GamenTakasa Then Exit For
+                                                        If j <> InPntUB Then Exit For
                                                         chkLine2.Add(0)
                                                         Exit For
                                                     ElseIf RngJ = 2 Then
@@ -435,12 +431,12 @@ Module ModelWork
                         TstPN = 0
                         ' Each candidate pair becomes a closed point list, in this order:
                         For AdRange = 0 To MinR1 - 1
-                            ReDim Hairetsu.stCandiRange(AdRange).Range(GamenTakasa * NN + 10)
+                            ReDim Hairetsu.stCandiRange(AdRange).Range(InPntUB * NN + 10)
                             RngIr = Hairetsu.stCandiLine(AdRange).Inum1
                             INum2r = Hairetsu.stCandiLine(AdRange).Inum2
                             JNum1r = Hairetsu.stCandiLine(AdRange).Jnum1
                             JNum2r = Hairetsu.stCandiLine(AdRange).Jnum2
-                            LineCalFlg = 0
+                            PntCnt = 0
                             Hairetsu.stCandiRange(AdRange).Range(0).ptX = Hairetsu.stCandiLine(AdRange).CnctLine1.StPoint.ptX
                             Hairetsu.stCandiRange(AdRange).Range(0).ptY = Hairetsu.stCandiLine(AdRange).CnctLine1.StPoint.ptY
                             Hairetsu.stCandiRange(AdRange).Range(1).ptX = Hairetsu.stCandiLine(AdRange).CnctLine1.EnPoint.ptX
@@ -452,66 +448,66 @@ Module ModelWork
                             If JNum1r < JNum2r Then
                                 For CnctRange1 = 0 To NN
                                     If CnctRange1 > JNum1r And CnctRange1 < JNum2r Then
-                                        Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptX = stPltLnOt(CnctRange1).ptX
-                                        Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptY = stPltLnOt(CnctRange1).ptY
-                                        LineCalFlg = LineCalFlg + 1
+                                        Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptX = stPltLnOt(CnctRange1).ptX
+                                        Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptY = stPltLnOt(CnctRange1).ptY
+                                        PntCnt = PntCnt + 1
                                     End If
                                 Next
                             Else
                                 For CnctRange1 = 0 To NN
                                     If CnctRange1 > JNum1r Then
-                                        Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptX = stPltLnOt(CnctRange1).ptX
-                                        Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptY = stPltLnOt(CnctRange1).ptY
-                                        LineCalFlg = LineCalFlg + 1
+                                        Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptX = stPltLnOt(CnctRange1).ptX
+                                        Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptY = stPltLnOt(CnctRange1).ptY
+                                        PntCnt = PntCnt + 1
                                     End If
                                 Next
                                 For CnctRange1 = 0 To JNum2r
-                                    Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptX = stPltLnOt(CnctRange1).ptX
-                                    Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptY = stPltLnOt(CnctRange1).ptY
-                                    LineCalFlg = LineCalFlg + 1
+                                    Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptX = stPltLnOt(CnctRange1).ptX
+                                    Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptY = stPltLnOt(CnctRange1).ptY
+                                    PntCnt = PntCnt + 1
                                 Next
                             End If
-                            Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptX = Hairetsu.stCandiLine(AdRange).CnctLine2.EnPoint.ptX
-                            Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptY = Hairetsu.stCandiLine(AdRange).CnctLine2.EnPoint.ptY
-                            LineCalFlg = LineCalFlg + 1
-                            Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptX = Hairetsu.stCandiLine(AdRange).CnctLine2.StPoint.ptX
-                            Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptY = Hairetsu.stCandiLine(AdRange).CnctLine2.StPoint.ptY
-                            LineCalFlg = LineCalFlg + 1
+                            Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptX = Hairetsu.stCandiLine(AdRange).CnctLine2.EnPoint.ptX
+                            Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptY = Hairetsu.stCandiLine(AdRange).CnctLine2.EnPoint.ptY
+                            PntCnt = PntCnt + 1
+                            Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptX = Hairetsu.stCandiLine(AdRange).CnctLine2.StPoint.ptX
+                            Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptY = Hairetsu.stCandiLine(AdRange).CnctLine2.StPoint.ptY
+                            PntCnt = PntCnt + 1
                             ' Inner vertices are added in descending index order. Example: Inum1 =
                             ' 1 and Inum2 = 4 add 3, then 2. Inum1 = 4 and Inum2 = 1, with last
                             ' index 5, add 0, then 5.
                             If INum2r > RngIr Then
                                 '正順
-                                For x = 0 To GamenTakasa
-                                    Array1 = GamenTakasa - x
-                                    If Array1 > RngIr And Array1 < INum2r Then
-                                        Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptX = Hairetsu.stPolylineIn(TstDel, Array1).ptX
-                                        Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptY = Hairetsu.stPolylineIn(TstDel, Array1).ptY
-                                        LineCalFlg = LineCalFlg + 1
+                                For x = 0 To InPntUB
+                                    RvsIdx = InPntUB - x
+                                    If RvsIdx > RngIr And RvsIdx < INum2r Then
+                                        Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptX = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptX
+                                        Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptY = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptY
+                                        PntCnt = PntCnt + 1
                                     End If
                                 Next x
                             Else
                                 '逆順
-                                For x = 0 To GamenTakasa
-                                    Array1 = GamenTakasa - x
-                                    If Array1 < INum2r Then
-                                        Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptX = Hairetsu.stPolylineIn(TstDel, Array1).ptX
-                                        Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptY = Hairetsu.stPolylineIn(TstDel, Array1).ptY
-                                        LineCalFlg = LineCalFlg + 1
+                                For x = 0 To InPntUB
+                                    RvsIdx = InPntUB - x
+                                    If RvsIdx < INum2r Then
+                                        Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptX = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptX
+                                        Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptY = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptY
+                                        PntCnt = PntCnt + 1
                                     End If
                                 Next x
-                                For x = 0 To GamenTakasa
-                                    Array1 = GamenTakasa - x
-                                    If Array1 > RngIr Then
-                                        Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptX = Hairetsu.stPolylineIn(TstDel, Array1).ptX
-                                        Hairetsu.stCandiRange(AdRange).Range(2 + LineCalFlg).ptY = Hairetsu.stPolylineIn(TstDel, Array1).ptY
-                                        LineCalFlg = LineCalFlg + 1
+                                For x = 0 To InPntUB
+                                    RvsIdx = InPntUB - x
+                                    If RvsIdx > RngIr Then
+                                        Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptX = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptX
+                                        Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptY = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptY
+                                        PntCnt = PntCnt + 1
                                     End If
                                 Next x
                             End If
-                            ' Trims Range to exactly 2 + LineCalFlg points; TstDel2 is then its
+                            ' Trims Range to exactly 2 + PntCnt points; TstDel2 is then its
                             ' last index.
-                            ReDim Preserve Hairetsu.stCandiRange(AdRange).Range(1 + LineCalFlg)
+                            ReDim Preserve Hairetsu.stCandiRange(AdRange).Range(1 + PntCnt)
                             TstDel2 = UBound(Hairetsu.stCandiRange(AdRange).Range, 1)
                             Calculation2D.LineBoundary(TstDel2)
 
@@ -537,11 +533,11 @@ Module ModelWork
                             Next i
                             ' A piece is rejected when JdgPntInPoly3 returns True for any vertex
                             ' of any other inner outline. Columns are read up to this outline's
-                            ' GamenTakasa, not each other row's own length.
+                            ' InPntUB, not each other row's own length.
                             InRange1 = 0
-                            For x = 0 To GamenHaba
+                            For x = 0 To InRngUB
                                 If TstDel <> x Then
-                                    For y = 0 To GamenTakasa
+                                    For y = 0 To InPntUB
                                         ptLine3X = Hairetsu.stPolylineIn(x, y).ptX
                                         ptLine3Y = Hairetsu.stPolylineIn(x, y).ptY
                                         If Hairetsu.MyCal.JdgPntInPoly3(ptLine3X, ptLine3Y) = True Then
@@ -561,9 +557,9 @@ Module ModelWork
                                 JNum2r = Hairetsu.stCandiLine(AdRange).Jnum2
                                 Hairetsu.CnctLine1 = Hairetsu.stCandiLine(AdRange).CnctLine1
                                 Hairetsu.CnctLine2 = Hairetsu.stCandiLine(AdRange).CnctLine2
-                                ' Copies all 2 + LineCalFlg points of the piece into row JNum of
+                                ' Copies all 2 + PntCnt points of the piece into row JNum of
                                 ' stRange1.
-                                For i = 0 To 2 + LineCalFlg - 1
+                                For i = 0 To 2 + PntCnt - 1
                                     Hairetsu.stIrekoRange(Num).stRange1(JNum, i).ptX = Hairetsu.stCandiRange(AdRange).Range(i).ptX
                                     Hairetsu.stIrekoRange(Num).stRange1(JNum, i).ptY = Hairetsu.stCandiRange(AdRange).Range(i).ptY
                                     If LsrPlgLnLst.Contains(TstDel) = False Then LsrPlgLnLst.Add(TstDel)
@@ -586,8 +582,8 @@ Module ModelWork
                         ' the inner vertices on the other side of Inum1..Inum2. Piece and
                         ' remainder share both bridges, so together they cover the carved outline
                         ' minus inner outline TstDel.
-                        LineCalFlg = 0
-                        ReDim Hairetsu.stIrekoRange(Num).stRange2(GamenTakasa * GamenTakasa + NN * 10 + 100)
+                        PntCnt = 0
+                        ReDim Hairetsu.stIrekoRange(Num).stRange2(InPntUB * InPntUB + NN * 10 + 100)
                         Hairetsu.stIrekoRange(Num).stRange2(0).ptX = Hairetsu.CnctLine2.StPoint.ptX
                         Hairetsu.stIrekoRange(Num).stRange2(0).ptY = Hairetsu.CnctLine2.StPoint.ptY
                         Hairetsu.stIrekoRange(Num).stRange2(1).ptX = Hairetsu.CnctLine2.EnPoint.ptX
@@ -596,67 +592,67 @@ Module ModelWork
                         If JNum2r < JNum1r Then
                             For CnctRange1 = 0 To NN
                                 If CnctRange1 > JNum2r And CnctRange1 < JNum1r Then
-                                    Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptX = stPltLnOt(CnctRange1).ptX
-                                    Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptY = stPltLnOt(CnctRange1).ptY
-                                    LineCalFlg = LineCalFlg + 1
+                                    Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptX = stPltLnOt(CnctRange1).ptX
+                                    Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptY = stPltLnOt(CnctRange1).ptY
+                                    PntCnt = PntCnt + 1
                                 End If
                             Next
                         Else
                             For CnctRange1 = 0 To NN
                                 If CnctRange1 > JNum2r Then
-                                    Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptX = stPltLnOt(CnctRange1).ptX
-                                    Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptY = stPltLnOt(CnctRange1).ptY
-                                    LineCalFlg = LineCalFlg + 1
+                                    Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptX = stPltLnOt(CnctRange1).ptX
+                                    Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptY = stPltLnOt(CnctRange1).ptY
+                                    PntCnt = PntCnt + 1
                                 End If
                             Next
                             For CnctRange1 = 0 To JNum1r
-                                Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptX = stPltLnOt(CnctRange1).ptX
-                                Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptY = stPltLnOt(CnctRange1).ptY
-                                LineCalFlg = LineCalFlg + 1
+                                Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptX = stPltLnOt(CnctRange1).ptX
+                                Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptY = stPltLnOt(CnctRange1).ptY
+                                PntCnt = PntCnt + 1
                             Next
                         End If
-                        Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptX = Hairetsu.CnctLine1.EnPoint.ptX
-                        Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptY = Hairetsu.CnctLine1.EnPoint.ptY
-                        LineCalFlg = LineCalFlg + 1
-                        Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptX = Hairetsu.CnctLine1.StPoint.ptX
-                        Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptY = Hairetsu.CnctLine1.StPoint.ptY
-                        LineCalFlg = LineCalFlg + 1
+                        Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptX = Hairetsu.CnctLine1.EnPoint.ptX
+                        Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptY = Hairetsu.CnctLine1.EnPoint.ptY
+                        PntCnt = PntCnt + 1
+                        Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptX = Hairetsu.CnctLine1.StPoint.ptX
+                        Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptY = Hairetsu.CnctLine1.StPoint.ptY
+                        PntCnt = PntCnt + 1
 
                         ' Same descending walk as for the piece, over the complementary index
                         ' range. Example with last index 5: Inum1 = 1 and Inum2 = 4 add 0, then 5,
                         ' where the piece took 3 and 2.
                         If RngIr > INum2r Then
                             '正順
-                            For x = 0 To GamenTakasa
-                                Array1 = GamenTakasa - x
-                                If Array1 > INum2r And Array1 < RngIr Then
-                                    Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptX = Hairetsu.stPolylineIn(TstDel, Array1).ptX
-                                    Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptY = Hairetsu.stPolylineIn(TstDel, Array1).ptY
-                                    LineCalFlg = LineCalFlg + 1
+                            For x = 0 To InPntUB
+                                RvsIdx = InPntUB - x
+                                If RvsIdx > INum2r And RvsIdx < RngIr Then
+                                    Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptX = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptX
+                                    Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptY = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptY
+                                    PntCnt = PntCnt + 1
                                 End If
                             Next x
                         Else
                             '逆順
-                            For x = 0 To GamenTakasa
-                                Array1 = GamenTakasa - x
-                                If Array1 < RngIr Then
-                                    Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptX = Hairetsu.stPolylineIn(TstDel, Array1).ptX
-                                    Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptY = Hairetsu.stPolylineIn(TstDel, Array1).ptY
-                                    LineCalFlg = LineCalFlg + 1
+                            For x = 0 To InPntUB
+                                RvsIdx = InPntUB - x
+                                If RvsIdx < RngIr Then
+                                    Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptX = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptX
+                                    Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptY = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptY
+                                    PntCnt = PntCnt + 1
                                 End If
                             Next x
-                            For x = 0 To GamenTakasa
-                                Array1 = GamenTakasa - x
-                                If Array1 > INum2r Then
-                                    Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptX = Hairetsu.stPolylineIn(TstDel, Array1).ptX
-                                    Hairetsu.stIrekoRange(Num).stRange2(2 + LineCalFlg).ptY = Hairetsu.stPolylineIn(TstDel, Array1).ptY
-                                    LineCalFlg = LineCalFlg + 1
+                            For x = 0 To InPntUB
+                                RvsIdx = InPntUB - x
+                                If RvsIdx > INum2r Then
+                                    Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptX = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptX
+                                    Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptY = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptY
+                                    PntCnt = PntCnt + 1
                                 End If
                             Next x
                         End If
-                        ' Trims stRange2 to its 2 + LineCalFlg points; the next attempt reads its
+                        ' Trims stRange2 to its 2 + PntCnt points; the next attempt reads its
                         ' upper bound as NN.
-                        ReDim Preserve Hairetsu.stIrekoRange(Num).stRange2(1 + LineCalFlg)
+                        ReDim Preserve Hairetsu.stIrekoRange(Num).stRange2(1 + PntCnt)
 
                     End If
                 Next n
@@ -665,7 +661,7 @@ Module ModelWork
         ' Any answer but Yes asks the application to exit. Application.Exit returns to the caller,
         ' so the reset below still runs and LstFlg still comes back False.
         If EndRangeFlg = 1 Then
-            errflg = MessageBox.Show("領域が複雑なためパラメーターを変えて再試行します。 " & CStr(ChrngCnt + 1) & "回目", "通知",
+            errflg = MessageBox.Show("領域が複雑なためパラメーターを変えて再試行します。 " & (ChrngCnt + 1) & "回目", "通知",
                             MessageBoxButtons.YesNo, MessageBoxIcon.Error)
             If errflg <> DialogResult.Yes Then Application.Exit()
             ' The partial remainder is discarded.
@@ -682,7 +678,7 @@ Module ModelWork
     Public Sub SansyaMain(ByVal stStrtPoly() As Hairetsu.POINT, ByRef ChckFlg As Integer)
         Dim stPltLnOt() As Hairetsu.POINT
         Dim Cndi1X As Double, Cndi1Y As Double, Cndi2X As Double, Cndi2Y As Double, Cndi3X As Double, Cndi3Y As Double
-        Dim cndi1R As Double, JNum As Integer, NNum As Integer, LoopCnt As Integer
+        Dim cndi1R As Double, JNum As Integer, NNum As Integer, LoopFlg As Integer
         Dim strt As Integer, k As Integer
         Dim stTestMenseki As Double, stCutMenseki As Double, stTriMenseki As Double
         Dim PosCndiX As Double, PosCndiY As Double
@@ -721,15 +717,15 @@ Module ModelWork
                     stTestMenseki = AreaCal(stStrtPoly)
 
                     k = UBound(stStrtPoly)
-                    LoopCnt = 1
+                    LoopFlg = 1
                     stTopAry.Clear()
                     If k > 2 Then
                         ' Vertices are tried farthest from the origin first, by the largest x² +
-                        ' y². stTopAry keeps tried ones from being picked again. LoopCnt = 1 means
+                        ' y². stTopAry keeps tried ones from being picked again. LoopFlg = 1 means
                         ' the current try failed and another vertex is needed.
                         For t = 0 To k
-                            If LoopCnt = 1.0# Then
-                                LoopCnt = 0.0#
+                            If LoopFlg = 1 Then
+                                LoopFlg = 0
                                 PosCndiX = 0.0#
                                 For i = 0 To k
                                     If stTopAry.Contains(i) = False Then
@@ -799,18 +795,18 @@ Module ModelWork
                                                     JNum = 1
                                                 End If
                                                 If JNum = 0 Then
-                                                    LoopCnt = 1.0#
+                                                    LoopFlg = 1
                                                 End If
                                             End If
                                         Next
 
-                                        If LoopCnt = 0.0# Then
+                                        If LoopFlg = 0 Then
                                             Hairetsu.stTriAngle(l).TopPnt = stStrtPoly(0)
                                             Hairetsu.stTriAngle(l).BasePntA = stStrtPoly(k)
                                             Hairetsu.stTriAngle(l).BasePntB = stStrtPoly(1)
                                         End If
                                     Else
-                                        LoopCnt = 1.0#
+                                        LoopFlg = 1
                                     End If
                                 ElseIf strt = k Then
                                     Cndi1X = stStrtPoly(k - 1).ptX
@@ -844,17 +840,17 @@ Module ModelWork
                                                     JNum = 1
                                                 End If
                                                 If JNum = 0 Then
-                                                    LoopCnt = 1.0#
+                                                    LoopFlg = 1
                                                 End If
                                             End If
                                         Next
-                                        If LoopCnt = 0.0# Then
+                                        If LoopFlg = 0 Then
                                             Hairetsu.stTriAngle(l).TopPnt = stStrtPoly(k)
                                             Hairetsu.stTriAngle(l).BasePntA = stStrtPoly(k - 1)
                                             Hairetsu.stTriAngle(l).BasePntB = stStrtPoly(0)
                                         End If
                                     Else
-                                        LoopCnt = 1.0#
+                                        LoopFlg = 1
                                     End If
                                 Else
                                     Cndi1X = stStrtPoly(strt - 1).ptX
@@ -888,17 +884,17 @@ Module ModelWork
                                                     JNum = 1
                                                 End If
                                                 If JNum = 0 Then
-                                                    LoopCnt = 1.0#
+                                                    LoopFlg = 1
                                                 End If
                                             End If
                                         Next
-                                        If LoopCnt = 0.0# Then
+                                        If LoopFlg = 0 Then
                                             Hairetsu.stTriAngle(l).TopPnt = stStrtPoly(strt)
                                             Hairetsu.stTriAngle(l).BasePntA = stStrtPoly(strt - 1)
                                             Hairetsu.stTriAngle(l).BasePntB = stStrtPoly(strt + 1)
                                         End If
                                     Else
-                                        LoopCnt = 1.0#
+                                        LoopFlg = 1
                                     End If
                                 End If
                             End If
@@ -906,8 +902,8 @@ Module ModelWork
                         ' Runs only if the first loop ended without a valid cut, continuing with
                         ' the same stTopAry.
                         For t = 0 To k
-                            If LoopCnt = 1.0# Then
-                                LoopCnt = 0.0#
+                            If LoopFlg = 1 Then
+                                LoopFlg = 0
                                 PosCndiX = 0.0#
                                 For i = 0 To k
                                     If stTopAry.Contains(i) = False Then
@@ -964,17 +960,17 @@ Module ModelWork
                                                     JNum = 1
                                                 End If
                                                 If JNum = 0 Then
-                                                    LoopCnt = 1.0#
+                                                    LoopFlg = 1
                                                 End If
                                             End If
                                         Next
-                                        If LoopCnt = 0.0# Then
+                                        If LoopFlg = 0 Then
                                             Hairetsu.stTriAngle(l).TopPnt = stStrtPoly(0)
                                             Hairetsu.stTriAngle(l).BasePntA = stStrtPoly(k)
                                             Hairetsu.stTriAngle(l).BasePntB = stStrtPoly(1)
                                         End If
                                     Else
-                                        LoopCnt = 1.0#
+                                        LoopFlg = 1
                                     End If
                                 ElseIf strt = k Then
                                     Cndi1X = stStrtPoly(k - 1).ptX
@@ -1008,17 +1004,17 @@ Module ModelWork
                                                     JNum = 1
                                                 End If
                                                 If JNum = 0 Then
-                                                    LoopCnt = 1.0#
+                                                    LoopFlg = 1
                                                 End If
                                             End If
                                         Next
-                                        If LoopCnt = 0.0# Then
+                                        If LoopFlg = 0 Then
                                             Hairetsu.stTriAngle(l).TopPnt = stStrtPoly(k)
                                             Hairetsu.stTriAngle(l).BasePntA = stStrtPoly(k - 1)
                                             Hairetsu.stTriAngle(l).BasePntB = stStrtPoly(0)
                                         End If
                                     Else
-                                        LoopCnt = 1.0#
+                                        LoopFlg = 1
                                     End If
                                 Else
                                     Cndi1X = stStrtPoly(strt - 1).ptX
@@ -1052,17 +1048,17 @@ Module ModelWork
                                                     JNum = 1
                                                 End If
                                                 If JNum = 0 Then
-                                                    LoopCnt = 1.0#
+                                                    LoopFlg = 1
                                                 End If
                                             End If
                                         Next
-                                        If LoopCnt = 0.0# Then
+                                        If LoopFlg = 0 Then
                                             Hairetsu.stTriAngle(l).TopPnt = stStrtPoly(strt)
                                             Hairetsu.stTriAngle(l).BasePntA = stStrtPoly(strt - 1)
                                             Hairetsu.stTriAngle(l).BasePntB = stStrtPoly(strt + 1)
                                         End If
                                     Else
-                                        LoopCnt = 1.0#
+                                        LoopFlg = 1
                                     End If
                                 End If
                             End If
@@ -1071,7 +1067,7 @@ Module ModelWork
                         ' Without a valid cut, the polygon is left as it is and stTriAngle(l)
                         ' keeps zero points. The area total then falls short, and the random phase
                         ' follows.
-                        If LoopCnt = 0.0# Then
+                        If LoopFlg = 0 Then
                             ReDim stTestLnAry(k - 1)
                             JNum = 0
                             For i = 0 To k
@@ -1125,25 +1121,25 @@ Module ModelWork
             ' than the best so far.
             If ChckFlg = -1 Then
                 MessageBox.Show("ランダム解析を行います。" & vbNewLine & "時間がかかる場合があります。", "通知")
-                Dim strtBest As Integer = 1
-                Dim strtar As Double
+                Dim BestDst As Integer = 1
+                Dim MinDst As Double
                 Dim stTestAry() As Hairetsu.POINT
                 For i1 = 0 To 10
                     '実行ごとに種を変え、11回が同じ角を選ばないように
                     Dim rand As New System.Random(10000 + i1)
-                    strtar = 1000000
+                    MinDst = 1000000
                     ' Each run replaces all triangles, so it starts from the whole polygon, not from
                     ' what the first phase left.
                     stTestAry = stOrgPoly
                     For l = 0 To NNum
                         stTestMenseki = AreaCal(stTestAry)
                         k = UBound(stTestAry)
-                        LoopCnt = 1
+                        LoopFlg = 1
                         stTopAry.Clear()
                         If k > 2 Then
                             For t = 0 To 1000
-                                If LoopCnt = 1.0# Then
-                                    LoopCnt = 0.0#
+                                If LoopFlg = 1 Then
+                                    LoopFlg = 0
                                     strt = -1
                                     ' Up to 100 draws for an untried vertex. If every draw hits a
                                     ' tried one, vertex 1 is used even if it was tried.
@@ -1199,18 +1195,18 @@ Module ModelWork
                                                         JNum = 1
                                                     End If
                                                     If JNum = 0 Then
-                                                        LoopCnt = 1.0#
+                                                        LoopFlg = 1
                                                     End If
                                                 End If
                                             Next
 
-                                            If LoopCnt = 0.0# Then
+                                            If LoopFlg = 0 Then
                                                 stTriLn(l).TopPnt = stTestAry(0)
                                                 stTriLn(l).BasePntA = stTestAry(k)
                                                 stTriLn(l).BasePntB = stTestAry(1)
                                             End If
                                         Else
-                                            LoopCnt = 1.0#
+                                            LoopFlg = 1
                                         End If
                                     ElseIf strt = k Then
                                         Cndi1X = stTestAry(k - 1).ptX
@@ -1244,17 +1240,17 @@ Module ModelWork
                                                         JNum = 1
                                                     End If
                                                     If JNum = 0 Then
-                                                        LoopCnt = 1.0#
+                                                        LoopFlg = 1
                                                     End If
                                                 End If
                                             Next
-                                            If LoopCnt = 0.0# Then
+                                            If LoopFlg = 0 Then
                                                 stTriLn(l).TopPnt = stTestAry(k)
                                                 stTriLn(l).BasePntA = stTestAry(k - 1)
                                                 stTriLn(l).BasePntB = stTestAry(0)
                                             End If
                                         Else
-                                            LoopCnt = 1.0#
+                                            LoopFlg = 1
                                         End If
                                     Else
                                         Cndi1X = stTestAry(strt - 1).ptX
@@ -1288,22 +1284,22 @@ Module ModelWork
                                                         JNum = 1
                                                     End If
                                                     If JNum = 0 Then
-                                                        LoopCnt = 1.0#
+                                                        LoopFlg = 1
                                                     End If
                                                 End If
                                             Next
-                                            If LoopCnt = 0.0# Then
+                                            If LoopFlg = 0 Then
                                                 stTriLn(l).TopPnt = stTestAry(strt)
                                                 stTriLn(l).BasePntA = stTestAry(strt - 1)
                                                 stTriLn(l).BasePntB = stTestAry(strt + 1)
                                             End If
                                         Else
-                                            LoopCnt = 1.0#
+                                            LoopFlg = 1
                                         End If
                                     End If
                                 End If
                             Next
-                            If LoopCnt = 0.0# Then
+                            If LoopFlg = 0 Then
                                 ReDim stTestLnAry(k - 1)
                                 JNum = 0
                                 For i = 0 To k
@@ -1323,11 +1319,11 @@ Module ModelWork
                                 Cndi3Y = stTriLn(l).BasePntB.ptY
 
                                 'ぐちゃぐちゃが無いかをチェック
-                                Dim Diffar2 As Double = Hairetsu.MyCal.LineSegDst(Cndi1X, Cndi1Y, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y)
+                                Dim TriDst As Double = Hairetsu.MyCal.LineSegDst(Cndi1X, Cndi1Y, Cndi2X, Cndi2Y, Cndi3X, Cndi3Y)
 
-                                ' strtar ends as the smallest LineSegDst value among the triangles
+                                ' MinDst ends as the smallest LineSegDst value among the triangles
                                 ' cut in this run.
-                                If strtar > Diffar2 Then strtar = Diffar2
+                                If MinDst > TriDst Then MinDst = TriDst
                             End If
                         Else
                             stTriLn(NNum).TopPnt = stTestAry(0)
@@ -1335,11 +1331,11 @@ Module ModelWork
                             stTriLn(NNum).BasePntB = stTestAry(2)
                         End If
                     Next l
-                    ' strtBest starts at 1, so a run must score above 1 to be copied. It stores
+                    ' BestDst starts at 1, so a run must score above 1 to be copied. It stores
                     ' the CInt-rounded value (half to even), so a run scoring 2.3 still replaces
                     ' an earlier 2.4, which was stored as 2.
-                    If strtBest < strtar Then
-                        strtBest = CInt(strtar)
+                    If BestDst < MinDst Then
+                        BestDst = CInt(MinDst)
                         For strt = 0 To NNum
                             Hairetsu.stTriAngle(strt).TopPnt.ptX = stTriLn(strt).TopPnt.ptX
                             Hairetsu.stTriAngle(strt).TopPnt.ptY = stTriLn(strt).TopPnt.ptY
@@ -1393,8 +1389,7 @@ Module ModelWork
         Dim oncptX As Double = 0, oncptY As Double = 0, oncptX2 As Double = 0, oncptY2 As Double = 0
         Dim bckx1 As Double, bcky1 As Double, bckx2 As Double, bcky2 As Double
         Dim aryX(0) As Double, aryY(0) As Double, LineRAft As Object
-        Dim DstLn As Double = 100.0#
-        Dim DstLn2 As Single
+        Dim DstLn As Single = 100
         Dim LnChkNum As Integer, LineXn As Object
         Dim serchPnt As Integer, CnctDelNum As Integer, LineYn As Integer
         Dim Areaup As Double, AreaDw As Double
@@ -1478,7 +1473,7 @@ Module ModelWork
         End If
         ' LnChkNum is now the segment count. For example, 4 segments give 4 here and 8 slots
         ' below.
-        LnChkNum = serchPnt - 1 + 1
+        LnChkNum = serchPnt
         ReDim aryX(3)
         ReDim aryY(3)
         ' Twice the needed slots are allocated; the unused trailing slots keep (0, 0) and are
@@ -1489,7 +1484,7 @@ Module ModelWork
         stLnCnvt.Y2 = New Double(LnChkNum * 2 - 1) {}
         ' Dividing by 1,000,000 rescales the squared units, so 2,500,000 becomes 2.5. Both areas
         ' use the same scale, so only the comparison matters.
-        Areaup = Math.Abs((AreaCalC(Hairetsu.stChckLine, serchPnt - 1) / 1000000.0#))
+        Areaup = Math.Abs(AreaCalC(Hairetsu.stChckLine, serchPnt - 1) / 1000000.0#)
 
         ' For segment i - 1 and its successor (segment 0 after the last), both are shifted. The
         ' shared corner is either the point where the shifted segments already meet or the
@@ -1500,10 +1495,8 @@ Module ModelWork
             bcky1 = Hairetsu.stChckLine.Y1(i - 1)
             bckx2 = Hairetsu.stChckLine.X2(i - 1)
             bcky2 = Hairetsu.stChckLine.Y2(i - 1)
-            ' The shift distance is passed as Single.
-            DstLn2 = CSng(DstLn)
             i2 = 0
-            For Each LineRAft In Hairetsu.MyCal.VecParaMoveRight(bckx1, bcky1, bckx2, bcky2, DstLn2)
+            For Each LineRAft In Hairetsu.MyCal.VecParaMoveRight(bckx1, bcky1, bckx2, bcky2, DstLn)
                 aryX(i2) = LineRAft
                 i2 = i2 + 1
             Next LineRAft
@@ -1512,13 +1505,13 @@ Module ModelWork
             chkptX = aryX(2)
             chkptY = aryX(3)
             If i <> LnChkNum Then
-                oncptX = Hairetsu.stChckLine.X1(i - 1 + 1)
-                oncptY = Hairetsu.stChckLine.Y1(i - 1 + 1)
-                oncptX2 = Hairetsu.stChckLine.X2(i - 1 + 1)
-                oncptY2 = Hairetsu.stChckLine.Y2(i - 1 + 1)
+                oncptX = Hairetsu.stChckLine.X1(i)
+                oncptY = Hairetsu.stChckLine.Y1(i)
+                oncptX2 = Hairetsu.stChckLine.X2(i)
+                oncptY2 = Hairetsu.stChckLine.Y2(i)
                 GyouCnt = 0
                 ReDim aryX(3)
-                For Each LineXn In Hairetsu.MyCal.VecParaMoveRight(oncptX, oncptY, oncptX2, oncptY2, DstLn2)
+                For Each LineXn In Hairetsu.MyCal.VecParaMoveRight(oncptX, oncptY, oncptX2, oncptY2, DstLn)
                     aryX(GyouCnt) = LineXn
                     GyouCnt = GyouCnt + 1
                 Next LineXn
@@ -1531,8 +1524,8 @@ Module ModelWork
                 If Math.Abs(chkptX - oncptX) < 0.001 And Math.Abs(chkptY - oncptY) < 0.001 Then
                     stLnCnvt.X2(i - 1) = chkptX
                     stLnCnvt.Y2(i - 1) = chkptY
-                    stLnCnvt.X1(i - 1 + 1) = chkptX
-                    stLnCnvt.Y1(i - 1 + 1) = chkptY
+                    stLnCnvt.X1(i) = chkptX
+                    stLnCnvt.Y1(i) = chkptY
                 Else
                     j = 0
                     ' Only the first two values, x and y, are used.
@@ -1542,8 +1535,8 @@ Module ModelWork
                     Next LineXn
                     stLnCnvt.X2(i - 1) = aryY(0)
                     stLnCnvt.Y2(i - 1) = aryY(1)
-                    stLnCnvt.X1(i - 1 + 1) = aryY(0)
-                    stLnCnvt.Y1(i - 1 + 1) = aryY(1)
+                    stLnCnvt.X1(i) = aryY(0)
+                    stLnCnvt.Y1(i) = aryY(1)
                 End If
             ElseIf i = LnChkNum Then
                 '最後の辺の次は辺0
@@ -1553,7 +1546,7 @@ Module ModelWork
                 oncptY2 = Hairetsu.stChckLine.Y2(0)
                 GyouCnt = 0
                 ReDim aryX(3)
-                For Each LineXn In Hairetsu.MyCal.VecParaMoveRight(oncptX, oncptY, oncptX2, oncptY2, DstLn2)
+                For Each LineXn In Hairetsu.MyCal.VecParaMoveRight(oncptX, oncptY, oncptX2, oncptY2, DstLn)
                     aryX(GyouCnt) = LineXn
                     GyouCnt = GyouCnt + 1
                 Next LineXn
@@ -1562,8 +1555,8 @@ Module ModelWork
                 oncptX2 = aryX(2)
                 oncptY2 = aryX(3)
                 If Math.Abs(chkptX - oncptX) < 0.001 And Math.Abs(chkptY - oncptY) < 0.001 Then
-                    stLnCnvt.X2((i - 1)) = chkptX
-                    stLnCnvt.Y2((i - 1)) = chkptY
+                    stLnCnvt.X2(i - 1) = chkptX
+                    stLnCnvt.Y2(i - 1) = chkptY
                     stLnCnvt.X1(0) = chkptX
                     stLnCnvt.Y1(0) = chkptY
                 Else
@@ -1572,8 +1565,8 @@ Module ModelWork
                         aryY(j) = LineXn
                         j = j + 1
                     Next LineXn
-                    stLnCnvt.X2((i - 1)) = aryY(0)
-                    stLnCnvt.Y2((i - 1)) = aryY(1)
+                    stLnCnvt.X2(i - 1) = aryY(0)
+                    stLnCnvt.Y2(i - 1) = aryY(1)
                     stLnCnvt.X1(0) = aryY(0)
                     stLnCnvt.Y1(0) = aryY(1)
                 End If
@@ -1605,7 +1598,7 @@ Module ModelWork
 
         ' AreaCalC reads only start points, so every segment's start has to be the shared corner
         ' set above.
-        AreaDw = Math.Abs((AreaCalC(stLnCnvt, (LineYn - CnctDelNum)) / 1000000.0#))
+        AreaDw = Math.Abs(AreaCalC(stLnCnvt, LineYn - CnctDelNum) / 1000000.0#)
 
         If AreaDw > 0.0# And Areaup > AreaDw Then
             Return True
@@ -1620,7 +1613,6 @@ Module ModelWork
     ''' y-up frame gives a positive value.
     ''' </summary>
     Public Function AreaCalC(ByVal stLine As Hairetsu.LineType, ByVal PointNm As Integer) As Double
-        Dim DblArea As Double
         Dim Sm As Double
         Dim N As Integer
         Dim x1 As Double, y0 As Double, y2 As Double
@@ -1644,8 +1636,7 @@ Module ModelWork
                 Sm = Sm + (x1 * (y2 - y0))
             Next i
         End If
-        DblArea = Sm / 2
-        Return DblArea
+        Return Sm / 2
     End Function
     ''' <summary>
     ''' Builds the inset outline of the closed line list iLine at distance SetBckDst, in these
@@ -1772,10 +1763,10 @@ Module ModelWork
             OnpRX2 = aryX(2)
             OnpRY2 = aryX(3)
             If iNum <> NNumber Then
-                GRCopyX2 = iLine((iNum - 1 + 1)).StPoint.ptX
-                GRCopyY2 = iLine((iNum - 1 + 1)).StPoint.ptY
-                GRCopyX1 = iLine((iNum - 1 + 1)).EnPoint.ptX
-                GRCopyY1 = iLine((iNum - 1 + 1)).EnPoint.ptY
+                GRCopyX2 = iLine(iNum).StPoint.ptX
+                GRCopyY2 = iLine(iNum).StPoint.ptY
+                GRCopyX1 = iLine(iNum).EnPoint.ptX
+                GRCopyY1 = iLine(iNum).EnPoint.ptY
                 i = 0
                 ReDim aryX(3)
                 For Each LineRAft In Hairetsu.MyCal.VecParaMoveRight(GRCopyX2, GRCopyY2, GRCopyX1, GRCopyY1, BckDst)
@@ -2244,7 +2235,7 @@ Module ModelWork
                             ReDim Preserve LsrPlgLn(Jnum - 1)
                             ' The absolute value and the 1,000,000 divisor give a positive area on
                             ' the same scale as ChckLine.
-                            SqareSumRet = Math.Abs((AreaCal2(LsrPlgLn) / 1000000.0#))
+                            SqareSumRet = Math.Abs(AreaCal2(LsrPlgLn) / 1000000.0#)
 
                             If GryZero = 0 Then
                                 Hairetsu.SqareSum(0) = SqareSumRet

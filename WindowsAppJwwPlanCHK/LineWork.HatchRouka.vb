@@ -110,7 +110,7 @@ Partial Public Class LineWork
         ReDim Preserve Hairetsu.HtchLineSep1(RptNum, ptMax - 1)
 
         '2A3iԁj̒
-        If HtchType = 2 Or HtchType = 3 Then
+        If HtchType = HATCHTYPE.二重線 Or HtchType = HATCHTYPE.三重線 Then
             ' ptMax is not reset here. HtchLineSep2, and later HtchLineSep3, is therefore trimmed
             ' to the widest count over all families built so far and is never narrower than
             ' HtchLineSep1.
@@ -157,7 +157,7 @@ Partial Public Class LineWork
             ReDim Preserve Hairetsu.HtchLineSep2(RptNum, ptMax - 1)
 
             '@3(ԂŉH´ꍇ̍ŌԂ)̒
-            If HtchType = 3 Then
+            If HtchType = HATCHTYPE.三重線 Then
                 For shti = 0 To RptNum
                     If AnglFlg = 0 Then
                         'W
@@ -333,7 +333,7 @@ Partial Public Class LineWork
         ReDim Preserve Hairetsu.HtchLineSep1(RptNum * 2 + 1, ptMax - 1)
 
         '2A3iԁj̒
-        If HtchType = 2 Or HtchType = 3 Then
+        If HtchType = HATCHTYPE.二重線 Or HtchType = HATCHTYPE.三重線 Then
             ' Second and third lines are offset in the positive direction for every row, including
             ' the mirrored ones.
             For shti = 0 To RptNum * 2 + 1
@@ -375,7 +375,7 @@ Partial Public Class LineWork
             ReDim Preserve Hairetsu.HtchLineSep2(RptNum * 2 + 1, ptMax - 1)
 
             '@3(ԂŉH´ꍇ̍ŌԂ)̒
-            If HtchType = 3 Then
+            If HtchType = HATCHTYPE.三重線 Then
                 For shti = 0 To RptNum * 2 + 1
                     If AnglFlg = 0 Then
                         'W

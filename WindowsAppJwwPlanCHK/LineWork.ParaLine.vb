@@ -931,16 +931,16 @@ FinI2:
                 ' Outline table of 501 rows with 2 × UBd1 + 1 points per row, e.g. 10 lines give
                 ' 19 points. Unused points stay (0,0), which later loops read as the end of a row.
                 If UBd1 = -1 Then
-                    ReDim Hairetsu.stPolylineRng(500, -1)
+                    ReDim Hairetsu.stPolylineRng(Hairetsu.OPTDFTNUM, -1)
                 Else
-                    ReDim Hairetsu.stPolylineRng(500, UBd1 * 2)
+                    ReDim Hairetsu.stPolylineRng(Hairetsu.OPTDFTNUM, UBd1 * 2)
                 End If
                 RgnIdx = 0
                 ListBuf.Clear()
                 UBdIdx3 = 0
                 intYflg = 0
                 ' Region cap: tracing stops with a warning once 500 outlines are recorded.
-                Hairetsu.OptRgnNum = 500
+                Hairetsu.OptRgnNum = Hairetsu.OPTDFTNUM
 
                 '領域処理
                 For I = 0 To UBd1
@@ -996,7 +996,7 @@ LoopC1:
                     ' More than 500 outlines: warn and stop tracing. Outlines already stored are
                     ' kept.
                     If RgnIdx > Hairetsu.OptRgnNum - 1 Then
-                        MessageBox.Show("対象領域が規定値の" & CType(Hairetsu.OptRgnNum, String) & "を超えています。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                        MessageBox.Show("対象領域が規定値の" & Hairetsu.OptRgnNum & "を超えています。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         Exit For
                     End If
 
@@ -1078,7 +1078,7 @@ FinA:
                 Next I
             Else
                 '壁が無い時は前の呼び出しの領域を残さない
-                ReDim Hairetsu.stPolylineRng(500, -1)
+                ReDim Hairetsu.stPolylineRng(Hairetsu.OPTDFTNUM, -1)
             End If
         Else
             ' Without wall mode, the raw stEnterLine is traced with no color filter or merging,
@@ -1129,15 +1129,15 @@ FinI3:
 
             UBd1 = UBound(LineMain)
             If UBd1 = -1 Then
-                ReDim Hairetsu.stPolylineRng(500, -1)
+                ReDim Hairetsu.stPolylineRng(Hairetsu.OPTDFTNUM, -1)
             Else
-                ReDim Hairetsu.stPolylineRng(500, UBd1 * 2)
+                ReDim Hairetsu.stPolylineRng(Hairetsu.OPTDFTNUM, UBd1 * 2)
             End If
             RgnIdx = 0
             ListBuf.Clear()
             UBdIdx3 = 0
             intYflg = 0
-            Hairetsu.OptRgnNum = 500
+            Hairetsu.OptRgnNum = Hairetsu.OPTDFTNUM
 
             '領域処理
             For I = 0 To UBd1
@@ -1178,7 +1178,7 @@ LoopC2:
                 End If
 
                 If RgnIdx > Hairetsu.OptRgnNum - 1 Then
-                    MessageBox.Show("対象領域が規定値の" & CType(Hairetsu.OptRgnNum, String) & "を超えています。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    MessageBox.Show("対象領域が規定値の" & Hairetsu.OptRgnNum & "を超えています。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Exit For
                 End If
 

@@ -9,7 +9,6 @@ Partial Public Class LineWork
     ''' <returns>POLYLINE構成点の配列</returns>
     Public Function MakeRng(stPreLine As Line, stLine() As Line, ByRef FnshCnt As Integer) As POINT()
 
-        Dim d(5) As Double
         Dim i As Integer
         Dim m As Integer
         Dim j As Integer
@@ -202,7 +201,7 @@ Partial Public Class LineWork
         ' The first edge, point 0 to point 1, is the reference. Every edge from point s to s + 1,
         ' plus the closing edge from point T back to 0, is tested against it, including the
         ' reference edge itself at s = 0. T is the last point index and must be at least 1.
-        Dim X1, Y1, X2, Y2, X3, Y3, X4, Y4, X5, Y5, X6, Y6, X00 As Double
+        Dim X1, Y1, X2, Y2, X3, Y3, X4, Y4, X5, Y5, X6, Y6, LineDst As Double
         WlineCHK = False
         X1 = stPolylineRng(i, 0).ptX
         Y1 = stPolylineRng(i, 0).ptY
@@ -223,10 +222,10 @@ Partial Public Class LineWork
                 Y4 = stPolylineRng(i, 0).ptY
             End If
             If MyCal.JdgParallelL(X1, Y1, X2, Y2, X3, Y3, X4, Y4) = True Then
-                X00 = MyCal.LineSegDst(X1, Y1, X3, Y3, X4, Y4)
+                LineDst = MyCal.LineSegDst(X1, Y1, X3, Y3, X4, Y4)
                 ' The distance limits are inclusive with 0.0001 of slack, so a distance exactly at
                 ' MinWallWdth or MaxClmnWdth passes.
-                If X00 >= (Me.MinWallWdth - 0.0001) And X00 <= (Me.MaxClmnWdth + 0.0001) Then
+                If LineDst >= (Me.MinWallWdth - 0.0001) And LineDst <= (Me.MaxClmnWdth + 0.0001) Then
                     X5 = (X1 + X2) / 2
                     Y5 = (Y1 + Y2) / 2
                     X6 = MyCal.NormalPntToSegLineC(X5, Y5, X3, Y3, X4, Y4).ptX
@@ -245,7 +244,7 @@ Partial Public Class LineWork
 
     ''' <summary>
     ''' Grows the bounding box of all outlines pass by pass and rebuilds the hatch lines. It stops
-    ''' when none of the three hatch totals changes by HashLmt or more, or when 150 passes are
+    ''' when none of the three hatch totals changes by HtchLmt or more, or when 150 passes are
     ''' reached.
     ''' </summary>
     Public Sub HatchMake(ByVal CHKFlg As Boolean)
@@ -260,21 +259,21 @@ Partial Public Class LineWork
         Dim BaseRng(1) As Double
 
         Dim MnX, MxX, MnY, MxY As Double
-        Dim HashReFlg As Integer
-        Dim BaseHash As Double
-        Dim HashPtch As Double
+        Dim RngFlg As Integer
+        Dim HtchLnPtch As Double
+        Dim HtchGrpPtch As Double
         Dim Ptchmlt As Single
-        Dim HashLmt As Single
+        Dim HtchLmt As Single
 
-        Dim tmpHash1 As Double
-        Dim tmpHash2 As Double
-        Dim tmpHash3 As Double
-        Dim tmpkgn1 As Double
-        Dim tmpkgn2 As Double
-        Dim tmpkgn3 As Double
+        Dim HtchSum1 As Double
+        Dim HtchSum2 As Double
+        Dim HtchSum3 As Double
+        Dim HtchSumOld1 As Double
+        Dim HtchSumOld2 As Double
+        Dim HtchSumOld3 As Double
 
-        HashReFlg = 0  '******ハッチ複数設定(45度方向同色琴平グループ)******
-        ' If no row has two points, HashReFlg stays 0, the bounds keep their starting values of
+        RngFlg = 0  '******ハッチ複数設定(45度方向同色琴平グループ)******
+        ' If no row has two points, RngFlg stays 0, the bounds keep their starting values of
         ' plus or minus 1000000, and no base line is built.
         If Not (stPolylineRng Is Nothing) Then
             getsize = stPolylineRng.GetLength(0) - 1
@@ -294,7 +293,7 @@ Partial Public Class LineWork
                     End If
                 Next
                 If i > 0 Then
-                    HashReFlg = 1
+                    RngFlg = 1
                     ' Only points 0 to i - 1 feed the bounds, so the row's last point is left out.
                     For j = 1 To i - 1
                         x1 = stPolylineRng(k, j - 1).ptX
@@ -334,7 +333,7 @@ Partial Public Class LineWork
             If CHKFlg = False Then
                 ' When CHKFlg is False the count starts at 99, so there is no baseline pass. At
                 ' most 51 passes run, and the first is compared against totals of zero with
-                ' HashLmt at 100000.
+                ' HtchLmt at 100000.
                 Cnt0 = 99
             End If
             Do While Pcnt < 0 And Cnt0 < 150    '前回からの連結により確定された図形と同様ならループ
@@ -345,7 +344,7 @@ Partial Public Class LineWork
                 MxX = MxX + 2.0003 + Ptchmlt
                 MnY = MnY - 3.0002 - Ptchmlt
                 MxY = MxY + 4.0001 + Ptchmlt
-                If HashReFlg = 1 Then
+                If RngFlg = 1 Then
                     ' Angles outside 0 to 180 match no branch and leave the hatch arrays as they
                     ' were.
                     If LnAngl = 0 Or LnAngl = 180 Then       'ライン基底分割作成
@@ -353,12 +352,12 @@ Partial Public Class LineWork
                         BaseLine.StPoint.ptY = MnY
                         BaseLine.EnPoint.ptX = MxX
                         BaseLine.EnPoint.ptY = MnY
-                        HashPtch = GrpPtch
-                        BaseHash = LnPtch
+                        HtchGrpPtch = GrpPtch
+                        HtchLnPtch = LnPtch
                         ' The count is one line per pitch across the height, plus one. For
                         ' example, a height of 100 with GrpPtch 10 gives 11 lines.
-                        getsize = Math.Floor((MxY - MnY) / HashPtch) + 1
-                        Call EachSepMake1(getsize, HashPtch, BaseHash, 0)
+                        getsize = Math.Floor((MxY - MnY) / HtchGrpPtch) + 1
+                        Call EachSepMake1(getsize, HtchGrpPtch, HtchLnPtch, 0)
                     ElseIf LnAngl <= 45 Then
                         BaseLine.StPoint.ptX = MnX
                         BaseLine.StPoint.ptY = MnY
@@ -368,68 +367,68 @@ Partial Public Class LineWork
                         ' measured along Y is GrpPtch / cos. The count is the larger of the counts
                         ' along Y and along X. At 45 degrees with GrpPtch 10 both steps are about
                         ' 14.14, and a 100 by 100 box gives 8.
-                        BaseHash = LnPtch / Math.Cos(MyCal.DegToRad(LnAngl))
-                        HashPtch = GrpPtch / Math.Cos(MyCal.DegToRad(LnAngl))
-                        getsize = Math.Abs(Math.Floor((MxY - MnY) / HashPtch)) + 1
+                        HtchLnPtch = LnPtch / Math.Cos(MyCal.DegToRad(LnAngl))
+                        HtchGrpPtch = GrpPtch / Math.Cos(MyCal.DegToRad(LnAngl))
+                        getsize = Math.Abs(Math.Floor((MxY - MnY) / HtchGrpPtch)) + 1
                         dy1 = GrpPtch / Math.Sin(MyCal.DegToRad(LnAngl))
                         If getsize < Math.Abs(Math.Floor((MxX - MnX) / dy1)) + 1 Then
                             getsize = Math.Abs(Math.Floor((MxX - MnX) / dy1)) + 1
                         End If
-                        Call EachSepMake2(getsize, HashPtch, BaseHash, 0)
+                        Call EachSepMake2(getsize, HtchGrpPtch, HtchLnPtch, 0)
                     ElseIf LnAngl < 90 Then
                         BaseLine.StPoint.ptX = MnX
                         BaseLine.StPoint.ptY = MnY
                         BaseLine.EnPoint.ptX = MnX + (MxY - MnY) * Math.Tan(MyCal.DegToRad(90 - LnAngl))
                         BaseLine.EnPoint.ptY = MnY + (MxY - MnY)
-                        BaseHash = LnPtch / Math.Sin(MyCal.DegToRad(LnAngl))
-                        HashPtch = GrpPtch / Math.Sin(MyCal.DegToRad(LnAngl))
-                        getsize = Math.Abs(Math.Floor((MxX - MnX) / HashPtch)) + 1
+                        HtchLnPtch = LnPtch / Math.Sin(MyCal.DegToRad(LnAngl))
+                        HtchGrpPtch = GrpPtch / Math.Sin(MyCal.DegToRad(LnAngl))
+                        getsize = Math.Abs(Math.Floor((MxX - MnX) / HtchGrpPtch)) + 1
                         dy1 = GrpPtch / Math.Cos(MyCal.DegToRad(LnAngl))
                         If getsize < Math.Abs(Math.Floor((MxY - MnY) / dy1)) + 1 Then
                             getsize = Math.Abs(Math.Floor((MxY - MnY) / dy1)) + 1
                         End If
-                        Call EachSepMake2(getsize, HashPtch, BaseHash, 90)
+                        Call EachSepMake2(getsize, HtchGrpPtch, HtchLnPtch, 90)
                     ElseIf LnAngl = 90 Then
                         BaseLine.StPoint.ptX = MnX
                         BaseLine.StPoint.ptY = MnY
                         BaseLine.EnPoint.ptX = MnX
                         BaseLine.EnPoint.ptY = MxY
-                        HashPtch = GrpPtch
-                        BaseHash = LnPtch
-                        getsize = Math.Floor((MxX - MnX) / HashPtch) + 1
-                        Call EachSepMake1(getsize, HashPtch, BaseHash, 90)
+                        HtchGrpPtch = GrpPtch
+                        HtchLnPtch = LnPtch
+                        getsize = Math.Floor((MxX - MnX) / HtchGrpPtch) + 1
+                        Call EachSepMake1(getsize, HtchGrpPtch, HtchLnPtch, 90)
                     ElseIf LnAngl <= 135 Then
                         BaseLine.StPoint.ptX = MnX + (MxX - MnX)
                         BaseLine.StPoint.ptY = MnY
                         BaseLine.EnPoint.ptX = MnX + (MxX - MnX) - (MxY - MnY) * Math.Tan(MyCal.DegToRad(90 - (180 - LnAngl)))
                         BaseLine.EnPoint.ptY = MnY + (MxY - MnY)
-                        BaseHash = LnPtch / Math.Sin(MyCal.DegToRad(180 - LnAngl))
-                        HashPtch = GrpPtch / Math.Sin(MyCal.DegToRad(180 - LnAngl))
-                        getsize = Math.Abs(Math.Floor((MxX - MnX) / HashPtch)) + 1
+                        HtchLnPtch = LnPtch / Math.Sin(MyCal.DegToRad(180 - LnAngl))
+                        HtchGrpPtch = GrpPtch / Math.Sin(MyCal.DegToRad(180 - LnAngl))
+                        getsize = Math.Abs(Math.Floor((MxX - MnX) / HtchGrpPtch)) + 1
                         dy1 = GrpPtch / Math.Cos(MyCal.DegToRad(180 - LnAngl))
                         If getsize < Math.Abs(Math.Floor((MxY - MnY) / dy1)) + 1 Then
                             getsize = Math.Abs(Math.Floor((MxY - MnY) / dy1)) + 1
                         End If
-                        Call EachSepMake2(getsize, HashPtch, BaseHash, 90)
+                        Call EachSepMake2(getsize, HtchGrpPtch, HtchLnPtch, 90)
                     ElseIf LnAngl < 180 Then
                         BaseLine.StPoint.ptX = MnX + (MxX - MnX)
                         BaseLine.StPoint.ptY = MnY
                         BaseLine.EnPoint.ptX = MnX
                         BaseLine.EnPoint.ptY = MnY + (MxX - MnX) * Math.Tan(MyCal.DegToRad(90 - (LnAngl - 90)))
-                        BaseHash = LnPtch / Math.Cos(MyCal.DegToRad(180 - LnAngl))
-                        HashPtch = GrpPtch / Math.Cos(MyCal.DegToRad(180 - LnAngl))
-                        getsize = Math.Abs(Math.Floor((MxY - MnY) / HashPtch)) + 1
+                        HtchLnPtch = LnPtch / Math.Cos(MyCal.DegToRad(180 - LnAngl))
+                        HtchGrpPtch = GrpPtch / Math.Cos(MyCal.DegToRad(180 - LnAngl))
+                        getsize = Math.Abs(Math.Floor((MxY - MnY) / HtchGrpPtch)) + 1
                         dy1 = GrpPtch / Math.Sin(MyCal.DegToRad(180 - LnAngl))
                         If getsize < Math.Abs(Math.Floor((MxX - MnX) / dy1)) + 1 Then
                             getsize = Math.Abs(Math.Floor((MxX - MnX) / dy1)) + 1
                         End If
-                        Call EachSepMake2(getsize, HashPtch, BaseHash, 0)
+                        Call EachSepMake2(getsize, HtchGrpPtch, HtchLnPtch, 0)
                         '******ハッチ複数設定(45度方向同色琴平グループ)******
                     End If
                 End If
-                tmpHash1 = 0
-                tmpHash2 = 0
-                tmpHash3 = 0
+                HtchSum1 = 0
+                HtchSum2 = 0
+                HtchSum3 = 0
                 If Not (HtchLineSep1 Is Nothing) Then
                     For k = 0 To HtchLineSep1.GetLength(0) - 1
                         i = -1
@@ -450,7 +449,7 @@ Partial Public Class LineWork
                                     y1 = HtchLineSep1(k, j - 1).ptY
                                     x2 = HtchLineSep1(k, j).ptX
                                     y2 = HtchLineSep1(k, j).ptY
-                                    tmpHash1 = tmpHash1 + (x1 - x2) ^ 2 + (y1 - y2) ^ 2
+                                    HtchSum1 = HtchSum1 + (x1 - x2) ^ 2 + (y1 - y2) ^ 2
                                 End If
                             Next
                         End If
@@ -473,7 +472,7 @@ Partial Public Class LineWork
                                     y1 = HtchLineSep2(k, j - 1).ptY
                                     x2 = HtchLineSep2(k, j).ptX
                                     y2 = HtchLineSep2(k, j).ptY
-                                    tmpHash2 = tmpHash2 + (x1 - x2) ^ 2 + (y1 - y2) ^ 2
+                                    HtchSum2 = HtchSum2 + (x1 - x2) ^ 2 + (y1 - y2) ^ 2
                                 End If
                             Next
                         End If
@@ -496,7 +495,7 @@ Partial Public Class LineWork
                                     y1 = HtchLineSep3(k, j - 1).ptY
                                     x2 = HtchLineSep3(k, j).ptX
                                     y2 = HtchLineSep3(k, j).ptY
-                                    tmpHash3 = tmpHash3 + (x1 - x2) ^ 2 + (y1 - y2) ^ 2
+                                    HtchSum3 = HtchSum3 + (x1 - x2) ^ 2 + (y1 - y2) ^ 2
                                 End If
                             Next
                         End If
@@ -506,46 +505,46 @@ Partial Public Class LineWork
                 ' The first pass only records the totals as the reference.
                 If Cnt0 = 0 Then
                     Pcnt = -1
-                    tmpkgn1 = tmpHash1
-                    tmpkgn2 = tmpHash2
-                    tmpkgn3 = tmpHash3
+                    HtchSumOld1 = HtchSum1
+                    HtchSumOld2 = HtchSum2
+                    HtchSumOld3 = HtchSum3
                 Else
                     ' The allowed change grows tenfold every 25 passes, from 100 up to 10000000.
                     If Cnt0 < 25 Then
-                        HashLmt = 100
+                        HtchLmt = 100
                     ElseIf Cnt0 < 50 Then
-                        HashLmt = 1000
+                        HtchLmt = 1000
                     ElseIf Cnt0 < 75 Then
-                        HashLmt = 10000
+                        HtchLmt = 10000
                     ElseIf Cnt0 < 100 Then
-                        HashLmt = 100000
+                        HtchLmt = 100000
                     ElseIf Cnt0 < 125 Then
-                        HashLmt = 1000000
+                        HtchLmt = 1000000
                     ElseIf Cnt0 < 150 Then
-                        HashLmt = 10000000
+                        HtchLmt = 10000000
                     End If
                     ' A total that is zero both now and in the reference is ignored. One that
-                    ' moved by HashLmt or more lowers Pcnt, forces another pass and becomes the
+                    ' moved by HtchLmt or more lowers Pcnt, forces another pass and becomes the
                     ' new reference.
-                    If Not (tmpkgn1 = 0 And tmpHash1 = 0) Then    '二回目からの処理
-                        If Math.Abs(tmpkgn1 - tmpHash1) < HashLmt Then
+                    If Not (HtchSumOld1 = 0 And HtchSum1 = 0) Then    '二回目からの処理
+                        If Math.Abs(HtchSumOld1 - HtchSum1) < HtchLmt Then
                         Else
                             Pcnt = Pcnt - 1
-                            tmpkgn1 = tmpHash1
+                            HtchSumOld1 = HtchSum1
                         End If
                     End If
-                    If Not (tmpkgn2 = 0 And tmpHash2 = 0) Then    '二回目からの処理
-                        If Math.Abs(tmpkgn2 - tmpHash2) < HashLmt Then
+                    If Not (HtchSumOld2 = 0 And HtchSum2 = 0) Then    '二回目からの処理
+                        If Math.Abs(HtchSumOld2 - HtchSum2) < HtchLmt Then
                         Else
                             Pcnt = Pcnt - 1
-                            tmpkgn2 = tmpHash2
+                            HtchSumOld2 = HtchSum2
                         End If
                     End If
-                    If Not (tmpkgn3 = 0 And tmpHash3 = 0) Then    '二回目からの処理
-                        If Math.Abs(tmpkgn3 - tmpHash3) < HashLmt Then
+                    If Not (HtchSumOld3 = 0 And HtchSum3 = 0) Then    '二回目からの処理
+                        If Math.Abs(HtchSumOld3 - HtchSum3) < HtchLmt Then
                         Else
                             Pcnt = Pcnt - 1
-                            tmpkgn3 = tmpHash3
+                            HtchSumOld3 = HtchSum3
                         End If
                     End If
                 End If
@@ -569,7 +568,7 @@ Partial Public Class LineWork
         Dim k As Integer
         Dim Pcnt As Integer
         Dim Cnt As Integer
-        Dim DispHash As Integer
+        Dim PaCnt As Integer
 
         Dim X3 As Double
         Dim X4 As Double
@@ -583,7 +582,7 @@ Partial Public Class LineWork
 
         Dim DisLt As Double
         Dim tmpLt As Double
-        Dim nWK As Integer
+        Dim SepIdx As Integer
 
         ' Collects where the line from (X1,Y1) to (X2,Y2) crosses each outline edge. They are
         ' returned after that start point, sorted by distance from it.
@@ -610,11 +609,11 @@ Partial Public Class LineWork
                     X4 = stPolylineRng(k, j).ptX
                     Y4 = stPolylineRng(k, j).ptY
 
-                    DispHash = 0
+                    PaCnt = 0
                     If MyCal.JdgLineIntSec2(X1, Y1, X2, Y2, X3, Y3, X4, Y4) = True Then
                         For Each x In MyCal.LineIntSec(X1, Y1, X2, Y2, X3, Y3, X4, Y4)
-                            tmpPa(DispHash) = x
-                            DispHash = DispHash + 1
+                            tmpPa(PaCnt) = x
+                            PaCnt = PaCnt + 1
                         Next
                         ' Only the first two values from LineIntSec are used, as X and Y.
                         tmpPint1(Cnt).ptX = tmpPa(0) '交点を格納
@@ -631,7 +630,7 @@ Partial Public Class LineWork
         If Cnt <> 0 Then      'ハッチの数値
             tmpPint2(0).ptX = X1
             tmpPint2(0).ptY = Y1
-            nWK = 1
+            SepIdx = 1
             For j = 0 To Cnt - 1
                 ' A picked crossing is moved to (1000000,1000000), which is farther than the
                 ' starting DisLt, so it is never picked again. Only crossings nearer than 1000000
@@ -648,14 +647,14 @@ Partial Public Class LineWork
                 Next
                 For k = 0 To Cnt - 1
                     If k = i Then
-                        tmpPint2(nWK).ptX = tmpPint1(k).ptX
-                        tmpPint2(nWK).ptY = tmpPint1(k).ptY
+                        tmpPint2(SepIdx).ptX = tmpPint1(k).ptX
+                        tmpPint2(SepIdx).ptY = tmpPint1(k).ptY
                         tmpPint1(k).ptX = 1000000
                         tmpPint1(k).ptY = 1000000
                         Exit For
                     End If
                 Next
-                nWK = nWK + 1
+                SepIdx = SepIdx + 1
             Next
         End If
         ' Entries after the last crossing stay (0,0) and end the row for those counting loops.

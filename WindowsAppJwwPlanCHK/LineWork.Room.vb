@@ -19,7 +19,7 @@ Partial Public Class LineWork
         Dim d1, d2, d3, d4 As Double
         Dim d0 As Double
         Dim crDistA As Double
-        Dim no As Double
+        Dim OffSqr As Double
         Dim flg, flg2, flg3 As Integer
         Dim flgA, flgB As Integer
         Dim d10 As Integer
@@ -835,14 +835,14 @@ NextScan1:
         Next i
         ReDim Preserve Hairetsu.EnterMoji(cnt - 1)
 
-        Dim Kamei As Integer
-        Dim Kaikan As Integer
+        Dim Rouka As Integer
+        Dim Kaidan As Integer
         Dim Room As Integer
         Dim OK As Integer
         Dim sc1 As Double
 
-        Kamei = -1 '廊下・通路数
-        Kaikan = -1 '階段数
+        Rouka = -1 '廊下・通路数
+        Kaidan = -1 '階段数
         Room = -1 '居室数
 
         'stRoomAll2()を廊下・通路、階段、会議室、談話室、特別室、居室に区別して、格納
@@ -920,18 +920,18 @@ NextScan1:
                         If Hairetsu.MyCal.JdgPntInPoly3(ax1, ay1) Then
                             EchMoji = Hairetsu.EnterMoji(k).Moji.EchMoji
                             If System.Text.RegularExpressions.Regex.IsMatch(EchMoji, "廊下|通路") = True Then
-                                Kamei = Kamei + 1
-                                If Kamei < 2 Then
+                                Rouka = Rouka + 1
+                                If Rouka < 2 Then
                                     ReDim Tb(ptn)
                                     For j = 0 To ptn
-                                        Hairetsu.stRoomRouka(Kamei, j).StPoint.ptX = Hairetsu.stRoomAll2(i, j).StPoint.ptX 'stRoomRouka、stRoomRoukaOfst　廊下・通路としてStPoint.ptX側の右側に設定する
-                                        Hairetsu.stRoomRouka(Kamei, j).StPoint.ptY = Hairetsu.stRoomAll2(i, j).StPoint.ptY
-                                        Hairetsu.stRoomRouka(Kamei, j).EnPoint.ptX = Hairetsu.stRoomAll2(i, j).EnPoint.ptX
-                                        Hairetsu.stRoomRouka(Kamei, j).EnPoint.ptY = Hairetsu.stRoomAll2(i, j).EnPoint.ptY
-                                        Tb(j).StPoint.ptX = Hairetsu.stRoomRouka(Kamei, j).StPoint.ptX
-                                        Tb(j).StPoint.ptY = Hairetsu.stRoomRouka(Kamei, j).StPoint.ptY
-                                        Tb(j).EnPoint.ptX = Hairetsu.stRoomRouka(Kamei, j).EnPoint.ptX
-                                        Tb(j).EnPoint.ptY = Hairetsu.stRoomRouka(Kamei, j).EnPoint.ptY
+                                        Hairetsu.stRoomRouka(Rouka, j).StPoint.ptX = Hairetsu.stRoomAll2(i, j).StPoint.ptX 'stRoomRouka、stRoomRoukaOfst　廊下・通路としてStPoint.ptX側の右側に設定する
+                                        Hairetsu.stRoomRouka(Rouka, j).StPoint.ptY = Hairetsu.stRoomAll2(i, j).StPoint.ptY
+                                        Hairetsu.stRoomRouka(Rouka, j).EnPoint.ptX = Hairetsu.stRoomAll2(i, j).EnPoint.ptX
+                                        Hairetsu.stRoomRouka(Rouka, j).EnPoint.ptY = Hairetsu.stRoomAll2(i, j).EnPoint.ptY
+                                        Tb(j).StPoint.ptX = Hairetsu.stRoomRouka(Rouka, j).StPoint.ptX
+                                        Tb(j).StPoint.ptY = Hairetsu.stRoomRouka(Rouka, j).StPoint.ptY
+                                        Tb(j).EnPoint.ptX = Hairetsu.stRoomRouka(Rouka, j).EnPoint.ptX
+                                        Tb(j).EnPoint.ptY = Hairetsu.stRoomRouka(Rouka, j).EnPoint.ptY
                                     Next j
                                     n = UBound(Tb)
                                     Calculation2D.LineBoundary(n)
@@ -958,22 +958,22 @@ NextScan1:
                                             Tb2(n - j).EnPoint.ptY = ay1
                                         Next j
                                     End If
-                                    no = 0
+                                    OffSqr = 0
                                     crDistA = 0
-                                    ModelWork.OffsetMake(Tb2, CrdrDist, no)
-                                    If no = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
+                                    ModelWork.OffsetMake(Tb2, CrdrDist, OffSqr)
+                                    If OffSqr = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
                                         MessageBox.Show("廊下通行位置を壁から1/2に調整しました。")
-                                        no = 0
-                                        ModelWork.OffsetMake(Tb2, CrdrDist / 2, no)
-                                        If no = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
+                                        OffSqr = 0
+                                        ModelWork.OffsetMake(Tb2, CrdrDist / 2, OffSqr)
+                                        If OffSqr = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
                                             MessageBox.Show("１／４をトライ")
-                                            no = 0
-                                            ModelWork.OffsetMake(Tb2, CrdrDist / 4, no)
-                                            If no = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
+                                            OffSqr = 0
+                                            ModelWork.OffsetMake(Tb2, CrdrDist / 4, OffSqr)
+                                            If OffSqr = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
                                                 MessageBox.Show("１００をトライ")
-                                                no = 0
-                                                ModelWork.OffsetMake(Tb2, 100, no)
-                                                If no = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
+                                                OffSqr = 0
+                                                ModelWork.OffsetMake(Tb2, 100, OffSqr)
+                                                If OffSqr = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
                                                     MessageBox.Show("No." & i & "　有効な領域を算出できません。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                                                 Else
                                                     crDistA = 100
@@ -994,37 +994,37 @@ NextScan1:
                                         kzu = kzu + 1
                                     Next m
                                     For m = 0 To kzu
-                                        Hairetsu.stRoomRoukaOfst(Kamei, m).StPoint.ptX = Hairetsu.lnLstSum(0, m).StPoint.ptX
-                                        Hairetsu.stRoomRoukaOfst(Kamei, m).StPoint.ptY = Hairetsu.lnLstSum(0, m).StPoint.ptY
-                                        Hairetsu.stRoomRoukaOfst(Kamei, m).EnPoint.ptX = Hairetsu.lnLstSum(0, m).EnPoint.ptX
-                                        Hairetsu.stRoomRoukaOfst(Kamei, m).EnPoint.ptY = Hairetsu.lnLstSum(0, m).EnPoint.ptY
+                                        Hairetsu.stRoomRoukaOfst(Rouka, m).StPoint.ptX = Hairetsu.lnLstSum(0, m).StPoint.ptX
+                                        Hairetsu.stRoomRoukaOfst(Rouka, m).StPoint.ptY = Hairetsu.lnLstSum(0, m).StPoint.ptY
+                                        Hairetsu.stRoomRoukaOfst(Rouka, m).EnPoint.ptX = Hairetsu.lnLstSum(0, m).EnPoint.ptX
+                                        Hairetsu.stRoomRoukaOfst(Rouka, m).EnPoint.ptY = Hairetsu.lnLstSum(0, m).EnPoint.ptY
                                     Next m
                                     For j = 0 To ptn
-                                        Hairetsu.stKaikoRouka(Kamei, j).StPoint.ptX = Hairetsu.stRoomKaiko2(i, j).StPoint.ptX
-                                        Hairetsu.stKaikoRouka(Kamei, j).StPoint.ptY = Hairetsu.stRoomKaiko2(i, j).StPoint.ptY
-                                        Hairetsu.stKaikoRouka(Kamei, j).EnPoint.ptX = Hairetsu.stRoomKaiko2(i, j).EnPoint.ptX
-                                        Hairetsu.stKaikoRouka(Kamei, j).EnPoint.ptY = Hairetsu.stRoomKaiko2(i, j).EnPoint.ptY
+                                        Hairetsu.stKaikoRouka(Rouka, j).StPoint.ptX = Hairetsu.stRoomKaiko2(i, j).StPoint.ptX
+                                        Hairetsu.stKaikoRouka(Rouka, j).StPoint.ptY = Hairetsu.stRoomKaiko2(i, j).StPoint.ptY
+                                        Hairetsu.stKaikoRouka(Rouka, j).EnPoint.ptX = Hairetsu.stRoomKaiko2(i, j).EnPoint.ptX
+                                        Hairetsu.stKaikoRouka(Rouka, j).EnPoint.ptY = Hairetsu.stRoomKaiko2(i, j).EnPoint.ptY
                                     Next j
                                 Else
                                     MessageBox.Show("廊下（通路）は２カ所まで登録できます。", "注意")
                                 End If
                             ElseIf System.Text.RegularExpressions.Regex.IsMatch(EchMoji, "階段") = True Then
-                                Kaikan = Kaikan + 1
-                                If Kaikan < 3 Then
+                                Kaidan = Kaidan + 1
+                                If Kaidan < 3 Then
                                     For j = 0 To ptn
-                                        Hairetsu.stRoomKaidan(Kaikan, j).StPoint.ptX = Hairetsu.stRoomAll2(i, j).StPoint.ptX
-                                        Hairetsu.stRoomKaidan(Kaikan, j).StPoint.ptY = Hairetsu.stRoomAll2(i, j).StPoint.ptY
-                                        Hairetsu.stRoomKaidan(Kaikan, j).EnPoint.ptX = Hairetsu.stRoomAll2(i, j).EnPoint.ptX
-                                        Hairetsu.stRoomKaidan(Kaikan, j).EnPoint.ptY = Hairetsu.stRoomAll2(i, j).EnPoint.ptY
+                                        Hairetsu.stRoomKaidan(Kaidan, j).StPoint.ptX = Hairetsu.stRoomAll2(i, j).StPoint.ptX
+                                        Hairetsu.stRoomKaidan(Kaidan, j).StPoint.ptY = Hairetsu.stRoomAll2(i, j).StPoint.ptY
+                                        Hairetsu.stRoomKaidan(Kaidan, j).EnPoint.ptX = Hairetsu.stRoomAll2(i, j).EnPoint.ptX
+                                        Hairetsu.stRoomKaidan(Kaidan, j).EnPoint.ptY = Hairetsu.stRoomAll2(i, j).EnPoint.ptY
                                     Next j
                                     For j = 0 To ptn
-                                        Hairetsu.stKaikoKaidan(Kaikan, j).StPoint.ptX = Hairetsu.stRoomKaiko2(i, j).StPoint.ptX
-                                        Hairetsu.stKaikoKaidan(Kaikan, j).StPoint.ptY = Hairetsu.stRoomKaiko2(i, j).StPoint.ptY
-                                        Hairetsu.stKaikoKaidan(Kaikan, j).EnPoint.ptX = Hairetsu.stRoomKaiko2(i, j).EnPoint.ptX
-                                        Hairetsu.stKaikoKaidan(Kaikan, j).EnPoint.ptY = Hairetsu.stRoomKaiko2(i, j).EnPoint.ptY
+                                        Hairetsu.stKaikoKaidan(Kaidan, j).StPoint.ptX = Hairetsu.stRoomKaiko2(i, j).StPoint.ptX
+                                        Hairetsu.stKaikoKaidan(Kaidan, j).StPoint.ptY = Hairetsu.stRoomKaiko2(i, j).StPoint.ptY
+                                        Hairetsu.stKaikoKaidan(Kaidan, j).EnPoint.ptX = Hairetsu.stRoomKaiko2(i, j).EnPoint.ptX
+                                        Hairetsu.stKaikoKaidan(Kaidan, j).EnPoint.ptY = Hairetsu.stRoomKaiko2(i, j).EnPoint.ptY
                                     Next j
                                 Else
-                                    Kaikan = Kaikan - 1 '登録しなかった階段は数えない
+                                    Kaidan = Kaidan - 1 '登録しなかった階段は数えない
                                     MessageBox.Show("階段は３カ所まで登録できます。", "注意")
                                 End If
                             ElseIf Hairetsu.ChoiceRoom <> "" AndAlso System.Text.RegularExpressions.Regex.IsMatch(EchMoji, Hairetsu.ChoiceRoom) = True Then
@@ -1068,19 +1068,19 @@ NextScan1:
             MessageBox.Show("部屋がありません。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Exit Sub
         End If
-        If Kamei < 0 Then
+        If Rouka < 0 Then
             MessageBox.Show("廊下がありません。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Exit Sub
         End If
-        If Kaikan < 0 Then
+        If Kaidan < 0 Then
             MessageBox.Show("階段がありません。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Exit Sub
         End If
 
-        Dim ChTmp(Kamei, Kaikan) As Hairetsu.Line
-        Dim ChNTmp(Kamei, Kaikan) As Hairetsu.Line
+        Dim ChTmp(Rouka, Kaidan) As Hairetsu.Line
+        Dim ChNTmp(Rouka, Kaidan) As Hairetsu.Line
 
-        b = Kaikan
+        b = Kaidan
         If b > -1 Then
             For i = 0 To b
                 cnt = 0
@@ -1465,22 +1465,22 @@ NextScan1:
                             Tb2(n - j).EnPoint.ptY = ay1
                         Next j
                     End If
-                    no = 0
+                    OffSqr = 0
                     crDistA = 0
-                    ModelWork.OffsetMake(Tb2, CrdrDist, no)
-                    If no = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
+                    ModelWork.OffsetMake(Tb2, CrdrDist, OffSqr)
+                    If OffSqr = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
                         MessageBox.Show("１／２をトライ")
-                        no = 0
-                        ModelWork.OffsetMake(Tb2, CrdrDist / 2, no)
-                        If no = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
+                        OffSqr = 0
+                        ModelWork.OffsetMake(Tb2, CrdrDist / 2, OffSqr)
+                        If OffSqr = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
                             MessageBox.Show("１／４をトライ")
-                            no = 0
-                            ModelWork.OffsetMake(Tb2, CrdrDist / 4, no)
-                            If no = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
+                            OffSqr = 0
+                            ModelWork.OffsetMake(Tb2, CrdrDist / 4, OffSqr)
+                            If OffSqr = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
                                 MessageBox.Show("１００をトライ")
-                                no = 0
-                                ModelWork.OffsetMake(Tb2, 100, no)
-                                If no = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
+                                OffSqr = 0
+                                ModelWork.OffsetMake(Tb2, 100, OffSqr)
+                                If OffSqr = 0 Or UBound(Hairetsu.SqareSum) > 0 Then
                                     MessageBox.Show("No." & i & "　有効な領域を算出できません。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                                 Else
                                     crDistA = 100
@@ -1859,7 +1859,7 @@ NextScan1:
                                                 '廊下を両方向（mode 1：線の向き、2：逆向き）に歩き、短い方を取る
                                                 For mode = 1 To 2
                                                     ReDim RouteTmp(0)
-                                                    RoukaOfstMake(stNo, kno, mode, StartPt, stRoomRouka2, ChNTmp, ChTmp, Kaikan, RouteTmp, routeLen)
+                                                    RoukaOfstMake(stNo, kno, mode, StartPt, stRoomRouka2, ChNTmp, ChTmp, Kaidan, RouteTmp, routeLen)
                                                     If routeLen < minLen Then
                                                         minLen = routeLen
                                                         ReDim Route(UBound(RouteTmp))
@@ -1995,7 +1995,7 @@ NextScan1:
                                                     '廊下を両方向（mode 1：線の向き、2：逆向き）に歩き、短い方を取る
                                                     For mode = 1 To 2
                                                         ReDim RouteTmp(0)
-                                                        RoukaOfstMake(stNo, kno, mode, StartPt, stRoomRouka2, ChNTmp, ChTmp, Kaikan, RouteTmp, routeLen)
+                                                        RoukaOfstMake(stNo, kno, mode, StartPt, stRoomRouka2, ChNTmp, ChTmp, Kaidan, RouteTmp, routeLen)
                                                         If routeLen < minLen Then
                                                             minLen = routeLen
                                                             ReDim Route(UBound(RouteTmp))

@@ -1645,15 +1645,15 @@ Module ModelWork
     Public Sub OffsetMake(ByVal iLine() As Hairetsu.Line, SetBckDst As Single, ByRef OffSqr As Double)
         Dim i As Integer, iNum As Integer, Jnum As Integer, NNumber As Integer, Delnum As Integer, Delnum2 As Integer
         Dim JLoop As Integer, Oldii As Integer, strt As Integer, LoopCnt As Integer, RntCnt As Integer
-        Dim BckDst As Single, StringDst As Single, StringDst2 As Single
+        Dim StringDst As Single, StringDst2 As Single
         Dim ptLine1X As Double, ptLine1Y As Double
         Dim ptLine2X As Double, ptLine2Y As Double
         Dim ptLine3X As Double, ptLine3Y As Double
         Dim ptLine4X As Double, ptLine4Y As Double
         Dim aryX(0) As Double, aryY(0) As Double, LineRAft As Object
-        Dim OnpRX As Double, OnpRY As Double, OnpRX2 As Double, OnpRY2 As Double
-        Dim GRCopyX2 As Double, GRCopyY2 As Double, GRCopyX1 As Double, GRCopyY1 As Double
-        Dim GLCopyX2 As Double, GLCopyY2 As Double, GLCopyX1 As Double, GLCopyY1 As Double
+        Dim OfsX1 As Double, OfsY1 As Double, OfsX2 As Double, OfsY2 As Double
+        Dim NbrX1 As Double, NbrY1 As Double, NbrX2 As Double, NbrY2 As Double
+        Dim NbrOfsX1 As Double, NbrOfsY1 As Double, NbrOfsX2 As Double, NbrOfsY2 As Double
         Dim LineXn As Object
         Dim iLineCnvt() As Hairetsu.Line, iLineCnvt2() As Hairetsu.Line, iLineCnvt3() As Hairetsu.Line
         Dim SqareSumRet As Double = 0.0
@@ -1669,8 +1669,6 @@ Module ModelWork
         Dim PtStrPnL As Integer = 0
         Dim EndFlg As Integer
         Dim CrsFlg As Integer
-        ' Atan(1) is π/4, so angl is π.
-        Dim angl As Double = Math.Atan(1) * 4.0#
 
         ' iLine is passed ByVal, but an array is a reference. The compaction below therefore
         ' writes into the caller's elements until the first ReDim Preserve copies them into a new
@@ -1752,76 +1750,75 @@ Module ModelWork
             ptLine1Y = iLine(iNum - 1).StPoint.ptY
             ptLine2X = iLine(iNum - 1).EnPoint.ptX
             ptLine2Y = iLine(iNum - 1).EnPoint.ptY
-            BckDst = SetBckDst
             Jnum = 0
-            For Each LineRAft In Hairetsu.MyCal.VecParaMoveRight(ptLine1X, ptLine1Y, ptLine2X, ptLine2Y, BckDst)
+            For Each LineRAft In Hairetsu.MyCal.VecParaMoveRight(ptLine1X, ptLine1Y, ptLine2X, ptLine2Y, SetBckDst)
                 aryX(Jnum) = LineRAft
                 Jnum = Jnum + 1
             Next LineRAft
-            OnpRX = aryX(0)
-            OnpRY = aryX(1)
-            OnpRX2 = aryX(2)
-            OnpRY2 = aryX(3)
+            OfsX1 = aryX(0)
+            OfsY1 = aryX(1)
+            OfsX2 = aryX(2)
+            OfsY2 = aryX(3)
             If iNum <> NNumber Then
-                GRCopyX2 = iLine(iNum).StPoint.ptX
-                GRCopyY2 = iLine(iNum).StPoint.ptY
-                GRCopyX1 = iLine(iNum).EnPoint.ptX
-                GRCopyY1 = iLine(iNum).EnPoint.ptY
+                NbrX1 = iLine(iNum).StPoint.ptX
+                NbrY1 = iLine(iNum).StPoint.ptY
+                NbrX2 = iLine(iNum).EnPoint.ptX
+                NbrY2 = iLine(iNum).EnPoint.ptY
                 i = 0
                 ReDim aryX(3)
-                For Each LineRAft In Hairetsu.MyCal.VecParaMoveRight(GRCopyX2, GRCopyY2, GRCopyX1, GRCopyY1, BckDst)
+                For Each LineRAft In Hairetsu.MyCal.VecParaMoveRight(NbrX1, NbrY1, NbrX2, NbrY2, SetBckDst)
                     aryX(i) = LineRAft
                     i = i + 1
                 Next LineRAft
-                GLCopyX2 = aryX(0)
-                GLCopyY2 = aryX(1)
-                GLCopyX1 = aryX(2)
-                GLCopyY1 = aryX(3)
+                NbrOfsX1 = aryX(0)
+                NbrOfsY1 = aryX(1)
+                NbrOfsX2 = aryX(2)
+                NbrOfsY2 = aryX(3)
                 ' Meeting ends within 0.001 are used directly; otherwise the corner is where the
                 ' two shifted lines intersect.
-                If Math.Abs(OnpRX2 - GLCopyX2) < 0.001 And Math.Abs(OnpRY2 - GLCopyY2) < 0.001 Then
-                    iLineCnvt(iNum - 1).EnPoint.ptX = OnpRX2
-                    iLineCnvt(iNum - 1).EnPoint.ptY = OnpRY2
-                    iLineCnvt(iNum - 1 + 1).StPoint.ptX = OnpRX2
-                    iLineCnvt(iNum - 1 + 1).StPoint.ptY = OnpRY2
+                If Math.Abs(OfsX2 - NbrOfsX1) < 0.001 And Math.Abs(OfsY2 - NbrOfsY1) < 0.001 Then
+                    iLineCnvt(iNum - 1).EnPoint.ptX = OfsX2
+                    iLineCnvt(iNum - 1).EnPoint.ptY = OfsY2
+                    iLineCnvt(iNum).StPoint.ptX = OfsX2
+                    iLineCnvt(iNum).StPoint.ptY = OfsY2
                 Else
                     Jnum = 0
-                    For Each LineXn In Hairetsu.MyCal.LineIntSecL(OnpRX, OnpRY, OnpRX2, OnpRY2, GLCopyX2, GLCopyY2, GLCopyX1, GLCopyY1)
+                    For Each LineXn In Hairetsu.MyCal.LineIntSecL(OfsX1, OfsY1, OfsX2, OfsY2, NbrOfsX1, NbrOfsY1, NbrOfsX2, NbrOfsY2)
                         aryY(Jnum) = LineXn
                         Jnum = Jnum + 1
                     Next LineXn
                     iLineCnvt(iNum - 1).EnPoint.ptX = aryY(0)
                     iLineCnvt(iNum - 1).EnPoint.ptY = aryY(1)
-                    iLineCnvt(iNum - 1 + 1).StPoint.ptX = aryY(0)
-                    iLineCnvt(iNum - 1 + 1).StPoint.ptY = aryY(1)
+                    iLineCnvt(iNum).StPoint.ptX = aryY(0)
+                    iLineCnvt(iNum).StPoint.ptY = aryY(1)
                 End If
                 iLineCnvt2(iNum - 1).StPoint.ptX = ptLine1X
                 iLineCnvt2(iNum - 1).StPoint.ptY = ptLine1Y
                 iLineCnvt2(iNum - 1).EnPoint.ptX = ptLine2X
                 iLineCnvt2(iNum - 1).EnPoint.ptY = ptLine2Y
             ElseIf iNum = NNumber Then
-                GRCopyX2 = iLine(0).StPoint.ptX
-                GRCopyY2 = iLine(0).StPoint.ptY
-                GRCopyX1 = iLine(0).EnPoint.ptX
-                GRCopyY1 = iLine(0).EnPoint.ptY
+                NbrX1 = iLine(0).StPoint.ptX
+                NbrY1 = iLine(0).StPoint.ptY
+                NbrX2 = iLine(0).EnPoint.ptX
+                NbrY2 = iLine(0).EnPoint.ptY
                 i = 0
                 ReDim aryX(3)
-                For Each LineRAft In Hairetsu.MyCal.VecParaMoveRight(GRCopyX2, GRCopyY2, GRCopyX1, GRCopyY1, BckDst)
+                For Each LineRAft In Hairetsu.MyCal.VecParaMoveRight(NbrX1, NbrY1, NbrX2, NbrY2, SetBckDst)
                     aryX(i) = LineRAft
                     i = i + 1
                 Next LineRAft
-                GLCopyX2 = aryX(0)
-                GLCopyY2 = aryX(1)
-                GLCopyX1 = aryX(2)
-                GLCopyY1 = aryX(3)
-                If Math.Abs(OnpRX2 - GLCopyX2) < 0.001 And Math.Abs(OnpRY2 - GLCopyY2) < 0.001 Then
-                    iLineCnvt(iNum - 1).EnPoint.ptX = OnpRX2
-                    iLineCnvt(iNum - 1).EnPoint.ptY = OnpRY2
-                    iLineCnvt(0).StPoint.ptX = OnpRX2
-                    iLineCnvt(0).StPoint.ptY = OnpRY2
+                NbrOfsX1 = aryX(0)
+                NbrOfsY1 = aryX(1)
+                NbrOfsX2 = aryX(2)
+                NbrOfsY2 = aryX(3)
+                If Math.Abs(OfsX2 - NbrOfsX1) < 0.001 And Math.Abs(OfsY2 - NbrOfsY1) < 0.001 Then
+                    iLineCnvt(iNum - 1).EnPoint.ptX = OfsX2
+                    iLineCnvt(iNum - 1).EnPoint.ptY = OfsY2
+                    iLineCnvt(0).StPoint.ptX = OfsX2
+                    iLineCnvt(0).StPoint.ptY = OfsY2
                 Else
                     Jnum = 0
-                    For Each LineXn In Hairetsu.MyCal.LineIntSecL(OnpRX, OnpRY, OnpRX2, OnpRY2, GLCopyX2, GLCopyY2, GLCopyX1, GLCopyY1)
+                    For Each LineXn In Hairetsu.MyCal.LineIntSecL(OfsX1, OfsY1, OfsX2, OfsY2, NbrOfsX1, NbrOfsY1, NbrOfsX2, NbrOfsY2)
                         aryY(Jnum) = LineXn
                         Jnum = Jnum + 1
                     Next LineXn
@@ -1917,23 +1914,23 @@ Module ModelWork
         NNumber = UBound(iLineCnvt)
         ReDim iLineCnvt3(NNumber)
         For iNum = 0 To NNumber
-            OnpRX = iLineCnvt(iNum).StPoint.ptX
-            OnpRY = iLineCnvt(iNum).StPoint.ptY
-            OnpRX2 = iLineCnvt(iNum).EnPoint.ptX
-            OnpRY2 = iLineCnvt(iNum).EnPoint.ptY
+            OfsX1 = iLineCnvt(iNum).StPoint.ptX
+            OfsY1 = iLineCnvt(iNum).StPoint.ptY
+            OfsX2 = iLineCnvt(iNum).EnPoint.ptX
+            OfsY2 = iLineCnvt(iNum).EnPoint.ptY
             If iNum > 0 Then
-                GLCopyX2 = iLineCnvt(iNum - 1).StPoint.ptX
-                GLCopyY2 = iLineCnvt(iNum - 1).StPoint.ptY
-                GLCopyX1 = iLineCnvt(iNum - 1).EnPoint.ptX
-                GLCopyY1 = iLineCnvt(iNum - 1).EnPoint.ptY
+                NbrOfsX1 = iLineCnvt(iNum - 1).StPoint.ptX
+                NbrOfsY1 = iLineCnvt(iNum - 1).StPoint.ptY
+                NbrOfsX2 = iLineCnvt(iNum - 1).EnPoint.ptX
+                NbrOfsY2 = iLineCnvt(iNum - 1).EnPoint.ptY
                 Jnum = 0
-                If Math.Abs(OnpRX - GLCopyX1) < 0.000001 And Math.Abs(OnpRY - GLCopyY1) < 0.000001 Then
-                    iLineCnvt3(iNum - 1).EnPoint.ptX = OnpRX
-                    iLineCnvt3(iNum - 1).EnPoint.ptY = OnpRY
-                    iLineCnvt3(iNum).StPoint.ptX = OnpRX
-                    iLineCnvt3(iNum).StPoint.ptY = OnpRY
-                ElseIf Hairetsu.MyCal.JdgLineExtendEnd(OnpRX, OnpRY, OnpRX2, OnpRY2, GLCopyX2, GLCopyY2, GLCopyX1, GLCopyY1) = True Then
-                    For Each LineXn In Hairetsu.MyCal.LineIntSec(OnpRX, OnpRY, OnpRX2, OnpRY2, GLCopyX2, GLCopyY2, GLCopyX1, GLCopyY1)
+                If Math.Abs(OfsX1 - NbrOfsX2) < 0.000001 And Math.Abs(OfsY1 - NbrOfsY2) < 0.000001 Then
+                    iLineCnvt3(iNum - 1).EnPoint.ptX = OfsX1
+                    iLineCnvt3(iNum - 1).EnPoint.ptY = OfsY1
+                    iLineCnvt3(iNum).StPoint.ptX = OfsX1
+                    iLineCnvt3(iNum).StPoint.ptY = OfsY1
+                ElseIf Hairetsu.MyCal.JdgLineExtendEnd(OfsX1, OfsY1, OfsX2, OfsY2, NbrOfsX1, NbrOfsY1, NbrOfsX2, NbrOfsY2) = True Then
+                    For Each LineXn In Hairetsu.MyCal.LineIntSec(OfsX1, OfsY1, OfsX2, OfsY2, NbrOfsX1, NbrOfsY1, NbrOfsX2, NbrOfsY2)
                         aryY(Jnum) = LineXn
                         Jnum = Jnum + 1
                     Next LineXn
@@ -1941,8 +1938,8 @@ Module ModelWork
                     iLineCnvt3(iNum - 1).EnPoint.ptY = aryY(1)
                     iLineCnvt3(iNum).StPoint.ptX = aryY(0)
                     iLineCnvt3(iNum).StPoint.ptY = aryY(1)
-                ElseIf Hairetsu.MyCal.JdgLineExtendEnd(GLCopyX2, GLCopyY2, GLCopyX1, GLCopyY1, OnpRX2, OnpRY2, OnpRX, OnpRY) = True Then
-                    For Each LineXn In Hairetsu.MyCal.LineIntSec(OnpRX, OnpRY, OnpRX2, OnpRY2, GLCopyX2, GLCopyY2, GLCopyX1, GLCopyY1)
+                ElseIf Hairetsu.MyCal.JdgLineExtendEnd(NbrOfsX1, NbrOfsY1, NbrOfsX2, NbrOfsY2, OfsX2, OfsY2, OfsX1, OfsY1) = True Then
+                    For Each LineXn In Hairetsu.MyCal.LineIntSec(OfsX1, OfsY1, OfsX2, OfsY2, NbrOfsX1, NbrOfsY1, NbrOfsX2, NbrOfsY2)
                         aryY(Jnum) = LineXn
                         Jnum = Jnum + 1
                     Next LineXn
@@ -1951,24 +1948,24 @@ Module ModelWork
                     iLineCnvt3(iNum).StPoint.ptX = aryY(0)
                     iLineCnvt3(iNum).StPoint.ptY = aryY(1)
                 Else
-                    iLineCnvt3(iNum - 1).EnPoint.ptX = GLCopyX1
-                    iLineCnvt3(iNum - 1).EnPoint.ptY = GLCopyY1
-                    iLineCnvt3(iNum).StPoint.ptX = OnpRX
-                    iLineCnvt3(iNum).StPoint.ptY = OnpRY
+                    iLineCnvt3(iNum - 1).EnPoint.ptX = NbrOfsX2
+                    iLineCnvt3(iNum - 1).EnPoint.ptY = NbrOfsY2
+                    iLineCnvt3(iNum).StPoint.ptX = OfsX1
+                    iLineCnvt3(iNum).StPoint.ptY = OfsY1
                 End If
             ElseIf iNum = 0 Then
-                GLCopyX2 = iLineCnvt(NNumber).StPoint.ptX
-                GLCopyY2 = iLineCnvt(NNumber).StPoint.ptY
-                GLCopyX1 = iLineCnvt(NNumber).EnPoint.ptX
-                GLCopyY1 = iLineCnvt(NNumber).EnPoint.ptY
+                NbrOfsX1 = iLineCnvt(NNumber).StPoint.ptX
+                NbrOfsY1 = iLineCnvt(NNumber).StPoint.ptY
+                NbrOfsX2 = iLineCnvt(NNumber).EnPoint.ptX
+                NbrOfsY2 = iLineCnvt(NNumber).EnPoint.ptY
                 Jnum = 0
-                If Math.Abs(OnpRX - GLCopyX1) < 0.000001 And Math.Abs(OnpRY - GLCopyY1) < 0.000001 Then
-                    iLineCnvt3(NNumber).EnPoint.ptX = OnpRX
-                    iLineCnvt3(NNumber).EnPoint.ptY = OnpRY
-                    iLineCnvt3(iNum).StPoint.ptX = OnpRX
-                    iLineCnvt3(iNum).StPoint.ptY = OnpRY
-                ElseIf Hairetsu.MyCal.JdgLineExtendEnd(OnpRX, OnpRY, OnpRX2, OnpRY2, GLCopyX2, GLCopyY2, GLCopyX1, GLCopyY1) = True Then
-                    For Each LineXn In Hairetsu.MyCal.LineIntSec(OnpRX, OnpRY, OnpRX2, OnpRY2, GLCopyX2, GLCopyY2, GLCopyX1, GLCopyY1)
+                If Math.Abs(OfsX1 - NbrOfsX2) < 0.000001 And Math.Abs(OfsY1 - NbrOfsY2) < 0.000001 Then
+                    iLineCnvt3(NNumber).EnPoint.ptX = OfsX1
+                    iLineCnvt3(NNumber).EnPoint.ptY = OfsY1
+                    iLineCnvt3(iNum).StPoint.ptX = OfsX1
+                    iLineCnvt3(iNum).StPoint.ptY = OfsY1
+                ElseIf Hairetsu.MyCal.JdgLineExtendEnd(OfsX1, OfsY1, OfsX2, OfsY2, NbrOfsX1, NbrOfsY1, NbrOfsX2, NbrOfsY2) = True Then
+                    For Each LineXn In Hairetsu.MyCal.LineIntSec(OfsX1, OfsY1, OfsX2, OfsY2, NbrOfsX1, NbrOfsY1, NbrOfsX2, NbrOfsY2)
                         aryY(Jnum) = LineXn
                         Jnum = Jnum + 1
                     Next LineXn
@@ -1976,8 +1973,8 @@ Module ModelWork
                     iLineCnvt3(iNum).StPoint.ptY = aryY(1)
                     iLineCnvt3(NNumber).EnPoint.ptX = aryY(0)
                     iLineCnvt3(NNumber).EnPoint.ptY = aryY(1)
-                ElseIf Hairetsu.MyCal.JdgLineExtendEnd(GLCopyX2, GLCopyY2, GLCopyX1, GLCopyY1, OnpRX2, OnpRY2, OnpRX, OnpRY) = True Then
-                    For Each LineXn In Hairetsu.MyCal.LineIntSec(OnpRX, OnpRY, OnpRX2, OnpRY2, GLCopyX2, GLCopyY2, GLCopyX1, GLCopyY1)
+                ElseIf Hairetsu.MyCal.JdgLineExtendEnd(NbrOfsX1, NbrOfsY1, NbrOfsX2, NbrOfsY2, OfsX2, OfsY2, OfsX1, OfsY1) = True Then
+                    For Each LineXn In Hairetsu.MyCal.LineIntSec(OfsX1, OfsY1, OfsX2, OfsY2, NbrOfsX1, NbrOfsY1, NbrOfsX2, NbrOfsY2)
                         aryY(Jnum) = LineXn
                         Jnum = Jnum + 1
                     Next LineXn
@@ -1986,10 +1983,10 @@ Module ModelWork
                     iLineCnvt3(NNumber).EnPoint.ptX = aryY(0)
                     iLineCnvt3(NNumber).EnPoint.ptY = aryY(1)
                 Else
-                    iLineCnvt3(NNumber).EnPoint.ptX = GLCopyX1
-                    iLineCnvt3(NNumber).EnPoint.ptY = GLCopyY1
-                    iLineCnvt3(iNum).StPoint.ptX = OnpRX
-                    iLineCnvt3(iNum).StPoint.ptY = OnpRY
+                    iLineCnvt3(NNumber).EnPoint.ptX = NbrOfsX2
+                    iLineCnvt3(NNumber).EnPoint.ptY = NbrOfsY2
+                    iLineCnvt3(iNum).StPoint.ptX = OfsX1
+                    iLineCnvt3(iNum).StPoint.ptY = OfsY1
                 End If
             End If
         Next iNum
@@ -2155,7 +2152,7 @@ Module ModelWork
                                                 '２番目に近いとき
                                                 StringDst2 = Math.Sqrt((aryX(0) - ptLine1X) ^ 2.0# + (aryX(1) - ptLine1Y) ^ 2.0#) + 10.0#
                                             ElseIf (Math.Abs(aryX(0) - ptLine3X) < 0.00001 And Math.Abs(aryX(1) - ptLine3Y) < 0.00001) And
-                                                    Hairetsu.MyCal.SegAngle(ptLine1X, ptLine1Y, ptLine2X, ptLine2Y, ptLine3X, ptLine3Y, ptLine4X, ptLine4Y) > angl Then
+                                                    Hairetsu.MyCal.SegAngle(ptLine1X, ptLine1Y, ptLine2X, ptLine2Y, ptLine3X, ptLine3Y, ptLine4X, ptLine4Y) > Math.PI Then
                                                 '角度が広がってる場合
                                                 StringDst2 = StringDst + 10.0!
                                             ElseIf (Math.Abs(aryX(0) - ptLine4X) < 0.00001 And Math.Abs(aryX(1) - ptLine4Y) < 0.00001) Then

@@ -21,7 +21,7 @@ Partial Public Class LineWork
         Dim intYflg As Integer, intYflgI As Integer
         Dim intYfrg1 As Integer, intYfrg2 As Integer
         Dim UBd1 As Integer, UBd2 As Integer, UBdRng As Integer, UBdIn As Integer
-        Dim dblAkt As Double, dblAct As Double
+        Dim dblMidX As Double, dblMidY As Double
         Dim UBdIdx As Integer, UBdIdx2 As Integer, UBdIdx3 As Integer
         Dim RgnIdx As Integer, IrkIdx As Integer
         Dim intRoopCnt As Integer
@@ -29,10 +29,10 @@ Partial Public Class LineWork
         Dim dblLen As Double, dblLen1 As Double, dblLen2 As Double
         Dim intLineNumBuf As Integer
         Dim dblMinLen As Double, dblChkBuf As Double
-        Dim dblTestCase As Double
+        Dim intLongIdx As Integer
         Dim AngCrcn As Single
-        Dim intSntnFlg As Integer
-        Dim intSntnLen As Integer
+        Dim intRptFlg As Integer
+        Dim intZeroFlg As Integer
         Dim intOutFlg As Integer
         Dim intSolidMode As Integer
         Dim intSansyaRet As Integer
@@ -111,10 +111,10 @@ FinJ1:
         ' pass (Exit For), so a run of several pieces needs several passes. Pass 0 reads
         ' stEnterLine, and later passes read and compact stEnterLineCnct.
         intRoopCnt = 0 '線データ連結処理
-        intSntnFlg = 1
-        While intSntnFlg = 1
+        intRptFlg = 1
+        While intRptFlg = 1
             UBdIdx = 0
-            intSntnFlg = 0
+            intRptFlg = 0
             If intRoopCnt = 0 Then
                 UBd1 = UBound(Hairetsu.stEnterLine)
             Else
@@ -197,10 +197,10 @@ FinJ1:
                                         For K = 0 To 5
                                             If dblLineLen(K) > dblChkBuf Then
                                                 dblChkBuf = dblLineLen(K)
-                                                dblTestCase = K
+                                                intLongIdx = K
                                             End If
                                         Next K
-                                        If dblTestCase = 0 Then
+                                        If intLongIdx = 0 Then
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptX = dblX1
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptY = dblY1
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.EnPoint.ptX = dblX2
@@ -213,7 +213,7 @@ FinJ1:
                                             intCnctFlg = 1
                                             ListBuf.Add(J)
                                             Exit For
-                                        ElseIf dblTestCase = 1 Then
+                                        ElseIf intLongIdx = 1 Then
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptX = dblX1
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptY = dblY1
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.EnPoint.ptX = dblX3
@@ -226,7 +226,7 @@ FinJ1:
                                             intCnctFlg = 1
                                             ListBuf.Add(J)
                                             Exit For
-                                        ElseIf dblTestCase = 2 Then
+                                        ElseIf intLongIdx = 2 Then
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptX = dblX1
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptY = dblY1
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.EnPoint.ptX = dblX4
@@ -239,7 +239,7 @@ FinJ1:
                                             intCnctFlg = 1
                                             ListBuf.Add(J)
                                             Exit For
-                                        ElseIf dblTestCase = 3 Then
+                                        ElseIf intLongIdx = 3 Then
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptX = dblX2
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptY = dblY2
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.EnPoint.ptX = dblX3
@@ -252,7 +252,7 @@ FinJ1:
                                             intCnctFlg = 1
                                             ListBuf.Add(J)
                                             Exit For
-                                        ElseIf dblTestCase = 4 Then
+                                        ElseIf intLongIdx = 4 Then
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptX = dblX2
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptY = dblY2
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.EnPoint.ptX = dblX4
@@ -265,7 +265,7 @@ FinJ1:
                                             intCnctFlg = 1
                                             ListBuf.Add(J)
                                             Exit For
-                                        ElseIf dblTestCase = 5 Then
+                                        ElseIf intLongIdx = 5 Then
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptX = dblX3
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptY = dblY3
                                             Hairetsu.stEnterLineCnct(UBdIdx).Line.EnPoint.ptX = dblX4
@@ -295,7 +295,7 @@ FinJ1:
                                         For K = 0 To 5
                                             If dblLineLen(K) > dblChkBuf Then
                                                 dblChkBuf = dblLineLen(K)
-                                                dblTestCase = K
+                                                intLongIdx = K
                                             End If
                                         Next K
                                         ' Indices 1 to 4 are the four cross distances, while 0 and
@@ -309,7 +309,7 @@ FinJ1:
                                             End If
                                         Next K
                                         If dblMinLen < MinWallWdth Then
-                                            If dblTestCase = 0 Then
+                                            If intLongIdx = 0 Then
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptX = dblX1
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptY = dblY1
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.EnPoint.ptX = dblX2
@@ -322,7 +322,7 @@ FinJ1:
                                                 intCnctFlg = 1
                                                 ListBuf.Add(J)
                                                 Exit For
-                                            ElseIf dblTestCase = 1 Then
+                                            ElseIf intLongIdx = 1 Then
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptX = dblX1
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptY = dblY1
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.EnPoint.ptX = dblX3
@@ -335,7 +335,7 @@ FinJ1:
                                                 intCnctFlg = 1
                                                 ListBuf.Add(J)
                                                 Exit For
-                                            ElseIf dblTestCase = 2 Then
+                                            ElseIf intLongIdx = 2 Then
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptX = dblX1
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptY = dblY1
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.EnPoint.ptX = dblX4
@@ -348,7 +348,7 @@ FinJ1:
                                                 intCnctFlg = 1
                                                 ListBuf.Add(J)
                                                 Exit For
-                                            ElseIf dblTestCase = 3 Then
+                                            ElseIf intLongIdx = 3 Then
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptX = dblX2
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptY = dblY2
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.EnPoint.ptX = dblX3
@@ -361,7 +361,7 @@ FinJ1:
                                                 intCnctFlg = 1
                                                 ListBuf.Add(J)
                                                 Exit For
-                                            ElseIf dblTestCase = 4 Then
+                                            ElseIf intLongIdx = 4 Then
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptX = dblX2
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptY = dblY2
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.EnPoint.ptX = dblX4
@@ -374,7 +374,7 @@ FinJ1:
                                                 intCnctFlg = 1
                                                 ListBuf.Add(J)
                                                 Exit For
-                                            ElseIf dblTestCase = 5 Then
+                                            ElseIf intLongIdx = 5 Then
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptX = dblX3
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.StPoint.ptY = dblY3
                                                 Hairetsu.stEnterLineCnct(UBdIdx).Line.EnPoint.ptX = dblX4
@@ -407,12 +407,12 @@ FinJ:
                         Hairetsu.stEnterLineCnct(UBdIdx).YFlg = False
                         UBdIdx += 1
                     ElseIf intCnctFlg = 1 Then
-                        intSntnFlg = 1
+                        intRptFlg = 1
                     End If
                 Else
                     ' Pass 0 drops lines of another type or color without copying them. This also
                     ' forces one more pass.
-                    intSntnFlg = 1
+                    intRptFlg = 1
                 End If
 FinK:
             Next I
@@ -535,13 +535,13 @@ FinK:
                                     dblLen = Hairetsu.MyCal.LineSegDst(dblX1, dblY1, dblX3, dblY3, dblX4, dblY4)
                                     If dblLen >= MinWallWdth - 0.0001 Then
                                         If dblLen <= MaxClmnWdth + 0.0001 Then
-                                            dblAkt = (dblX1 + dblX2) / 2
-                                            dblAct = (dblY1 + dblY2) / 2
+                                            dblMidX = (dblX1 + dblX2) / 2
+                                            dblMidY = (dblY1 + dblY2) / 2
                                             ' First search: the foot of the perpendicular from I's
                                             ' midpoint must fall on J, so J must lie opposite the
                                             ' middle of I.
-                                            dblBufX1 = Hairetsu.MyCal.NormalPntToSegLineC(dblAkt, dblAct, dblX3, dblY3, dblX4, dblY4).ptX
-                                            dblBufY1 = Hairetsu.MyCal.NormalPntToSegLineC(dblAkt, dblAct, dblX3, dblY3, dblX4, dblY4).ptY
+                                            dblBufX1 = Hairetsu.MyCal.NormalPntToSegLineC(dblMidX, dblMidY, dblX3, dblY3, dblX4, dblY4).ptX
+                                            dblBufY1 = Hairetsu.MyCal.NormalPntToSegLineC(dblMidX, dblMidY, dblX3, dblY3, dblX4, dblY4).ptY
                                             If Hairetsu.MyCal.JdgLineSegPointL(dblBufX1, dblBufY1, dblX3, dblY3, dblX4, dblY4) = True Then
                                                 ' A zero distance is never taken. Among the rest,
                                                 ' the nearest J wins.
@@ -584,8 +584,8 @@ FinK:
                                         dblLen = Hairetsu.MyCal.LineSegDst(dblX1, dblY1, dblX3, dblY3, dblX4, dblY4)
                                         If dblLen >= MinWallWdth - 0.0001 Then
                                             If dblLen <= MaxClmnWdth + 0.0001 Then
-                                                dblAkt = (dblX1 + dblX2) / 2
-                                                dblAct = (dblY1 + dblY2) / 2
+                                                dblMidX = (dblX1 + dblX2) / 2
+                                                dblMidY = (dblY1 + dblY2) / 2
                                                 dblBufX2 = Hairetsu.MyCal.NormalPntToSegLineC(dblX1, dblY1, dblX3, dblY3, dblX4, dblY4).ptX
                                                 dblBufY2 = Hairetsu.MyCal.NormalPntToSegLineC(dblX1, dblY1, dblX3, dblY3, dblX4, dblY4).ptY
                                                 dblBufX3 = Hairetsu.MyCal.NormalPntToSegLineC(dblX2, dblY2, dblX3, dblY3, dblX4, dblY4).ptX
@@ -898,8 +898,8 @@ FinI:
                     dblY1 = Hairetsu.stPreLine(I).StPoint.ptY
                     dblX2 = Hairetsu.stPreLine(I).EnPoint.ptX
                     dblY2 = Hairetsu.stPreLine(I).EnPoint.ptY
-                    intSntnLen = 0
-                    If System.Math.Abs(dblX2 - dblX1) < 0.01 And System.Math.Abs(dblY2 - dblY1) < 0.01 Then intSntnLen = 1
+                    intZeroFlg = 0
+                    If System.Math.Abs(dblX2 - dblX1) < 0.01 And System.Math.Abs(dblY2 - dblY1) < 0.01 Then intZeroFlg = 1
 
                     For J = 0 To UBd1
                         dblX3 = Hairetsu.stPreLine(J).StPoint.ptX
@@ -916,7 +916,7 @@ FinI:
                         End If
                     Next J
 
-                    If intSntnLen = 0 Then
+                    If intZeroFlg = 0 Then
                         LineMain(UBdIdx).StPoint.ptX = dblX1
                         LineMain(UBdIdx).StPoint.ptY = dblY1
                         LineMain(UBdIdx).EnPoint.ptX = dblX2
@@ -1098,8 +1098,8 @@ FinA:
                 dblY1 = Hairetsu.stEnterLine(I).Line.StPoint.ptY
                 dblX2 = Hairetsu.stEnterLine(I).Line.EnPoint.ptX
                 dblY2 = Hairetsu.stEnterLine(I).Line.EnPoint.ptY
-                intSntnLen = 0
-                If System.Math.Abs(dblX2 - dblX1) < 0.01 And System.Math.Abs(dblY2 - dblY1) < 0.01 Then intSntnLen = 1
+                intZeroFlg = 0
+                If System.Math.Abs(dblX2 - dblX1) < 0.01 And System.Math.Abs(dblY2 - dblY1) < 0.01 Then intZeroFlg = 1
 
                 For J = 0 To UBd1
                     dblX3 = Hairetsu.stEnterLine(J).Line.StPoint.ptX
@@ -1116,7 +1116,7 @@ FinA:
                     End If
                 Next J
 
-                If intSntnLen = 0 Then
+                If intZeroFlg = 0 Then
                     LineMain(UBdIdx).StPoint.ptX = dblX1
                     LineMain(UBdIdx).StPoint.ptY = dblY1
                     LineMain(UBdIdx).EnPoint.ptX = dblX2

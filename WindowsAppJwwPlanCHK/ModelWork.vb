@@ -117,8 +117,8 @@ Module ModelWork
         Dim chkLine2L As New List(Of Integer)
         Dim iDel2 As New List(Of Integer)
         Dim LsrPlgLnLst As New List(Of Integer)
-        Dim InRngUB As Integer
-        Dim InPntUB As Integer
+        Dim UBdInRng As Integer
+        Dim UBdInPnt As Integer
         Dim RndmJun() As Integer
         Dim RndmBng As Integer, RndmEnd As Integer
         Dim TstPN As Integer
@@ -129,37 +129,37 @@ Module ModelWork
         Dim RndmObj As New System.Random()
         Dim errflg As DialogResult
 
-        ' These are upper bounds, not counts: three inner outlines give InRngUB = 2.
-        InRngUB = UBound(Hairetsu.stPolylineIn, 1)
-        InPntUB = UBound(Hairetsu.stPolylineIn, 2)
+        ' These are upper bounds, not counts: three inner outlines give UBdInRng = 2.
+        UBdInRng = UBound(Hairetsu.stPolylineIn, 1)
+        UBdInPnt = UBound(Hairetsu.stPolylineIn, 2)
         NN = UBound(Hairetsu.stPolylineOt, 1)
 
-        ' Row JNum of stRange1 receives the JNum-th carved piece, and the column bound InPntUB
+        ' Row JNum of stRange1 receives the JNum-th carved piece, and the column bound UBdInPnt
         ' * NN + 1000 has to hold every point of one piece.
-        ReDim Hairetsu.stIrekoRange(Num).stRange1(InRngUB, InPntUB * NN + 1000)
+        ReDim Hairetsu.stIrekoRange(Num).stRange1(UBdInRng, UBdInPnt * NN + 1000)
 
-        ' RndmBng..RndmEnd always spans InRngUB + 1 values of m. Random.Next(InRngUB) returns
-        ' 0..InRngUB - 1, and 0 when InRngUB is 0. Any other RndmFlg leaves both bounds at 0,
+        ' RndmBng..RndmEnd always spans UBdInRng + 1 values of m. Random.Next(UBdInRng) returns
+        ' 0..UBdInRng - 1, and 0 when UBdInRng is 0. Any other RndmFlg leaves both bounds at 0,
         ' so only one pass runs.
         If RndmFlg = 0 Then
             RndmBng = 0
-            RndmEnd = InRngUB
+            RndmEnd = UBdInRng
         ElseIf RndmFlg = 1 Then
-            RndmBng = RndmObj.Next(InRngUB)
-            RndmEnd = RndmBng + InRngUB
+            RndmBng = RndmObj.Next(UBdInRng)
+            RndmEnd = RndmBng + UBdInRng
         End If
 
         LsrPlgLnLst.Clear()
         JNum = 0
         EndRangeFlg = 0
         For m = RndmBng To RndmEnd
-            If InRngUB > -1 Then
-                ' With RndmFlg = 1, RndmJun is a fresh shuffle of 0..InRngUB on every m. With
+            If UBdInRng > -1 Then
+                ' With RndmFlg = 1, RndmJun is a fresh shuffle of 0..UBdInRng on every m. With
                 ' RndmFlg = 0 it stays all zeros and is not read.
-                ReDim RndmJun(InRngUB)
+                ReDim RndmJun(UBdInRng)
                 If RndmFlg = 1 Then
                     k = 0
-                    For Each Rno In RndmAry(InRngUB)
+                    For Each Rno In RndmAry(UBdInRng)
                         RndmJun(k) = Rno
                         k += 1
                     Next
@@ -176,26 +176,26 @@ Module ModelWork
                 ' so this fires only on a retry. Both exits leave EndRangeFlg at 1. Once all but
                 ' at most one inner outline has been carved, a further failure therefore ends the
                 ' run as failed.
-                If InRngUB <> 0 And (LsrPlgLnLst.Count >= InRngUB Or JNum > InRngUB) Then
-                    If UBound(Hairetsu.stIrekoRange(Num).stRange2, 1) = InRngUB Then
+                If UBdInRng <> 0 And (LsrPlgLnLst.Count >= UBdInRng Or JNum > UBdInRng) Then
+                    If UBound(Hairetsu.stIrekoRange(Num).stRange2, 1) = UBdInRng Then
                         Exit For
                     End If
                     EndRangeFlg = 1
                     Exit For
                 End If
                 EndRangeFlg = 0
-                For n = 0 To InRngUB
+                For n = 0 To UBdInRng
                     If RndmFlg = 0 Then
                         k = n
                     ElseIf RndmFlg = 1 Then
                         k = RndmJun(n)
                     End If
-                    ' TstDel is k + m wrapped into 0..InRngUB. With InRngUB = 3, m = 2 and
-                    ' k = 3, the sum 5 wraps to 1. With RndmFlg = 1, m runs up to 2 * InRngUB - 1,
-                    ' so the sum can pass 2 * InRngUB + 1 and needs the remainder, not a single
+                    ' TstDel is k + m wrapped into 0..UBdInRng. With UBdInRng = 3, m = 2 and
+                    ' k = 3, the sum 5 wraps to 1. With RndmFlg = 1, m runs up to 2 * UBdInRng - 1,
+                    ' so the sum can pass 2 * UBdInRng + 1 and needs the remainder, not a single
                     ' subtraction.
-                    If k + m > InRngUB Then
-                        TstDel = (k + m) Mod (InRngUB + 1)
+                    If k + m > UBdInRng Then
+                        TstDel = (k + m) Mod (UBdInRng + 1)
                     Else
                         TstDel = k + m
                     End If
@@ -233,18 +233,18 @@ Module ModelWork
                             End If
                         End If
 
-                        ' From here on InPntUB is reused as the last vertex index of inner
+                        ' From here on UBdInPnt is reused as the last vertex index of inner
                         ' outline TstDel. A row ends at its first (0, 0) point, so a real vertex
                         ' exactly at the origin cuts the outline short, and a row that starts with
                         ' (0, 0) gives -1.
-                        InPntUB = -1
+                        UBdInPnt = -1
                         For j = 0 To UBound(Hairetsu.stPolylineIn, 2)
                             ptCndiX1 = Hairetsu.stPolylineIn(TstDel, j).ptX
                             ptCndiY1 = Hairetsu.stPolylineIn(TstDel, j).ptY
                             If ptCndiX1 = 0# And ptCndiY1 = 0# Then
                                 Exit For
                             End If
-                            InPntUB = InPntUB + 1
+                            UBdInPnt = UBdInPnt + 1
                         Next j
 
                         ' Each completed bridge pair goes into stCandiLine(MinR1). RngJ counts the
@@ -258,7 +258,7 @@ Module ModelWork
                         ' A first bridge still pending at the end of one pass is completed from
                         ' the start of the next pass, so Inum2 can be smaller than Inum1.
                         For RngI = 0 To NN
-                            For j = 0 To InPntUB
+                            For j = 0 To UBdInPnt
                                 ' chkLine2 gets 0 once a first bridge has been taken from the last
                                 ' inner vertex. From then on no further bridge is searched for in
                                 ' this attempt, and the half-filled entry at MinR1 is dropped by
@@ -285,7 +285,7 @@ Module ModelWork
                                                 ' from any of the three tests rejects it; the value
                                                 ' left in LineCheck only records which test was last
                                                 ' to hit.
-                                                For ChkIdx = 0 To InRngUB
+                                                For ChkIdx = 0 To UBdInRng
                                                     RowEnd = -1
                                                     For i = 0 To UBound(Hairetsu.stPolylineIn, 2)
                                                         ptLine3X = Hairetsu.stPolylineIn(ChkIdx, i).ptX
@@ -392,7 +392,7 @@ Module ModelWork
                                                         ' After a first bridge, the search moves on to the
                                                         ' next inner vertex, so within one pass the second
                                                         ' bridge starts at a later vertex than the first.
-                                                        If j <> InPntUB Then Exit For
+                                                        If j <> UBdInPnt Then Exit For
                                                         chkLine2.Add(0)
                                                         Exit For
                                                     ElseIf RngJ = 2 Then
@@ -431,7 +431,7 @@ Module ModelWork
                         TstPN = 0
                         ' Each candidate pair becomes a closed point list, in this order:
                         For AdRange = 0 To MinR1 - 1
-                            ReDim Hairetsu.stCandiRange(AdRange).Range(InPntUB * NN + 10)
+                            ReDim Hairetsu.stCandiRange(AdRange).Range(UBdInPnt * NN + 10)
                             RngIr = Hairetsu.stCandiLine(AdRange).Inum1
                             INum2r = Hairetsu.stCandiLine(AdRange).Inum2
                             JNum1r = Hairetsu.stCandiLine(AdRange).Jnum1
@@ -478,8 +478,8 @@ Module ModelWork
                             ' index 5, add 0, then 5.
                             If INum2r > RngIr Then
                                 '正順
-                                For x = 0 To InPntUB
-                                    RvsIdx = InPntUB - x
+                                For x = 0 To UBdInPnt
+                                    RvsIdx = UBdInPnt - x
                                     If RvsIdx > RngIr And RvsIdx < INum2r Then
                                         Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptX = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptX
                                         Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptY = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptY
@@ -488,16 +488,16 @@ Module ModelWork
                                 Next x
                             Else
                                 '逆順
-                                For x = 0 To InPntUB
-                                    RvsIdx = InPntUB - x
+                                For x = 0 To UBdInPnt
+                                    RvsIdx = UBdInPnt - x
                                     If RvsIdx < INum2r Then
                                         Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptX = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptX
                                         Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptY = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptY
                                         PntCnt = PntCnt + 1
                                     End If
                                 Next x
-                                For x = 0 To InPntUB
-                                    RvsIdx = InPntUB - x
+                                For x = 0 To UBdInPnt
+                                    RvsIdx = UBdInPnt - x
                                     If RvsIdx > RngIr Then
                                         Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptX = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptX
                                         Hairetsu.stCandiRange(AdRange).Range(2 + PntCnt).ptY = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptY
@@ -533,11 +533,11 @@ Module ModelWork
                             Next i
                             ' A piece is rejected when JdgPntInPoly3 returns True for any vertex
                             ' of any other inner outline. Columns are read up to this outline's
-                            ' InPntUB, not each other row's own length.
+                            ' UBdInPnt, not each other row's own length.
                             InRange1 = 0
-                            For x = 0 To InRngUB
+                            For x = 0 To UBdInRng
                                 If TstDel <> x Then
-                                    For y = 0 To InPntUB
+                                    For y = 0 To UBdInPnt
                                         ptLine3X = Hairetsu.stPolylineIn(x, y).ptX
                                         ptLine3Y = Hairetsu.stPolylineIn(x, y).ptY
                                         If Hairetsu.MyCal.JdgPntInPoly3(ptLine3X, ptLine3Y) = True Then
@@ -583,7 +583,7 @@ Module ModelWork
                         ' remainder share both bridges, so together they cover the carved outline
                         ' minus inner outline TstDel.
                         PntCnt = 0
-                        ReDim Hairetsu.stIrekoRange(Num).stRange2(InPntUB * InPntUB + NN * 10 + 100)
+                        ReDim Hairetsu.stIrekoRange(Num).stRange2(UBdInPnt * UBdInPnt + NN * 10 + 100)
                         Hairetsu.stIrekoRange(Num).stRange2(0).ptX = Hairetsu.CnctLine2.StPoint.ptX
                         Hairetsu.stIrekoRange(Num).stRange2(0).ptY = Hairetsu.CnctLine2.StPoint.ptY
                         Hairetsu.stIrekoRange(Num).stRange2(1).ptX = Hairetsu.CnctLine2.EnPoint.ptX
@@ -623,8 +623,8 @@ Module ModelWork
                         ' where the piece took 3 and 2.
                         If RngIr > INum2r Then
                             '正順
-                            For x = 0 To InPntUB
-                                RvsIdx = InPntUB - x
+                            For x = 0 To UBdInPnt
+                                RvsIdx = UBdInPnt - x
                                 If RvsIdx > INum2r And RvsIdx < RngIr Then
                                     Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptX = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptX
                                     Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptY = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptY
@@ -633,16 +633,16 @@ Module ModelWork
                             Next x
                         Else
                             '逆順
-                            For x = 0 To InPntUB
-                                RvsIdx = InPntUB - x
+                            For x = 0 To UBdInPnt
+                                RvsIdx = UBdInPnt - x
                                 If RvsIdx < RngIr Then
                                     Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptX = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptX
                                     Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptY = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptY
                                     PntCnt = PntCnt + 1
                                 End If
                             Next x
-                            For x = 0 To InPntUB
-                                RvsIdx = InPntUB - x
+                            For x = 0 To UBdInPnt
+                                RvsIdx = UBdInPnt - x
                                 If RvsIdx > INum2r Then
                                     Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptX = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptX
                                     Hairetsu.stIrekoRange(Num).stRange2(2 + PntCnt).ptY = Hairetsu.stPolylineIn(TstDel, RvsIdx).ptY

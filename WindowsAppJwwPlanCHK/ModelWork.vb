@@ -1644,7 +1644,7 @@ Module ModelWork
     ''' </summary>
     Public Sub OffsetMake(ByVal iLine() As Hairetsu.Line, SetBckDst As Single, ByRef OffSqr As Double)
         Dim i As Integer, iNum As Integer, Jnum As Integer, NNumber As Integer, Delnum As Integer, Delnum2 As Integer
-        Dim JLoop As Integer, Oldii As Integer, strt As Integer, LoopCnt As Integer, RntCnt As Integer
+        Dim JLoop As Integer, Oldii As Integer, strt As Integer, LoopFlg As Integer, RntCnt As Integer
         Dim StringDst As Single, StringDst2 As Single
         Dim ptLine1X As Double, ptLine1Y As Double
         Dim ptLine2X As Double, ptLine2Y As Double
@@ -2095,7 +2095,7 @@ Module ModelWork
             ' its first point, or after 2 * NNumber - 1 steps.
             Do Until Jnum > NNumber * 2 - 1 Or EndFlg > 0
                 StringDst = 10000000.0!
-                LoopCnt = 0
+                LoopFlg = 0
                 If lnLstSumR(0).StPoint.ptX <> 0.0# Then
                     If Jnum = 1 Then
                         ptLine1X = lnLstSumR(iNum - 1).StPoint.ptX
@@ -2165,7 +2165,7 @@ Module ModelWork
                                                 StringDst = StringDst2
                                                 PtCndi1X = aryX(0)
                                                 PtCndi1Y = aryX(1)
-                                                LoopCnt = 1
+                                                LoopFlg = 1
                                             End If
                                         End If
                                     End If
@@ -2173,7 +2173,7 @@ Module ModelWork
                             End If
                         End If
                     Next Test1
-                    If LoopCnt = 1 Then
+                    If LoopFlg = 1 Then
                         ' A zero-length step is not recorded as an edge.
                         If (Math.Abs(ptLine1X - PtCndi1X) > 0.00001 Or Math.Abs(ptLine1Y - PtCndi1Y) > 0.00001) Then
                             LsrPlgLn(Jnum - 1).StPoint.ptX = ptLine1X

@@ -560,7 +560,7 @@ Partial Public Class LineWork
             TtlLng = TtlLng + Math.Sqrt((StartPointX - EndPointX) ^ 2 + (StartPointY - EndPointY) ^ 2) 'ힹ߂Ă񂹂i蒷
             ' The line above adds the length of the segment just walked; for example, (0,0) to
             ' (3000,4000) adds 5000. After the first step a failed search adds zero, because
-            ' StartPointX/Y already equal EndPointX/EndPointY. With no match EndFlg becomes 3 and the
+            ' StartPointX/Y already equal EndPointX/Y. With no match EndFlg becomes 3 and the
             ' route ends without a stair line.
             If MatchFlg > 0 Then  '񂷂ꍇ
 
